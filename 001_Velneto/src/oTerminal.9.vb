@@ -10,17 +10,6 @@ Partial Public Class oTerminal
     ' Variables used by class
 
 
-    ' Terminal Properties
-    Public Property IPAddress()
-    ''' <summary>
-    ''' These are untyped, so they are Object. With Option Strict Off the ID is narrowed into one
-    ''' frame byte on send and must lie in 0 to 255.
-    ''' </summary>
-    Public Property TerminalID()
-    Public Property Port()
-    Public Property AccessKey()
-
-
     'Time zone manipulation
 
     Public Function GetOneTimeZone(ByVal nIndex As Integer) As Array

@@ -27,6 +27,10 @@ Partial Public Class oTerminal
             __IPAddress = Value
         End Set
     End Property
+    ''' <summary>
+    ''' These are untyped, so they are Object. With Option Strict Off the ID is narrowed into one
+    ''' frame byte on send and must lie in 0 to 255.
+    ''' </summary>
     Public Property TerminalID() As Object
         Get
             TerminalID = __TerminalID
