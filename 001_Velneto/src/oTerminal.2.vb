@@ -262,7 +262,7 @@ Partial Public Class oTerminal
     ''' <summary>
     ''' This sends function code 3 and returns True only for status 0. A nonzero status, a socket
     ''' failure and a bad key all return False, and __Result tells them apart. UserID goes through
-    ''' CInt here, so a value beyond the Int32 range throws OverflowException.
+    ''' CLng, as in DeleteUser, so any card number from 0 to 4294967295 fits the four bytes.
     ''' </summary>
     Public Function QueryUserRegStatus(ByVal UserID As String) As Boolean
         '-- Initialize Result Bytes
@@ -297,7 +297,7 @@ Partial Public Class oTerminal
                 MessageBytes(7) = 3
 
                 '-- Add User ID
-                CalcIntToNByte(CInt(UserID), MessageBytes, 8, 11)
+                CalcIntToNByte(CLng(UserID), MessageBytes, 8, 11)
 
                 '-- Add Checksum and Terminating Character
                 MessageBytes(12) = CheckSum(MessageBytes, UBound(MessageBytes))
@@ -342,7 +342,7 @@ Partial Public Class oTerminal
                 MessageBytes(13) = Convert.ToInt32(Right(AccessKey, 2), 16)
 
                 '-- Add User ID
-                CalcIntToNByte(CInt(UserID), MessageBytes, 14, 17)
+                CalcIntToNByte(CLng(UserID), MessageBytes, 14, 17)
 
                 '-- Add Checksum and Terminating Character
                 MessageBytes(18) = CheckSum(MessageBytes, UBound(MessageBytes))

@@ -428,7 +428,7 @@ Partial Public Class oTerminal
     Public Function GetAdministratorID() As Array
         Dim RecBuffer(512) As Byte
         Dim objSocket As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
-        Dim byID() As Byte
+        Dim byID() As String
         Dim i As Integer
 
         Try

@@ -159,7 +159,6 @@ Partial Public Class oTerminal
                 rGetUserIDList(14) = CheckSum(rGetUserIDList, UBound(rGetUserIDList))
                 rGetUserIDList(15) = 3
                 sock.Send(rGetUserIDList)
-                sock.Receive(aRPacket)
                 Do Until tt >= 200
                     If sock.Available > 0 Then
                         tt = 0

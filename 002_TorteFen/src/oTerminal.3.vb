@@ -22,9 +22,10 @@ Partial Public Class oTerminal
             Exit Function
         End If
 
-        ' Only 1 to 9 pass; anything else returns False with __Result = -9. Text that is not
-        ' numeric makes CInt throw here, outside the Try, so the caller gets that exception.
-        If CInt(strNumber) <= 0 Or CInt(strNumber) > 9 Then
+        ' Only "None" and 1 to 9 pass; anything else returns False with __Result = -9. Text
+        ' other than "None" that is not numeric makes CInt throw here, outside the Try, so the
+        ' caller gets that exception.
+        If strNumber <> "None" AndAlso (CInt(strNumber) <= 0 Or CInt(strNumber) > 9) Then
             DeleteFunctionKey = False
             __Result = -9
             Exit Function
@@ -193,10 +194,10 @@ Partial Public Class oTerminal
 
         Try
             ' GetBytes replaces the six-byte array, so its length becomes the password length.
-            ' Six bytes are read below: characters past the sixth are dropped, and a shorter
-            ' password throws IndexOutOfRangeException, which the handler does not catch.
-            ' Non-ASCII characters are sent as '?'.
+            ' A shorter password is padded with zero bytes up to six, and characters past the
+            ' sixth are dropped. Non-ASCII characters are sent as '?'.
             bytPassword = Encoding.ASCII.GetBytes(strPassword.ToCharArray)
+            If bytPassword.Length < 6 Then ReDim Preserve bytPassword(5)
 
             tcpSocket.ReceiveTimeout = __INT_ReceiveTimeOut
             tcpSocket.ReceiveBufferSize = 512

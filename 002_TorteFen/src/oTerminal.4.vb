@@ -665,13 +665,13 @@ Partial Public Class oTerminal
 
                     '#. AccessKey 없는 경우.
 
-                    Dim bSend() As Byte = New Byte(11 + (nCount * 4)) {}
+                    Dim bSend() As Byte = New Byte(10 + (nCount * 4)) {}
                     '---> 전송 패킷 조합
                     bSend(0) = &H6
                     bSend(1) = &H2
-                    ' The frame length is 12 + 4 * nCount, e.g. 3 IDs give 24 bytes. With a key it
-                    ' is 18 + 4 * nCount.
-                    CalcIntToNByte(12 + (nCount * 4), bSend, 2, 5)
+                    ' The frame length is 11 + 4 * nCount, e.g. 3 IDs give 23 bytes. With a key it
+                    ' is 17 + 4 * nCount.
+                    CalcIntToNByte(11 + (nCount * 4), bSend, 2, 5)
                     bSend(6) = CByte(TerminalID)
                     bSend(7) = &H16
                     ' The ID count goes in byte 8 and the packed IDs start at byte 9. This count
@@ -700,11 +700,11 @@ Partial Public Class oTerminal
                     ' #. AccessKey 있는 경우.
 
                     ' - 전송 버퍼 설정(STX+길이+커맨드+DeviceID(1)+CMD_CODE(1) + Add. +체크썸+ETX)
-                    Dim bSend() As Byte = New Byte(17 + (nCount * 4)) {}
+                    Dim bSend() As Byte = New Byte(16 + (nCount * 4)) {}
                     '---> 전송 패킷 조합
                     bSend(0) = &H6
                     bSend(1) = &H2
-                    CalcIntToNByte(18 + (nCount * 4), bSend, 2, 5)
+                    CalcIntToNByte(17 + (nCount * 4), bSend, 2, 5)
                     bSend(6) = CByte(TerminalID)
                     bSend(7) = &H16
 

@@ -449,7 +449,7 @@ Partial Public Class oTerminal
                 ' UserID must be a non-negative decimal number. Non-numeric text or a negative
                 ' value throws outside the SocketException handler. The value is sent as four
                 ' big-endian bytes.
-                CalcIntToNByte(CInt(UserID), SendData, 8, 11)
+                CalcIntToNByte(CLng(UserID), SendData, 8, 11)
                 ' Index 12 is still 0 here, so the sum covers bytes 0–11.
                 SendData(12) = CheckSum(SendData, UBound(SendData))
                 SendData(13) = &H3
@@ -479,7 +479,7 @@ Partial Public Class oTerminal
                 SendData(11) = Convert.ToInt32(Mid(AccessKey, 10, 2), 16)
                 SendData(12) = Convert.ToInt32(Mid(AccessKey, 13, 2), 16) '2
                 SendData(13) = Convert.ToInt32(Right(AccessKey, 2), 16)  '3   12Ó×14
-                CalcIntToNByte(CInt(UserID), SendData, 14, 17)
+                CalcIntToNByte(CLng(UserID), SendData, 14, 17)
                 SendData(18) = CheckSum(SendData, UBound(SendData))
                 SendData(19) = &H3
                 Client.Send(SendData)
