@@ -1,0 +1,58 @@
+Imports Xunit
+
+Public Class TerminalTests
+    Inherits Standin
+
+    <Fact>
+    Public Sub FindsAndIdentifiesTheTerminal()
+        Dim t = Start(udp:=True)
+        Assert.True(t.isAlive())
+        Assert.Equal(New String() {"Terminal", "Stand-in", "Access-control terminal stand-in", "1.0.0.0", "26.12.15.0",
+                                   "26.12.15.0", "00 1A 2B 3C 4D 5F ", "127.0.0.1", "1", "3"}, t.TerminalInfo(300))
+    End Sub
+
+    <Fact>
+    Public Sub KeyAndTerminalIDMustMatch()
+        Start(TestKey)
+        Dim wrongKey As New oTerminal("127.0.0.1", 1, Stand.Port, "01-23-45-67-89-AC")
+        Assert.False(wrongKey.SaveConfiguration())
+        Assert.Equal(CInt(Stubs.Terminal.StatusWrongKey), wrongKey.Result)
+        Dim shortKey As New oTerminal("127.0.0.1", 1, Stand.Port, "01-23-45")
+        Assert.Equal("-9", shortKey.QueryDateOfTheTerminal())
+        Assert.Equal(-9, shortKey.Result)
+        Dim otherTerminal As New oTerminal("127.0.0.1", 2, Stand.Port, TestKey)
+        Assert.False(otherTerminal.SaveConfiguration())
+        Assert.Equal(CInt(Stubs.Terminal.StatusWrongTerminal), otherTerminal.Result)
+    End Sub
+
+    <Fact>
+    Public Sub SetsAndReadsTheClock()
+        Dim t = Start()
+        Assert.True(t.SetDateToTerminal(#7/4/2031#))
+        Assert.Equal("2031-07-04", t.QueryDateOfTheTerminal())
+        Assert.True(t.SetTimeToTerminal("08:30:15"))
+        Assert.StartsWith("08:30:1", t.QueryTimeOfTheTerminal())
+        Assert.Equal("2031-07-04", t.QueryDateOfTheTerminal())
+    End Sub
+
+    <Fact>
+    Public Sub TimeMustBeEightCharactersAndAClockTime()
+        Dim t = Start(TestKey)
+        Assert.False(t.SetTimeToTerminal("8:30:15"))
+        Assert.Equal(-10, t.Result)
+        Assert.False(t.SetTimeToTerminal("08:61:15"))
+        Assert.Equal(CInt(Stubs.Terminal.StatusBadRequest), t.Result)
+    End Sub
+
+    <Fact>
+    Public Sub AdministersTheTerminal()
+        Dim t = Start(TestKey)
+        Assert.Equal("00 1A 2B 3C 4D 5E", t.GetSerialNumber())
+        Assert.True(t.ChangeTerminalID(7))
+        Assert.False(t.SaveConfiguration())
+        Assert.Equal(CInt(Stubs.Terminal.StatusWrongTerminal), t.Result)
+        t.TerminalID = 7
+        Assert.True(t.SaveConfiguration())
+        Assert.True(t.TerminalReboot())
+    End Sub
+End Class
