@@ -20,6 +20,8 @@ Public MustInherit Class Standin
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If Stand IsNot Nothing Then Stand.Stop()
+        If Stand Is Nothing Then Return
+        Stand.Stop()
+        If Stand.LogFile <> "" Then IO.File.Delete(Stand.LogFile)
     End Sub
 End Class
