@@ -15,9 +15,9 @@ Public Class LogTests
         Return CType(frame, Byte()).Skip(8).Take(frame.Length - 11).ToArray()
     End Function
 
-    <Fact>
-    Public Sub ReadsAcknowledgesCountsAndDeletesRecords()
-        Dim t = Start(logLines:=Lines)
+    <Theory, InlineData(""), InlineData(TestKey)>
+    Public Sub ReadsAcknowledgesCountsAndDeletesRecords(key As String)
+        Dim t = Start(key, logLines:=Lines)
         Assert.Equal(3L, t.QueryNumberOfLog())
         Assert.Equal(50000L, t.QueryMaxLogCapacity())
         Assert.Equal(Records(0, 1, 2), RecordsIn(t.RetAllLog_B()))

@@ -4,9 +4,9 @@ Imports Xunit
 Public Class SettingsTests
     Inherits Standin
 
-    <Fact>
-    Public Sub DefinesAndDeletesFunctionKeys()
-        Dim t = Start()
+    <Theory, InlineData(""), InlineData(TestKey)>
+    Public Sub DefinesAndDeletesFunctionKeys(key As String)
+        Dim t = Start(key)
         Assert.True(t.SetFunctionKeyDEF("F2", "3", Encoding.ASCII.GetBytes("Lunch")))
         Assert.True(t.SetFunctionKeyDEF("F1", "None", Encoding.ASCII.GetBytes("In")))
         Assert.True(t.DeleteFunctionKey("F2", "3"))
@@ -15,9 +15,9 @@ Public Class SettingsTests
         Assert.True(t.DeleteFunctionKey("F1", "None"))
     End Sub
 
-    <Fact>
-    Public Sub KeepsTheTerminalSecurity()
-        Dim t = Start(TestKey)
+    <Theory, InlineData(""), InlineData(TestKey)>
+    Public Sub KeepsTheTerminalSecurity(key As String)
+        Dim t = Start(key)
         For Each password In {"1234", "abcdef"}
             Assert.True(t.ChangeTerminalPassword(password))
             Assert.Equal(password, t.GetTerminalPassword())
@@ -35,9 +35,9 @@ Public Class SettingsTests
         Assert.True(t.RegUserData("2", NF:=1, TemplateSize:=3, FingerData:=finger))
     End Sub
 
-    <Fact>
-    Public Sub SetsAndReadsSystemParameters()
-        Dim t = Start()
+    <Theory, InlineData(""), InlineData(TestKey)>
+    Public Sub SetsAndReadsSystemParameters(key As String)
+        Dim t = Start(key)
         Dim name = Encoding.ASCII.GetBytes("Front door".PadRight(15, ChrW(0)))
         Assert.True(t.SetSystemParameter(0, name))
         Assert.Equal(name, t.GetSystemParameter(0))
@@ -48,9 +48,9 @@ Public Class SettingsTests
         Assert.Equal(block, t.GetSystemParameter(5))
     End Sub
 
-    <Fact>
-    Public Sub KeepsWebLogOnAndAdministrators()
-        Dim t = Start(TestKey)
+    <Theory, InlineData(""), InlineData(TestKey)>
+    Public Sub KeepsWebLogOnAndAdministrators(key As String)
+        Dim t = Start(key)
         Assert.True(t.SetWEBLogOnPassword(0, "admin", "secret"))
         Assert.True(t.SetWEBLogOnPassword(1, "guest", "pw"))
         Assert.Equal("admin,secret", t.GetWEBLogOnPassword(0))

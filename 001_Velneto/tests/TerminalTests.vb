@@ -3,9 +3,9 @@ Imports Xunit
 Public Class TerminalTests
     Inherits Standin
 
-    <Fact>
-    Public Sub FindsAndIdentifiesTheTerminal()
-        Dim t = Start(udp:=True)
+    <Theory, InlineData(""), InlineData(TestKey)>
+    Public Sub FindsAndIdentifiesTheTerminal(key As String)
+        Dim t = Start(key, udp:=True)
         Assert.True(t.isAlive())
         Assert.Equal(New String() {"Terminal", "Stand-in", "Access-control terminal stand-in", "1.0.0.0", "26.12.15.0",
                                    "26.12.15.0", "00 1A 2B 3C 4D 5F ", "127.0.0.1", "1", "3"}, t.TerminalInfo(1000))
@@ -30,9 +30,9 @@ Public Class TerminalTests
         Assert.Equal(CInt(Stubs.Terminal.StatusWrongTerminal), otherTerminal.Result)
     End Sub
 
-    <Fact>
-    Public Sub SetsAndReadsTheClock()
-        Dim t = Start(TestKey)
+    <Theory, InlineData(""), InlineData(TestKey)>
+    Public Sub SetsAndReadsTheClock(key As String)
+        Dim t = Start(key)
         Assert.True(t.SetDateToTerminal(#7/4/2031#))
         Assert.Equal("2031-07-04", t.QueryDateOfTheTerminal())
         Assert.True(t.SetTimeToTerminal("08:30:15"))
@@ -49,9 +49,9 @@ Public Class TerminalTests
         Assert.Equal(CInt(Stubs.Terminal.StatusBadRequest), t.Result)
     End Sub
 
-    <Fact>
-    Public Sub AdministersTheTerminal()
-        Dim t = Start()
+    <Theory, InlineData(""), InlineData(TestKey)>
+    Public Sub AdministersTheTerminal(key As String)
+        Dim t = Start(key)
         Assert.Equal("00 1A 2B 3C 4D 5E", t.GetSerialNumber())
         Assert.True(t.ChangeTerminalID(7))
         Assert.False(t.SaveConfiguration())
@@ -61,9 +61,9 @@ Public Class TerminalTests
         Assert.True(t.TerminalReboot())
     End Sub
 
-    <Fact>
-    Public Sub WritesTheCardSectorKey()
-        Dim t = Start(TestKey)
+    <Theory, InlineData(""), InlineData(TestKey)>
+    Public Sub WritesTheCardSectorKey(key As String)
+        Dim t = Start(key)
         Assert.True(t.SetMifareKey("ZenmeDex", 1, New Byte() {&HA0, &HA1, &HA2, &HA3, &HA4, &HA5}, 4))
         Assert.Equal(New Byte() {&HA0, &HA1, &HA2, &HA3, &HA4, &HA5, 1, 4}, Stand.MifareKey)
     End Sub

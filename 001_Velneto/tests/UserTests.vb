@@ -17,9 +17,9 @@ Public Class UserTests
         Return s
     End Function
 
-    <Fact>
-    Public Sub RegistersUsersInEveryForm()
-        Dim t = Start()
+    <Theory, InlineData(""), InlineData(TestKey)>
+    Public Sub RegistersUsersInEveryForm(key As String)
+        Dim t = Start(key)
         Assert.True(t.RegUserData("4000000000", True, 2, 3, "Ann", "Lee", 4, True, 5, "08:30", "17:45", "E-17", 2, True,
                                   #5/6/2030#, #7/8/2031#, "pw1", 1, 4, New Integer() {1, 2, 3, 4}))
         Assert.True(t.RegUserData(Connected(), "12", True, 0, 0, "Bo", "Ek", WorkTimeStart:="09:00", WorkTimeEnd:="18:15"))
@@ -54,9 +54,9 @@ Public Class UserTests
         Assert.Equal("张伟", Field(t.GetUserData("18"), 14, 15, Encoding.GetEncoding("gb2312")))
     End Sub
 
-    <Fact>
-    Public Sub ReadsUsersBackOnItsOwnConnectionAndTheCallers()
-        Dim t = Start(TestKey)
+    <Theory, InlineData(""), InlineData(TestKey)>
+    Public Sub ReadsUsersBackOnItsOwnConnectionAndTheCallers(key As String)
+        Dim t = Start(key)
         Assert.True(t.RegUserData("21", FirstName:="Fay", NF:=2, TemplateSize:=3, FingerData:=New Integer() {7, 8, 9, 10, 11, 12}))
         Assert.True(t.RegUserData_RU("22", FirstName:="Gus", LastName:="Hall", NF:=1, TemplateSize:=2, FingerData:=New Integer() {5, 6}))
         Dim s = Connected()
@@ -98,9 +98,9 @@ Public Class UserTests
         Assert.Equal("Jo", Field(t.GetUserData("99"), 14, 15))
     End Sub
 
-    <Fact>
-    Public Sub ManagesEnrolledUsers()
-        Dim t = Start(TestKey)
+    <Theory, InlineData(""), InlineData(TestKey)>
+    Public Sub ManagesEnrolledUsers(key As String)
+        Dim t = Start(key)
         For Each card In {"7", "4000000000", "1"}
             Assert.True(t.RegUserData(card))
         Next

@@ -13,9 +13,9 @@ Public Class AccessRuleTests
         Return New Byte() {CByte(index)}.Concat(Encoding.ASCII.GetBytes(name.PadRight(15, ChrW(0)))).ToArray()
     End Function
 
-    <Fact>
-    Public Sub KeepsAccessGroups()
-        Dim t = Start()
+    <Theory, InlineData(""), InlineData(TestKey)>
+    Public Sub KeepsAccessGroups(key As String)
+        Dim t = Start(key)
         Assert.True(t.AddGroup(2, Record(1, 25).Concat(Record(2, 25)).ToArray()))
         Assert.Equal(Record(1, 25), t.GetOneGroup(1))
         Assert.Equal(Record(2, 25), t.GetOneGroup(2))
@@ -27,9 +27,9 @@ Public Class AccessRuleTests
         Assert.Equal(CInt(Stubs.Terminal.StatusNoRecord), t.Result)
     End Sub
 
-    <Fact>
-    Public Sub KeepsTimeZones()
-        Dim t = Start(TestKey)
+    <Theory, InlineData(""), InlineData(TestKey)>
+    Public Sub KeepsTimeZones(key As String)
+        Dim t = Start(key)
         Assert.True(t.AddTimeZone(2, Record(1, 40).Concat(Record(2, 40)).ToArray()))
         Assert.Equal(Record(2, 40), t.GetOneTimeZone(2))
         Assert.True(t.DeleteOneTimeZone(2))
@@ -41,9 +41,9 @@ Public Class AccessRuleTests
         Assert.Equal(CInt(Stubs.Terminal.StatusNoRecord), t.Result)
     End Sub
 
-    <Fact>
-    Public Sub KeepsTimeSets()
-        Dim t = Start()
+    <Theory, InlineData(""), InlineData(TestKey)>
+    Public Sub KeepsTimeSets(key As String)
+        Dim t = Start(key)
         Assert.True(t.AddTimeSet(3, Record(1, 5).Concat(Record(2, 5)).Concat(Record(3, 5)).ToArray()))
         Assert.True(t.DeleteOneTimeSet(3))
         Assert.False(t.DeleteOneTimeSet(3))
@@ -52,9 +52,9 @@ Public Class AccessRuleTests
         Assert.False(t.DeleteOneTimeSet(1))
     End Sub
 
-    <Fact>
-    Public Sub KeepsHolidays()
-        Dim t = Start(TestKey)
+    <Theory, InlineData(""), InlineData(TestKey)>
+    Public Sub KeepsHolidays(key As String)
+        Dim t = Start(key)
         Assert.True(t.AddHoliday(2, Record(5, 23).Concat(Record(9, 23)).ToArray()))
         Assert.Equal(Record(5, 23).Concat(Record(9, 23)).ToArray(), t.GetAllHoliday())
         Assert.True(t.DeleteOneHoliday(5))
@@ -63,9 +63,9 @@ Public Class AccessRuleTests
         Assert.Empty(t.GetAllHoliday())
     End Sub
 
-    <Fact>
-    Public Sub KeepsDepartmentsAndDesignations()
-        Dim t = Start()
+    <Theory, InlineData(""), InlineData(TestKey)>
+    Public Sub KeepsDepartmentsAndDesignations(key As String)
+        Dim t = Start(key)
         Assert.True(t.AddDepartment(1, "Sales"))
         Assert.True(t.AddDepartment(2, "Stores"))
         Assert.Equal(Named(1, "Sales").Concat(Named(2, "Stores")).ToArray(), t.GetAllDepartment())

@@ -10,9 +10,9 @@ Public Class LogTests
         Return Stubs.Terminal.HexBytes(Lines(i))
     End Function
 
-    <Fact>
-    Public Sub ReadsAcknowledgesCountsAndDeletesRecords()
-        Dim t = Start(TestKey, logLines:=Lines)
+    <Theory, InlineData(""), InlineData(TestKey)>
+    Public Sub ReadsAcknowledgesCountsAndDeletesRecords(key As String)
+        Dim t = Start(key, logLines:=Lines)
         Assert.Equal(3, t.QueryNumberOfLog())
         Assert.Equal(50000, t.QueryMaxLogCapacity())
         Assert.Equal(Record(0), t.RetOneLog(False))

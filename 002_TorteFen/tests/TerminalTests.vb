@@ -25,9 +25,9 @@ Public Class TerminalTests
         Assert.Equal(CInt(Stubs.Terminal.StatusWrongTerminal), otherTerminal.Result)
     End Sub
 
-    <Fact>
-    Public Sub SetsAndReadsTheClock()
-        Dim t = Start()
+    <Theory, InlineData(""), InlineData(TestKey)>
+    Public Sub SetsAndReadsTheClock(key As String)
+        Dim t = Start(key)
         Assert.True(t.SetDateToTerminal(#7/4/2031#))
         Assert.Equal("2031-07-04", t.QueryDateOfTheTerminal())
         Assert.True(t.SetTimeToTerminal("08:30:15"))
@@ -44,9 +44,9 @@ Public Class TerminalTests
         Assert.Equal(CInt(Stubs.Terminal.StatusBadRequest), t.Result)
     End Sub
 
-    <Fact>
-    Public Sub AdministersTheTerminal()
-        Dim t = Start(TestKey)
+    <Theory, InlineData(""), InlineData(TestKey)>
+    Public Sub AdministersTheTerminal(key As String)
+        Dim t = Start(key)
         Assert.Equal("00 1A 2B 3C 4D 5E", t.GetSerialNumber())
         Assert.True(t.ChangeTerminalID(7))
         Assert.False(t.SaveConfiguration())

@@ -9,9 +9,9 @@ Public Class UserTests
         Return Encoding.ASCII.GetString(CType(record, Byte()).Skip(start).Take(width).TakeWhile(Function(b) b <> 0).ToArray())
     End Function
 
-    <Fact>
-    Public Sub RegistersAndReadsBackUsers()
-        Dim t = Start()
+    <Theory, InlineData(""), InlineData(TestKey)>
+    Public Sub RegistersAndReadsBackUsers(key As String)
+        Dim t = Start(key)
         Assert.True(t.RegUserData("4000000000", New Integer() {1, 2, 3, 4}, True, 2, 3, "Ann", "Lee", 4, True, 5, "08:30", "17:45",
                                   "E-17", 2, True, #5/6/2030#, #7/8/2031#, "pw1", 1, 4))
         Assert.True(t.RegUserData("12", Nothing, FirstName:="Bo", LastName:="Ek", Status:=False, WorkTimeStart:="09:00"))
@@ -52,9 +52,9 @@ Public Class UserTests
         Assert.Equal("Ida", Field(t.GetUserData("99"), 14, 15))
     End Sub
 
-    <Fact>
-    Public Sub ManagesEnrolledUsers()
-        Dim t = Start(TestKey)
+    <Theory, InlineData(""), InlineData(TestKey)>
+    Public Sub ManagesEnrolledUsers(key As String)
+        Dim t = Start(key)
         For Each card In {"7", "4000000000", "1"}
             Assert.True(t.RegUserData(card, Nothing))
         Next
