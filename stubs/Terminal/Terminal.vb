@@ -283,7 +283,7 @@ Public Class Terminal
             Case &HA5 : Return Added(TimeZones16, p, 144)
             Case &HD7 : Return Found(TimeZones, p(0), Function(r) Join({p(0)}, r))
             Case &HD5 : Return Found(TimeZones16, p(0), Function(r) Join({p(0)}, r))
-            Case &HB7 : Return DoneIf(TimeZones.Remove(p(0)) Or TimeZones16.Remove(p(0)))
+            Case &HB7 : Return DoneIf(TimeZones.Remove(p(0)) Or TimeZones16.Remove(p(0))) ' Or, not OrElse: delete from both tables
             Case &HC7 : TimeZones.Clear() : TimeZones16.Clear() : Return Reply(StatusDone)
             Case &HA6 : Return Added(TimeSets, p, 5)
             Case &HD6 : Return Found(TimeSets, p(0), Function(r) Join({p(0)}, r))
@@ -383,7 +383,7 @@ Public Class Terminal
                 If other.Key <> card Then
                     For Each mine In Templates(p)
                         For Each theirs In Templates(other.Value)
-                            If Equal(mine, theirs) Then Return Reply(StatusRefused)
+                            If mine.SequenceEqual(theirs) Then Return Reply(StatusRefused)
                         Next
                     Next
                 End If
@@ -517,10 +517,6 @@ Public Class Terminal
         a.CopyTo(d, 0)
         b.CopyTo(d, a.Length)
         Return d
-    End Function
-
-    Private Shared Function Equal(a As Byte(), b As Byte()) As Boolean
-        Return a.Length = b.Length AndAlso Enumerable.SequenceEqual(a, b)
     End Function
 
     Private Shared Sub PutText(value As String, target As Byte(), start As Integer, width As Integer)
