@@ -43,7 +43,12 @@ Public Class SettingsTests
         Assert.Equal(name, t.GetSystemParameter(0))
         Assert.True(t.SetSystemParameter(14, New Byte() {0, 0, 1, 44}))
         Assert.Equal(New Byte() {0, 0, 1, 44}, t.GetSystemParameter(14))
+        ' Parameter 5 is 64 bytes wide in Velneto and 4 in TorteFen.
+#If TORTEFEN Then
+        Dim block = New Byte() {1, 2, 3, 4}
+#Else
         Dim block = Enumerable.Range(1, 64).Select(Function(i) CByte(i)).ToArray()
+#End If
         Assert.True(t.SetSystemParameter(5, block))
         Assert.Equal(block, t.GetSystemParameter(5))
     End Sub
@@ -55,10 +60,19 @@ Public Class SettingsTests
         Assert.True(t.SetWEBLogOnPassword(1, "guest", "pw"))
         Assert.Equal("admin,secret", t.GetWEBLogOnPassword(0))
         Assert.Equal("guest,pw", t.GetWEBLogOnPassword(1))
+        ' Velneto gives the IDs as ten-digit strings, TorteFen as their four bytes each.
         Assert.True(t.SetAdministratorID(2, New Integer() {5, 70000}))
+#If TORTEFEN Then
+        Assert.Equal(New Byte() {0, 0, 0, 5, 0, 1, 17, 112}, t.GetAdministratorID())
+#Else
         Assert.Equal(New String() {"0000000005", "0000070000"}, t.GetAdministratorID())
+#End If
         Assert.True(t.SetAdministratorID(3, New Integer() {300, 1, 2147483647}))
+#If TORTEFEN Then
+        Assert.Equal(New Byte() {0, 0, 1, 44, 0, 0, 0, 1, 127, 255, 255, 255}, t.GetAdministratorID())
+#Else
         Assert.Equal(New String() {"0000000300", "0000000001", "2147483647"}, t.GetAdministratorID())
+#End If
     End Sub
 
     <Fact>
