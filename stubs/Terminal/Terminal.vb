@@ -119,6 +119,7 @@ Public Class Terminal
             Loop
         Catch ex As SocketException
         Catch ex As ObjectDisposedException
+        Catch ex As InvalidOperationException
         End Try
     End Sub
 
