@@ -49,7 +49,7 @@ Partial Public Class oTerminal
                 sock_Velneto.Send(arr_Command)
                 ' A single Receive fills the 513-byte buffer; a timeout raises SocketException and
                 ' the method returns the default array.
-                sock_Velneto.Receive(in_arr_ReadData)
+                ReceiveReply(sock_Velneto, in_arr_ReadData)
                 sock_Velneto.Close()
             Else
                 ' The key is checked on its trimmed length, after Connect has already run.
@@ -78,7 +78,7 @@ Partial Public Class oTerminal
                 arr_Command(15) = &H3
 
                 sock_Velneto.Send(arr_Command)
-                sock_Velneto.Receive(in_arr_ReadData)
+                ReceiveReply(sock_Velneto, in_arr_ReadData)
                 sock_Velneto.Close()
             End If
             ' Reply byte 7 is the status code in every command's reply.
@@ -138,7 +138,7 @@ Partial Public Class oTerminal
                 arr_Command(12) = &H3
 
                 sock_Velneto.Send(arr_Command)
-                sock_Velneto.Receive(in_arr_ReadData)
+                ReceiveReply(sock_Velneto, in_arr_ReadData)
                 sock_Velneto.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -172,7 +172,7 @@ Partial Public Class oTerminal
                 arr_Command(18) = &H3
 
                 sock_Velneto.Send(arr_Command)
-                sock_Velneto.Receive(in_arr_ReadData)
+                ReceiveReply(sock_Velneto, in_arr_ReadData)
                 sock_Velneto.Close()
             End If
             __Result = in_arr_ReadData(7)
@@ -216,7 +216,7 @@ Partial Public Class oTerminal
                 arr_Command(9) = &H3
 
                 sock_Velneto.Send(arr_Command)
-                sock_Velneto.Receive(in_arr_ReadData)
+                ReceiveReply(sock_Velneto, in_arr_ReadData)
                 sock_Velneto.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -241,7 +241,7 @@ Partial Public Class oTerminal
                 arr_Command(15) = &H3
 
                 sock_Velneto.Send(arr_Command)
-                sock_Velneto.Receive(in_arr_ReadData)
+                ReceiveReply(sock_Velneto, in_arr_ReadData)
                 sock_Velneto.Close()
             End If
             __Result = in_arr_ReadData(7)
@@ -290,7 +290,7 @@ Partial Public Class oTerminal
                 arr_Command(10) = &H3
 
                 sock_Velneto.Send(arr_Command)
-                sock_Velneto.Receive(in_arr_ReadData)
+                ReceiveReply(sock_Velneto, in_arr_ReadData)
                 sock_Velneto.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -320,7 +320,7 @@ Partial Public Class oTerminal
                 arr_Command(16) = &H3
 
                 sock_Velneto.Send(arr_Command)
-                sock_Velneto.Receive(in_arr_ReadData)
+                ReceiveReply(sock_Velneto, in_arr_ReadData)
                 sock_Velneto.Close()
             End If
             __Result = in_arr_ReadData(7)
@@ -361,7 +361,7 @@ Partial Public Class oTerminal
                 arr_Command(9) = &H3
 
                 sock_Velneto.Send(arr_Command)
-                sock_Velneto.Receive(in_arr_ReadData)
+                ReceiveReply(sock_Velneto, in_arr_ReadData)
                 sock_Velneto.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -386,7 +386,7 @@ Partial Public Class oTerminal
                 arr_Command(15) = &H3
 
                 sock_Velneto.Send(arr_Command)
-                sock_Velneto.Receive(in_arr_ReadData)
+                ReceiveReply(sock_Velneto, in_arr_ReadData)
                 sock_Velneto.Close()
             End If
             __Result = in_arr_ReadData(7)
@@ -451,7 +451,7 @@ Partial Public Class oTerminal
                 arr_Command(13) = &H3
 
                 sock_Velneto.Send(arr_Command)
-                sock_Velneto.Receive(in_arr_ReadData)
+                ReceiveReply(sock_Velneto, in_arr_ReadData)
                 sock_Velneto.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -484,7 +484,7 @@ Partial Public Class oTerminal
                 arr_Command(19) = &H3
 
                 sock_Velneto.Send(arr_Command)
-                sock_Velneto.Receive(in_arr_ReadData)
+                ReceiveReply(sock_Velneto, in_arr_ReadData)
                 sock_Velneto.Close()
             End If
             __Result = in_arr_ReadData(7)

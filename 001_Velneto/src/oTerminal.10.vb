@@ -86,7 +86,7 @@ Partial Public Class oTerminal
                 TCPClient.Send(SendData)
                 ' Single read, and the parsing below assumes the whole reply arrived in this one
                 ' call.
-                TCPClient.Receive(Buffer)
+                ReceiveReply(TCPClient, Buffer)
                 TCPClient.Close()
             Else    'HAS ACCESS KEY
                 ' The key must be 17 characters after trimming: six two-digit hex pairs at
@@ -136,7 +136,7 @@ Partial Public Class oTerminal
                 SendData(52) = CheckSum(SendData, UBound(SendData))
                 SendData(53) = 3
                 TCPClient.Send(SendData)
-                TCPClient.Receive(Buffer)
+                ReceiveReply(TCPClient, Buffer)
                 TCPClient.Close()
             End If
 
@@ -184,7 +184,7 @@ Partial Public Class oTerminal
                 SendData(10) = CheckSum(SendData, UBound(SendData))
                 SendData(11) = 3
                 TCPClient.Send(SendData)
-                TCPClient.Receive(Buffer)
+                ReceiveReply(TCPClient, Buffer)
                 TCPClient.Close()
             Else    'HAS ACCESS KEY
                 If __AccessKey.Trim.Length <> 17 Then
@@ -208,7 +208,7 @@ Partial Public Class oTerminal
                 SendData(16) = CheckSum(SendData, UBound(SendData))
                 SendData(17) = 3
                 TCPClient.Send(SendData)
-                TCPClient.Receive(Buffer)
+                ReceiveReply(TCPClient, Buffer)
                 TCPClient.Close()
             End If
 
@@ -269,7 +269,7 @@ Partial Public Class oTerminal
                 SendData(11) = CheckSum(SendData, UBound(SendData))
                 SendData(12) = 3
                 TCPClient.Send(SendData)
-                TCPClient.Receive(Buffer)
+                ReceiveReply(TCPClient, Buffer)
                 TCPClient.Close()
             Else    'HAS ACCESS KEY
                 If __AccessKey.Trim.Length <> 17 Then
@@ -294,7 +294,7 @@ Partial Public Class oTerminal
                 SendData(17) = CheckSum(SendData, UBound(SendData))
                 SendData(18) = 3
                 TCPClient.Send(SendData)
-                TCPClient.Receive(Buffer)
+                ReceiveReply(TCPClient, Buffer)
                 TCPClient.Close()
             End If
             __Result = Buffer(7)
@@ -332,7 +332,7 @@ Partial Public Class oTerminal
                 SendData(8) = CheckSum(SendData, UBound(SendData))
                 SendData(9) = 3
                 TCPClient.Send(SendData)
-                TCPClient.Receive(Buffer)
+                ReceiveReply(TCPClient, Buffer)
                 TCPClient.Close()
             Else    'HAS ACCESS KEY
                 If __AccessKey.Trim.Length <> 17 Then
@@ -354,7 +354,7 @@ Partial Public Class oTerminal
                 SendData(14) = CheckSum(SendData, UBound(SendData))
                 SendData(15) = 3
                 TCPClient.Send(SendData)
-                TCPClient.Receive(Buffer)
+                ReceiveReply(TCPClient, Buffer)
                 TCPClient.Close()
             End If
             __Result = Buffer(7)
@@ -415,7 +415,7 @@ Partial Public Class oTerminal
                 SendData(11) = CheckSum(SendData, UBound(SendData))
                 SendData(12) = 3
                 TCPClient.Send(SendData)
-                TCPClient.Receive(Buffer)
+                ReceiveReply(TCPClient, Buffer)
                 TCPClient.Close()
             Else    'HAS ACCESS KEY
                 If __AccessKey.Trim.Length <> 17 Then
@@ -440,7 +440,7 @@ Partial Public Class oTerminal
                 SendData(17) = CheckSum(SendData, UBound(SendData))
                 SendData(18) = 3
                 TCPClient.Send(SendData)
-                TCPClient.Receive(Buffer)
+                ReceiveReply(TCPClient, Buffer)
                 TCPClient.Close()
             End If
             __Result = Buffer(7)

@@ -33,7 +33,7 @@ Partial Public Class oTerminal
                 byPacketBuff(8) = CheckSum(byPacketBuff, UBound(byPacketBuff))
                 byPacketBuff(9) = &H3
                 s.Send(byPacketBuff)
-                s.Receive(readBuf)
+                ReceiveReply(s, readBuf)
                 s.Close()
             Else
                 ' A non-empty key must be 17 characters: six two-digit hex pairs at 1-based
@@ -65,7 +65,7 @@ Partial Public Class oTerminal
                 byPacketBuff(14) = CheckSum(byPacketBuff, UBound(byPacketBuff))
                 byPacketBuff(15) = &H3
                 s.Send(byPacketBuff)
-                s.Receive(readBuf)
+                ReceiveReply(s, readBuf)
                 s.Close()
             End If
 
@@ -113,7 +113,7 @@ Partial Public Class oTerminal
                 byPacketBuff(8) = CheckSum(byPacketBuff, UBound(byPacketBuff))
                 byPacketBuff(9) = &H3
                 s.Send(byPacketBuff)
-                s.Receive(readBuf)
+                ReceiveReply(s, readBuf)
                 s.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -139,7 +139,7 @@ Partial Public Class oTerminal
                 byPacketBuff(14) = CheckSum(byPacketBuff, UBound(byPacketBuff))
                 byPacketBuff(15) = &H3
                 s.Send(byPacketBuff)
-                s.Receive(readBuf)
+                ReceiveReply(s, readBuf)
                 s.Close()
             End If
 
@@ -208,7 +208,7 @@ Partial Public Class oTerminal
                 byPacketBuff(11) = CheckSum(byPacketBuff, UBound(byPacketBuff))
                 byPacketBuff(12) = &H3
                 s.Send(byPacketBuff)
-                s.Receive(readBuf)
+                ReceiveReply(s, readBuf)
                 s.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -241,7 +241,7 @@ Partial Public Class oTerminal
                 byPacketBuff(17) = CheckSum(byPacketBuff, UBound(byPacketBuff))
                 byPacketBuff(18) = &H3
                 s.Send(byPacketBuff)
-                s.Receive(readBuf)
+                ReceiveReply(s, readBuf)
                 s.Close()
             End If
 
@@ -296,7 +296,7 @@ Partial Public Class oTerminal
                 byPacketBuff(9 + nCount * 23) = CheckSum(byPacketBuff, UBound(byPacketBuff))
                 byPacketBuff(10 + nCount * 23) = &H3
                 s.Send(byPacketBuff)
-                s.Receive(readBuf)
+                ReceiveReply(s, readBuf)
                 s.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -331,7 +331,7 @@ Partial Public Class oTerminal
                 byPacketBuff(15 + nCount * 23) = CheckSum(byPacketBuff, UBound(byPacketBuff))
                 byPacketBuff(16 + nCount * 23) = &H3
                 s.Send(byPacketBuff)
-                s.Receive(readBuf)
+                ReceiveReply(s, readBuf)
                 s.Close()
             End If
             __Result = readBuf(7)
@@ -371,7 +371,7 @@ Partial Public Class oTerminal
                 byPacketBuff(9) = CheckSum(byPacketBuff, UBound(byPacketBuff))
                 byPacketBuff(10) = &H3
                 s.Send(byPacketBuff)
-                s.Receive(readBuf)
+                ReceiveReply(s, readBuf)
                 s.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -399,7 +399,7 @@ Partial Public Class oTerminal
                 byPacketBuff(15) = CheckSum(byPacketBuff, UBound(byPacketBuff))
                 byPacketBuff(16) = &H3
                 s.Send(byPacketBuff)
-                s.Receive(readBuf)
+                ReceiveReply(s, readBuf)
                 s.Close()
             End If
             __Result = readBuf(7)
@@ -439,7 +439,7 @@ Partial Public Class oTerminal
                 byPacketBuff(8) = CheckSum(byPacketBuff, UBound(byPacketBuff))
                 byPacketBuff(9) = &H3
                 s.Send(byPacketBuff)
-                s.Receive(readBuf)
+                ReceiveReply(s, readBuf)
                 s.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -465,7 +465,7 @@ Partial Public Class oTerminal
                 byPacketBuff(14) = CheckSum(byPacketBuff, UBound(byPacketBuff))
                 byPacketBuff(15) = &H3
                 s.Send(byPacketBuff)
-                s.Receive(readBuf)
+                ReceiveReply(s, readBuf)
                 s.Close()
             End If
             __Result = readBuf(7)

@@ -37,7 +37,7 @@ Partial Public Class oTerminal
                 bv(8) = CheckSum(bv, UBound(bv))
                 bv(9) = 3
                 newSocket.Send(bv)
-                newSocket.Receive(outBuffer)
+                ReceiveReply(newSocket, outBuffer)
                 newSocket.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -65,7 +65,7 @@ Partial Public Class oTerminal
                 bv(14) = CheckSum(bv, UBound(bv))
                 bv(15) = 3
                 newSocket.Send(bv)
-                newSocket.Receive(outBuffer)
+                ReceiveReply(newSocket, outBuffer)
                 newSocket.Close()
             End If
             ' Byte 7 of the reply is the terminal result code, and 0 means success.
@@ -277,7 +277,7 @@ Partial Public Class oTerminal
                 ' This uses the caller's socket and leaves it open; a single Receive is taken as
                 ' the whole reply.
                 mySocket.Send(bv)
-                mySocket.Receive(inBuffer)
+                ReceiveReply(mySocket, inBuffer)
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     RegUserData = False
@@ -382,7 +382,7 @@ Partial Public Class oTerminal
                 End Select
 
                 mySocket.Send(outBuffer)
-                mySocket.Receive(inBuffer)
+                ReceiveReply(mySocket, inBuffer)
             End If
             __Result = inBuffer(7)
             If inBuffer(7) = 0 Then

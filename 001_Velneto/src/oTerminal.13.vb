@@ -214,7 +214,7 @@ Partial Public Class oTerminal
                         SendData((TemplateSize * 2) + 99) = CByte(3)
                 End Select
                 Sk.Send(SendData)
-                Sk.Receive(r)
+                ReceiveReply(Sk, r)
                 Sk.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -345,7 +345,7 @@ Partial Public Class oTerminal
                         SendData((TemplateSize * 2) + 105) = CByte(3)
                 End Select
                 Sk.Send(SendData)
-                Sk.Receive(r)
+                ReceiveReply(Sk, r)
                 Sk.Close()
             End If
             ' Byte 7 of the reply is the terminal's result code. 0 means success, and any other

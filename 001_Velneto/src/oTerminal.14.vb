@@ -140,7 +140,7 @@ End Select
 
 ' The caller's socket is closed after a single reply, so it cannot be reused.
 mySocket.Send(InputData)
-mySocket.Receive(RTN_Data)
+ReceiveReply(mySocket, RTN_Data)
 mySocket.Close()
 Else
 ' The key is expected as six two-digit hex pairs separated by single characters, 17 characters in
@@ -234,7 +234,7 @@ InputData1(135 + TemplateSize * 2) = &H3
 End Select
 
 mySocket.Send(InputData1)
-mySocket.Receive(RTN_Data)
+ReceiveReply(mySocket, RTN_Data)
 mySocket.Close()
 End If
 

@@ -209,7 +209,7 @@ Partial Public Class oTerminal
                 '========================================================
 
                 ConSocket.Send(sendbytes)
-                ConSocket.Receive(recvbytes)
+                ReceiveReply(ConSocket, recvbytes)
                 ConSocket.Close()
 
             Else
@@ -368,7 +368,7 @@ Partial Public Class oTerminal
                 '========================================================
 
                 ConSocket.Send(sendbytes)
-                ConSocket.Receive(recvbytes)
+                ReceiveReply(ConSocket, recvbytes)
                 ConSocket.Close()
             End If
 

@@ -130,7 +130,7 @@ Partial Public Class oTerminal
 
                 ' This method opens and closes its own connection, while GetUserData works on a
                 ' socket supplied by the caller.
-                mySocket.Send(sendData) : mySocket.Receive(reData) : mySocket.Close()
+                mySocket.Send(sendData) : ReceiveReply(mySocket, reData) : mySocket.Close()
             Else
                 ' The key must be 17 characters: six two-digit hex pairs at character positions 1,
                 ' 4, 7, 10, 13 and 16, each pair followed by one separator character.
@@ -211,7 +211,7 @@ Partial Public Class oTerminal
 
                 End Select
 
-                mySocket.Send(sendData) : mySocket.Receive(reData) : mySocket.Close()
+                mySocket.Send(sendData) : ReceiveReply(mySocket, reData) : mySocket.Close()
             End If
 
             ' Byte 7 of the reply is the terminal's result code; 0 means success and any other
@@ -265,7 +265,7 @@ Partial Public Class oTerminal
                 sendData(12) = CheckSum(sendData, UBound(sendData))
                 sendData(13) = 3
 
-                mySocket.Send(sendData) : mySocket.Receive(reData)
+                mySocket.Send(sendData) : ReceiveReply(mySocket, reData)
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     __Result = -9 : Return rcUserData
@@ -286,7 +286,7 @@ Partial Public Class oTerminal
                 sendData(18) = CheckSum(sendData, UBound(sendData))
                 sendData(19) = 3
 
-                mySocket.Send(sendData) : mySocket.Receive(reData)
+                mySocket.Send(sendData) : ReceiveReply(mySocket, reData)
             End If
 
             __Result = reData(7)

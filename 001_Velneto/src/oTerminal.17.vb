@@ -88,7 +88,7 @@ Partial Public Class oTerminal
                 ClientSock.Send(Msg)
 
                 ' 데이터 수신
-                ClientSock.Receive(recvData)
+                ReceiveReply(ClientSock, recvData)
                 ClientSock.Close()
             Else
                 ' Checked only here, not when the key is set, so a key of the wrong length fails
@@ -119,7 +119,7 @@ Partial Public Class oTerminal
                 Msg(19) = &H3
 
                 ClientSock.Send(Msg)
-                ClientSock.Receive(recvData)
+                ReceiveReply(ClientSock, recvData)
                 ClientSock.Close()
             End If
 
@@ -236,7 +236,7 @@ Partial Public Class oTerminal
                 ClientSock.Send(Msg)
 
                 ' 데이터 수신
-                ClientSock.Receive(recvData)
+                ReceiveReply(ClientSock, recvData)
                 ClientSock.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -263,7 +263,7 @@ Partial Public Class oTerminal
                 Msg(19) = &H3
 
                 ClientSock.Send(Msg)
-                ClientSock.Receive(recvData)
+                ReceiveReply(ClientSock, recvData)
                 ClientSock.Close()
             End If
 
@@ -359,7 +359,7 @@ Partial Public Class oTerminal
                 mySocket.Send(Msg)
 
                 ' 데이터 수신
-                mySocket.Receive(recvData)
+                ReceiveReply(mySocket, recvData)
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     GetUserData_RU = RetData
@@ -385,7 +385,7 @@ Partial Public Class oTerminal
                 Msg(19) = &H3
 
                 mySocket.Send(Msg)
-                mySocket.Receive(recvData)
+                ReceiveReply(mySocket, recvData)
             End If
 
             '*********************************************************
@@ -481,7 +481,7 @@ Partial Public Class oTerminal
                 ClientSock.Send(Msg)
 
                 ' 데이터 수신
-                ClientSock.Receive(recvData)
+                ReceiveReply(ClientSock, recvData)
                 ClientSock.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -511,7 +511,7 @@ Partial Public Class oTerminal
                 Msg(31) = &H3
 
                 ClientSock.Send(Msg)
-                ClientSock.Receive(recvData)
+                ReceiveReply(ClientSock, recvData)
                 ClientSock.Close()
             End If
 
@@ -556,7 +556,7 @@ Partial Public Class oTerminal
                 Msg(9) = CheckSum(Msg, UBound(Msg))
                 Msg(10) = &H3
                 ClientSock.Send(Msg)
-                ClientSock.Receive(recvData)
+                ReceiveReply(ClientSock, recvData)
                 ClientSock.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -581,7 +581,7 @@ Partial Public Class oTerminal
                 Msg(15) = CheckSum(Msg, UBound(Msg))
                 Msg(16) = &H3
                 ClientSock.Send(Msg)
-                ClientSock.Receive(recvData)
+                ReceiveReply(ClientSock, recvData)
                 ClientSock.Close()
 
             End If

@@ -37,7 +37,7 @@ Partial Public Class oTerminal
                 SendMsg(8) = CheckSum(SendMsg, UBound(SendMsg))
                 SendMsg(9) = 3
                 cp.Send(SendMsg)
-                cp.Receive(msg)
+                ReceiveReply(cp, msg)
                 cp.Close()
             Else
                 ' This check runs after Connect, so a bad key still opens a connection before
@@ -66,7 +66,7 @@ Partial Public Class oTerminal
                 SendMsg2(14) = CheckSum(SendMsg2, UBound(SendMsg2))
                 SendMsg2(15) = 3
                 cp.Send(SendMsg2)
-                cp.Receive(msg)
+                ReceiveReply(cp, msg)
                 cp.Close()
             End If
             ' Byte 7 of the reply holds the result code, and only 0 counts as success.
@@ -110,7 +110,7 @@ Partial Public Class oTerminal
                 SendMsg(8) = CheckSum(SendMsg, UBound(SendMsg))
                 SendMsg(9) = 3
                 cp.Send(SendMsg)
-                cp.Receive(msg)
+                ReceiveReply(cp, msg)
                 cp.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -134,7 +134,7 @@ Partial Public Class oTerminal
                 SendMsg2(14) = CheckSum(SendMsg2, UBound(SendMsg2))
                 SendMsg2(15) = 3
                 cp.Send(SendMsg2)
-                cp.Receive(msg)
+                ReceiveReply(cp, msg)
                 cp.Close()
             End If
             __Result = msg(7)
@@ -204,7 +204,7 @@ Partial Public Class oTerminal
                 SendMsg(24) = CheckSum(SendMsg, UBound(SendMsg))
                 SendMsg(25) = 3
                 cp.Send(SendMsg)
-                cp.Receive(msg)
+                ReceiveReply(cp, msg)
                 cp.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -233,7 +233,7 @@ Partial Public Class oTerminal
                 SendMsg2(30) = CheckSum(SendMsg2, UBound(SendMsg2))
                 SendMsg2(31) = 3
                 cp.Send(SendMsg2)
-                cp.Receive(msg)
+                ReceiveReply(cp, msg)
                 cp.Close()
             End If
             __Result = msg(7)
@@ -272,7 +272,7 @@ Partial Public Class oTerminal
                 SendMsg(9) = CheckSum(SendMsg, UBound(SendMsg))
                 SendMsg(10) = 3
                 cp.Send(SendMsg)
-                cp.Receive(msg)
+                ReceiveReply(cp, msg)
                 cp.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -296,7 +296,7 @@ Partial Public Class oTerminal
                 SendMsg2(15) = CheckSum(SendMsg2, UBound(SendMsg2))
                 SendMsg2(16) = 3
                 cp.Send(SendMsg2)
-                cp.Receive(msg)
+                ReceiveReply(cp, msg)
                 cp.Close()
             End If
             __Result = msg(7)
@@ -333,7 +333,7 @@ Partial Public Class oTerminal
                 SendMsg(8) = CheckSum(SendMsg, UBound(SendMsg))
                 SendMsg(9) = 3
                 cp.Send(SendMsg)
-                cp.Receive(msg)
+                ReceiveReply(cp, msg)
                 cp.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -357,7 +357,7 @@ Partial Public Class oTerminal
                 SendMsg2(14) = CheckSum(SendMsg2, UBound(SendMsg2))
                 SendMsg2(15) = 3
                 cp.Send(SendMsg2)
-                cp.Receive(msg)
+                ReceiveReply(cp, msg)
                 cp.Close()
             End If
             __Result = msg(7)
@@ -398,7 +398,7 @@ Partial Public Class oTerminal
                 SendMsg(8) = CheckSum(SendMsg, UBound(SendMsg))
                 SendMsg(9) = 3
                 cp.Send(SendMsg)
-                cp.Receive(msg)
+                ReceiveReply(cp, msg)
                 cp.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -422,7 +422,7 @@ Partial Public Class oTerminal
                 SendMsg2(14) = CheckSum(SendMsg2, UBound(SendMsg2))
                 SendMsg2(15) = 3
                 cp.Send(SendMsg2)
-                cp.Receive(msg)
+                ReceiveReply(cp, msg)
                 cp.Close()
             End If
             __Result = msg(7)

@@ -43,7 +43,7 @@ Partial Public Class oTerminal
                 TmpArray(8) = CheckSum(TmpArray, UBound(TmpArray))
                 TmpArray(9) = &H3
                 MyDevice.Send(TmpArray)
-                MyDevice.Receive(RcvByte)
+                ReceiveReply(MyDevice, RcvByte)
                 MyDevice.Close()
             Else
                 ' A 17-character key gives six two-digit hex pairs at positions 1, 4, 7, 10, 13
@@ -76,7 +76,7 @@ Partial Public Class oTerminal
                 TmpArray(14) = CheckSum(TmpArray, UBound(TmpArray))
                 TmpArray(15) = &H3
                 MyDevice.Send(TmpArray)
-                MyDevice.Receive(RcvByte)
+                ReceiveReply(MyDevice, RcvByte)
                 MyDevice.Close()
             End If
 
@@ -123,7 +123,7 @@ Partial Public Class oTerminal
                 TmpArray(8) = CheckSum(TmpArray, UBound(TmpArray))
                 TmpArray(9) = &H3
                 MyDevice.Send(TmpArray)
-                MyDevice.Receive(RcvByte)
+                ReceiveReply(MyDevice, RcvByte)
                 MyDevice.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -147,7 +147,7 @@ Partial Public Class oTerminal
                 TmpArray(14) = CheckSum(TmpArray, UBound(TmpArray))
                 TmpArray(15) = &H3
                 MyDevice.Send(TmpArray)
-                MyDevice.Receive(RcvByte)
+                ReceiveReply(MyDevice, RcvByte)
                 MyDevice.Close()
             End If
 
@@ -192,7 +192,7 @@ Partial Public Class oTerminal
                 ' The one-second pause comes before Receive, so ReceiveTimeout only starts
                 ' counting after it.
                 Thread.Sleep(1000)
-                MyDevice.Receive(RcvByte)
+                ReceiveReply(MyDevice, RcvByte)
                 MyDevice.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -217,7 +217,7 @@ Partial Public Class oTerminal
                 TmpArray(15) = &H3
                 MyDevice.Send(TmpArray)
                 Thread.Sleep(1000)
-                MyDevice.Receive(RcvByte)
+                ReceiveReply(MyDevice, RcvByte)
                 MyDevice.Close()
             End If
 
@@ -258,7 +258,7 @@ Partial Public Class oTerminal
                 TmpArray(12) = CheckSum(TmpArray, UBound(TmpArray))
                 TmpArray(13) = &H3
                 MyDevice.Send(TmpArray)
-                MyDevice.Receive(RcvByte)
+                ReceiveReply(MyDevice, RcvByte)
                 MyDevice.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -285,7 +285,7 @@ Partial Public Class oTerminal
                 TmpArray(18) = CheckSum(TmpArray, UBound(TmpArray))
                 TmpArray(19) = &H3
                 MyDevice.Send(TmpArray)
-                MyDevice.Receive(RcvByte)
+                ReceiveReply(MyDevice, RcvByte)
                 MyDevice.Close()
             End If
 
@@ -321,7 +321,7 @@ Partial Public Class oTerminal
                 TmpArray(8) = CheckSum(TmpArray, UBound(TmpArray))
                 TmpArray(9) = &H3
                 MyDevice.Send(TmpArray)
-                MyDevice.Receive(RcvByte)
+                ReceiveReply(MyDevice, RcvByte)
                 MyDevice.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -345,7 +345,7 @@ Partial Public Class oTerminal
                 TmpArray(14) = CheckSum(TmpArray, UBound(TmpArray))
                 TmpArray(15) = &H3
                 MyDevice.Send(TmpArray)
-                MyDevice.Receive(RcvByte)
+                ReceiveReply(MyDevice, RcvByte)
                 MyDevice.Close()
             End If
 
@@ -388,7 +388,7 @@ Partial Public Class oTerminal
                 TmpArray(8) = CheckSum(TmpArray, UBound(TmpArray))
                 TmpArray(9) = &H3
                 MyDevice.Send(TmpArray)
-                MyDevice.Receive(RcvByte)
+                ReceiveReply(MyDevice, RcvByte)
                 MyDevice.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -412,7 +412,7 @@ Partial Public Class oTerminal
                 TmpArray(14) = CheckSum(TmpArray, UBound(TmpArray))
                 TmpArray(15) = &H3
                 MyDevice.Send(TmpArray)
-                MyDevice.Receive(RcvByte)
+                ReceiveReply(MyDevice, RcvByte)
                 MyDevice.Close()
             End If
 

@@ -72,7 +72,7 @@ Partial Public Class oTerminal
                 mySocket.Send(MessageBytes)
 
                 '-- Receive Reply
-                mySocket.Receive(ResultBytes)
+                ReceiveReply(mySocket, ResultBytes)
 
                 '-- Disconnect
                 mySocket.Close()
@@ -123,7 +123,7 @@ Partial Public Class oTerminal
                 mySocket.Send(MessageBytes)
 
                 '-- Receive Reply
-                mySocket.Receive(ResultBytes)
+                ReceiveReply(mySocket, ResultBytes)
 
                 '-- Disconnect
                 mySocket.Close()
@@ -195,7 +195,7 @@ Partial Public Class oTerminal
                 Threading.Thread.Sleep(1000)
 
                 '-- Receive Reply
-                mySocket.Receive(ResultBytes)
+                ReceiveReply(mySocket, ResultBytes)
 
                 '-- Disconnect
                 mySocket.Close()
@@ -240,7 +240,7 @@ Partial Public Class oTerminal
                 Threading.Thread.Sleep(1000)
 
                 '-- Receive Reply
-                mySocket.Receive(ResultBytes)
+                ReceiveReply(mySocket, ResultBytes)
 
                 '-- Disconnect
                 mySocket.Close()
@@ -307,7 +307,7 @@ Partial Public Class oTerminal
                 mySocket.Send(MessageBytes)
 
                 '-- Receive Reply
-                mySocket.Receive(ResultBytes)
+                ReceiveReply(mySocket, ResultBytes)
 
                 '-- Disconnect
                 mySocket.Close()
@@ -352,7 +352,7 @@ Partial Public Class oTerminal
                 mySocket.Send(MessageBytes)
 
                 '-- Receive Reply
-                mySocket.Receive(ResultBytes)
+                ReceiveReply(mySocket, ResultBytes)
 
                 '-- Disconnect
                 mySocket.Close()
@@ -415,7 +415,7 @@ Partial Public Class oTerminal
                 mySocket.Send(MessageBytes)
 
                 '-- Receive Reply
-                mySocket.Receive(ResultBytes)
+                ReceiveReply(mySocket, ResultBytes)
 
                 '-- Disconnect
                 mySocket.Close()
@@ -460,7 +460,7 @@ Partial Public Class oTerminal
                 mySocket.Send(MessageBytes)
 
                 '-- Receive Reply
-                mySocket.Receive(ResultBytes)
+                ReceiveReply(mySocket, ResultBytes)
 
                 '-- Disconnect
                 mySocket.Close()
@@ -525,7 +525,7 @@ Partial Public Class oTerminal
                 mySocket.Send(MessageBytes)
 
                 '-- Receive Reply
-                mySocket.Receive(ResultBytes)
+                ReceiveReply(mySocket, ResultBytes)
 
                 '-- Disconnect
                 mySocket.Close()
@@ -568,7 +568,7 @@ Partial Public Class oTerminal
                 mySocket.Send(MessageBytes)
 
                 '-- Receive Reply
-                mySocket.Receive(ResultBytes)
+                ReceiveReply(mySocket, ResultBytes)
 
                 '-- Disconnect
                 mySocket.Close()
@@ -633,7 +633,7 @@ Partial Public Class oTerminal
                 mySocket.Send(MessageBytes)
 
                 '-- Receive Reply
-                mySocket.Receive(ResultBytes)
+                ReceiveReply(mySocket, ResultBytes)
 
                 '-- Disconnect
                 mySocket.Close()
@@ -676,7 +676,7 @@ Partial Public Class oTerminal
                 mySocket.Send(MessageBytes)
 
                 '-- Receive Reply
-                mySocket.Receive(ResultBytes)
+                ReceiveReply(mySocket, ResultBytes)
 
                 '-- Disconnect
                 mySocket.Close()

@@ -29,7 +29,7 @@ Partial Public Class oTerminal
                 BufferSend(9) = CheckSum(BufferSend, UBound(BufferSend))
                 BufferSend(10) = &H3
                 mySocket.Send(BufferSend)
-                mySocket.Receive(BufferRec)
+                ReceiveReply(mySocket, BufferRec)
                 mySocket.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -56,7 +56,7 @@ Partial Public Class oTerminal
                     BufferSend(15) = CheckSum(BufferSend, UBound(BufferSend))
                     BufferSend(16) = &H3
                     mySocket.Send(BufferSend)
-                    mySocket.Receive(BufferRec)
+                    ReceiveReply(mySocket, BufferRec)
                     mySocket.Close()
                 End If
             End If
@@ -93,7 +93,7 @@ Partial Public Class oTerminal
                 BufferSend(9) = CheckSum(BufferSend, UBound(BufferSend))
                 BufferSend(10) = &H3
                 my_Socket.Send(BufferSend)
-                my_Socket.Receive(BufferRec)
+                ReceiveReply(my_Socket, BufferRec)
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     RetOldestNoACKLogB = ReturnBuffer
@@ -116,7 +116,7 @@ Partial Public Class oTerminal
                     BufferSend(15) = CheckSum(BufferSend, UBound(BufferSend))
                     BufferSend(16) = &H3
                     my_Socket.Send(BufferSend)
-                    my_Socket.Receive(BufferRec)
+                    ReceiveReply(my_Socket, BufferRec)
                 End If
             End If
             ' Byte 7 of the reply is the status exposed through __Result.

@@ -79,7 +79,7 @@ Partial Public Class oTerminal
                 socketClient.Send(SetDateCommands)
 
                 '取得回傳資料.
-                socketClient.Receive(readBuffer)
+                ReceiveReply(socketClient, readBuffer)
 
                 '關閉網路聯機.
                 socketClient.Close()
@@ -149,7 +149,7 @@ Partial Public Class oTerminal
                 socketClient.Send(SetDateCommandsPW)
 
                 '取得回傳資料.
-                socketClient.Receive(readBuffer)
+                ReceiveReply(socketClient, readBuffer)
 
                 '關閉網路聯機.
                 socketClient.Close()
@@ -225,7 +225,7 @@ Partial Public Class oTerminal
                 socketClient.Send(SetTimeCommands)
 
                 '取得回傳資料.
-                socketClient.Receive(readBuffer)
+                ReceiveReply(socketClient, readBuffer)
 
                 '關閉網路聯機.
                 socketClient.Close()
@@ -277,7 +277,7 @@ Partial Public Class oTerminal
                 socketClient.Send(SetTimeCommandsPW)
 
                 '取得回傳資料.
-                socketClient.Receive(readBuffer)
+                ReceiveReply(socketClient, readBuffer)
 
                 '關閉網路聯機.
                 socketClient.Close()
@@ -374,7 +374,7 @@ Partial Public Class oTerminal
                 socketClient.Send(SetDateCommands)
 
                 '取得回傳資料.
-                socketClient.Receive(readBuffer)
+                ReceiveReply(socketClient, readBuffer)
 
                 '關閉網路聯機.
                 socketClient.Close()
@@ -430,7 +430,7 @@ Partial Public Class oTerminal
                 socketClient.Send(SetDateCommandsPW)
 
                 '取得回傳資料.
-                socketClient.Receive(readBuffer)
+                ReceiveReply(socketClient, readBuffer)
 
                 '關閉網路聯機.
                 socketClient.Close()
@@ -509,7 +509,7 @@ Partial Public Class oTerminal
                 socketClient.Send(SetTerminalID)
 
                 '取得回傳資料.
-                socketClient.Receive(readBuffer)
+                ReceiveReply(socketClient, readBuffer)
 
                 '關閉網路聯機.
                 socketClient.Close()
@@ -563,7 +563,7 @@ Partial Public Class oTerminal
                 socketClient.Send(SetTerminalIDPW)
 
                 '取得回傳資料.
-                socketClient.Receive(readBuffer)
+                ReceiveReply(socketClient, readBuffer)
 
                 '關閉網路聯機.
                 socketClient.Close()
@@ -637,7 +637,7 @@ Partial Public Class oTerminal
                 socketClient.Send(SetReboot)
 
                 '取得回傳資料.
-                socketClient.Receive(readBuffer)
+                ReceiveReply(socketClient, readBuffer)
 
                 '關閉網路聯機.
                 socketClient.Close()
@@ -687,7 +687,7 @@ Partial Public Class oTerminal
                 socketClient.Send(SetRebootPW)
 
                 '取得回傳資料.
-                socketClient.Receive(readBuffer)
+                ReceiveReply(socketClient, readBuffer)
 
                 '關閉網路聯機.
                 socketClient.Close()

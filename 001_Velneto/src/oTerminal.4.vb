@@ -203,7 +203,7 @@ Partial Public Class oTerminal
                 b(25) = 3
                 socket.Send(b)
 
-                socket.Receive(a)
+                ReceiveReply(socket, a)
                 socket.Close()
             Else
                 ' The key is six two-digit hex bytes with one separator between each, giving 6 × 2
@@ -245,7 +245,7 @@ Partial Public Class oTerminal
                 b(31) = 3
                 socket.Send(b)
 
-                socket.Receive(a)
+                ReceiveReply(socket, a)
                 socket.Close()
 
             End If
@@ -438,7 +438,7 @@ Partial Public Class oTerminal
                 b(10) = 3
                 socket.Send(b)
 
-                socket.Receive(a)
+                ReceiveReply(socket, a)
                 socket.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -469,7 +469,7 @@ Partial Public Class oTerminal
                 b(16) = 3
                 socket.Send(b)
 
-                socket.Receive(a)
+                ReceiveReply(socket, a)
                 socket.Close()
 
             End If

@@ -46,7 +46,7 @@ Partial Public Class oTerminal
                 bCommand(15) = 3
 
                 SocketClient.Send(bCommand)
-                SocketClient.Receive(bBuffer)
+                ReceiveReply(SocketClient, bBuffer)
                 SocketClient.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -82,7 +82,7 @@ Partial Public Class oTerminal
                     bCommandAuthtication(21) = 3
 
                     SocketClient.Send(bCommandAuthtication)
-                    SocketClient.Receive(bBuffer)
+                    ReceiveReply(SocketClient, bBuffer)
                     SocketClient.Close()
                 End If
             End If
@@ -126,7 +126,7 @@ Partial Public Class oTerminal
                 bCommand(9) = 3
 
                 SocketClient.Send(bCommand)
-                SocketClient.Receive(bBuffer)
+                ReceiveReply(SocketClient, bBuffer)
                 SocketClient.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -150,7 +150,7 @@ Partial Public Class oTerminal
                     bCommandAuthtication(15) = 3
 
                     SocketClient.Send(bCommandAuthtication)
-                    SocketClient.Receive(bBuffer)
+                    ReceiveReply(SocketClient, bBuffer)
                     SocketClient.Close()
                 End If
             End If
@@ -196,7 +196,7 @@ Partial Public Class oTerminal
                 bCommand(10) = 3
 
                 SocketClient.Send(bCommand)
-                SocketClient.Receive(bBuffer)
+                ReceiveReply(SocketClient, bBuffer)
                 SocketClient.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -221,7 +221,7 @@ Partial Public Class oTerminal
                     bCommandAuthtication(16) = 3
 
                     SocketClient.Send(bCommandAuthtication)
-                    SocketClient.Receive(bBuffer)
+                    ReceiveReply(SocketClient, bBuffer)
                     SocketClient.Close()
                 End If
             End If
@@ -271,7 +271,7 @@ Partial Public Class oTerminal
                 bCommand(10) = 3
 
                 SocketClient.Send(bCommand)
-                SocketClient.Receive(bBuffer)
+                ReceiveReply(SocketClient, bBuffer)
                 SocketClient.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -300,7 +300,7 @@ Partial Public Class oTerminal
                     bCommandAuthtication(16) = 3
 
                     SocketClient.Send(bCommandAuthtication)
-                    SocketClient.Receive(bBuffer)
+                    ReceiveReply(SocketClient, bBuffer)
                     SocketClient.Close()
                 End If
             End If
@@ -340,7 +340,7 @@ Partial Public Class oTerminal
                 bCommand(9) = 3
 
                 SocketClient.Send(bCommand)
-                SocketClient.Receive(bBuffer)
+                ReceiveReply(SocketClient, bBuffer)
                 SocketClient.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -364,7 +364,7 @@ Partial Public Class oTerminal
                     bCommandAuthtication(15) = 3
 
                     SocketClient.Send(bCommandAuthtication)
-                    SocketClient.Receive(bBuffer)
+                    ReceiveReply(SocketClient, bBuffer)
                     SocketClient.Close()
                 End If
             End If
@@ -452,7 +452,7 @@ Partial Public Class oTerminal
                 bCommand(10 + nValueSize) = 3
 
                 SocketClient.Send(bCommand)
-                SocketClient.Receive(bBuffer)
+                ReceiveReply(SocketClient, bBuffer)
                 SocketClient.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -482,7 +482,7 @@ Partial Public Class oTerminal
                     bCommandAuthtication(16 + nValueSize) = 3
 
                     SocketClient.Send(bCommandAuthtication)
-                    SocketClient.Receive(bBuffer)
+                    ReceiveReply(SocketClient, bBuffer)
                     SocketClient.Close()
                 End If
             End If

@@ -69,7 +69,7 @@ Partial Public Class oTerminal
                 objSocket.Send(SendBuffer)
 
                 'WaitReceiving event
-                objSocket.Receive(RecBuffer)
+                ReceiveReply(objSocket, RecBuffer)
                 objSocket.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -100,7 +100,7 @@ Partial Public Class oTerminal
                 objSocket.Send(SendBuffer)
 
                 'WaitReceiving event
-                objSocket.Receive(RecBuffer)
+                ReceiveReply(objSocket, RecBuffer)
                 objSocket.Close()
             End If
 
@@ -194,7 +194,7 @@ Partial Public Class oTerminal
                 objSocket.Send(SendBuffer)
 
                 'WaitReceiving event
-                objSocket.Receive(RecBuffer)
+                ReceiveReply(objSocket, RecBuffer)
                 objSocket.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -226,7 +226,7 @@ Partial Public Class oTerminal
                 objSocket.Send(SendBuffer)
 
                 'WaitReceiving event
-                objSocket.Receive(RecBuffer)
+                ReceiveReply(objSocket, RecBuffer)
                 objSocket.Close()
             End If
 
@@ -273,7 +273,7 @@ Partial Public Class oTerminal
                 objSocket.Send(SendBuffer)
 
                 'WaitReceiving event
-                objSocket.Receive(RecBuffer)
+                ReceiveReply(objSocket, RecBuffer)
                 objSocket.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -299,7 +299,7 @@ Partial Public Class oTerminal
                 objSocket.Send(SendBuffer)
 
                 'WaitReceiving event
-                objSocket.Receive(RecBuffer)
+                ReceiveReply(objSocket, RecBuffer)
                 objSocket.Close()
             End If
 
@@ -379,7 +379,7 @@ Partial Public Class oTerminal
                 objSocket.Send(SendBuffer)
 
                 'WaitReceiving event
-                objSocket.Receive(RecBuffer)
+                ReceiveReply(objSocket, RecBuffer)
                 objSocket.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -408,7 +408,7 @@ Partial Public Class oTerminal
                 objSocket.Send(SendBuffer)
 
                 'WaitReceiving event
-                objSocket.Receive(RecBuffer)
+                ReceiveReply(objSocket, RecBuffer)
                 objSocket.Close()
             End If
 
@@ -448,7 +448,7 @@ Partial Public Class oTerminal
                 objSocket.Send(SendBuffer)
 
                 'WaitReceiving event
-                objSocket.Receive(RecBuffer)
+                ReceiveReply(objSocket, RecBuffer)
                 objSocket.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -475,7 +475,7 @@ Partial Public Class oTerminal
                 objSocket.Send(SendBuffer)
 
                 'WaitReceiving event
-                objSocket.Receive(RecBuffer)
+                ReceiveReply(objSocket, RecBuffer)
                 objSocket.Close()
             End If
 

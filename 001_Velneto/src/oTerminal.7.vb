@@ -37,7 +37,7 @@ Partial Public Class oTerminal
                 rSaveConfiguration(9) = 3
                 sock.Send(rSaveConfiguration)
                 ' Only one Receive call is made, so byte 7 is taken from whatever arrives first.
-                sock.Receive(aConfigTemplate)
+                ReceiveReply(sock, aConfigTemplate)
                 sock.Close()
             Else
                 ' A key is 17 characters after trimming: six two-digit hex pairs, each followed by
@@ -64,7 +64,7 @@ Partial Public Class oTerminal
                 rSaveConfiguration(14) = CheckSum(rSaveConfiguration, UBound(rSaveConfiguration))
                 rSaveConfiguration(15) = 3
                 sock.Send(rSaveConfiguration)
-                sock.Receive(aConfigTemplate)
+                ReceiveReply(sock, aConfigTemplate)
                 sock.Close()
             End If
             ' Byte 7 of the reply is the device result code. 0 means success, and any other value
@@ -250,7 +250,7 @@ Partial Public Class oTerminal
                 rGetUserIDList(8) = CheckSum(rGetUserIDList, UBound(rGetUserIDList))
                 rGetUserIDList(9) = 3
                 sock.Send(rGetUserIDList)
-                sock.Receive(aConfigTemplate)
+                ReceiveReply(sock, aConfigTemplate)
                 sock.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -272,7 +272,7 @@ Partial Public Class oTerminal
                 rGetUserIDList(14) = CheckSum(rGetUserIDList, UBound(rGetUserIDList))
                 rGetUserIDList(15) = 3
                 sock.Send(rGetUserIDList)
-                sock.Receive(aConfigTemplate)
+                ReceiveReply(sock, aConfigTemplate)
                 sock.Close()
             End If
             __Result = aConfigTemplate(7)
@@ -349,7 +349,7 @@ Partial Public Class oTerminal
                 rAddGroup(9 + nCount * 25) = CheckSum(rAddGroup, UBound(rAddGroup))
                 rAddGroup(10 + nCount * 25) = 3
                 sock.Send(rAddGroup)
-                sock.Receive(aConfigTemplate)
+                ReceiveReply(sock, aConfigTemplate)
                 sock.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -380,7 +380,7 @@ Partial Public Class oTerminal
                 rAddGroup(15 + nCount * 25) = CheckSum(rAddGroup, UBound(rAddGroup))
                 rAddGroup(16 + nCount * 25) = 3
                 sock.Send(rAddGroup)
-                sock.Receive(aConfigTemplate)
+                ReceiveReply(sock, aConfigTemplate)
                 sock.Close()
             End If
             __Result = aConfigTemplate(7)
@@ -424,7 +424,7 @@ Partial Public Class oTerminal
                 rDeleteOneGroup(9) = CheckSum(rDeleteOneGroup, UBound(rDeleteOneGroup))
                 rDeleteOneGroup(10) = 3
                 sock.Send(rDeleteOneGroup)
-                sock.Receive(aConfigTemplate)
+                ReceiveReply(sock, aConfigTemplate)
                 sock.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -449,7 +449,7 @@ Partial Public Class oTerminal
                 rDeleteOneGroup(15) = CheckSum(rDeleteOneGroup, UBound(rDeleteOneGroup))
                 rDeleteOneGroup(16) = 3
                 sock.Send(rDeleteOneGroup)
-                sock.Receive(aConfigTemplate)
+                ReceiveReply(sock, aConfigTemplate)
                 sock.Close()
             End If
             __Result = aConfigTemplate(7)

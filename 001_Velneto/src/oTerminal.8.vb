@@ -36,7 +36,7 @@ Partial Public Class oTerminal
                 Socket_Terminal.Send(SendBuffer)
                 ' Only one Receive is made per command. Bytes that arrive after that read are
                 ' never examined.
-                Socket_Terminal.Receive(Receive_Data)
+                ReceiveReply(Socket_Terminal, Receive_Data)
                 Socket_Terminal.Close()
             Else
                 ' After trimming, the key must be 17 characters: six two-digit hex pairs with one
@@ -64,7 +64,7 @@ Partial Public Class oTerminal
                 SendBuffer2(14) = CType(CheckSum(SendBuffer2, UBound(SendBuffer2)), Byte)
                 SendBuffer2(15) = 3
                 Socket_Terminal.Send(SendBuffer2)
-                Socket_Terminal.Receive(Receive_Data)
+                ReceiveReply(Socket_Terminal, Receive_Data)
                 Socket_Terminal.Close()
             End If
 
@@ -112,7 +112,7 @@ Partial Public Class oTerminal
                 SendBuffer(9) = CType(CheckSum(SendBuffer, UBound(SendBuffer)), Byte)
                 SendBuffer(10) = 3
                 Socket_Terminal.Send(SendBuffer)
-                Socket_Terminal.Receive(Receive_Data)
+                ReceiveReply(Socket_Terminal, Receive_Data)
                 Socket_Terminal.Close()
             Else
                 If Me.__AccessKey.Trim.Length <> 17 Then
@@ -136,7 +136,7 @@ Partial Public Class oTerminal
                 SendBuffer2(15) = CType(CheckSum(SendBuffer2, UBound(SendBuffer2)), Byte)
                 SendBuffer2(16) = 3
                 Socket_Terminal.Send(SendBuffer2)
-                Socket_Terminal.Receive(Receive_Data)
+                ReceiveReply(Socket_Terminal, Receive_Data)
                 Socket_Terminal.Close()
             End If
 
@@ -208,7 +208,7 @@ Partial Public Class oTerminal
                 SendBuffer(9 + (nCount * 40)) = CType(CheckSum(SendBuffer, UBound(SendBuffer)), Byte)
                 SendBuffer(10 + (nCount * 40)) = 3
                 Socket_Terminal.Send(SendBuffer)
-                Socket_Terminal.Receive(Receive_Data)
+                ReceiveReply(Socket_Terminal, Receive_Data)
                 Socket_Terminal.Close()
             Else
                 If Me.__AccessKey.Trim.Length <> 17 Then
@@ -235,7 +235,7 @@ Partial Public Class oTerminal
                 SendBuffer2(15 + (nCount * 40)) = CType(CheckSum(SendBuffer2, UBound(SendBuffer2)), Byte)
                 SendBuffer2(16 + (nCount * 40)) = 3
                 Socket_Terminal.Send(SendBuffer2)
-                Socket_Terminal.Receive(Receive_Data)
+                ReceiveReply(Socket_Terminal, Receive_Data)
                 Socket_Terminal.Close()
             End If
 
@@ -290,7 +290,7 @@ Partial Public Class oTerminal
                 SendBuffer(9 + (nCount * 144)) = CType(CheckSum(SendBuffer, UBound(SendBuffer)), Byte)
                 SendBuffer(10 + (nCount * 144)) = 3
                 Socket_Terminal.Send(SendBuffer)
-                Socket_Terminal.Receive(Receive_Data)
+                ReceiveReply(Socket_Terminal, Receive_Data)
                 Socket_Terminal.Close()
             Else
                 If Me.__AccessKey.Trim.Length <> 17 Then
@@ -317,7 +317,7 @@ Partial Public Class oTerminal
                 SendBuffer2(15 + (nCount * 144)) = CType(CheckSum(SendBuffer2, UBound(SendBuffer2)), Byte)
                 SendBuffer2(16 + (nCount * 144)) = 3
                 Socket_Terminal.Send(SendBuffer2)
-                Socket_Terminal.Receive(Receive_Data)
+                ReceiveReply(Socket_Terminal, Receive_Data)
                 Socket_Terminal.Close()
             End If
 
@@ -358,7 +358,7 @@ Partial Public Class oTerminal
                 SendBuffer(9) = CType(CheckSum(SendBuffer, UBound(SendBuffer)), Byte)
                 SendBuffer(10) = 3
                 Socket_Terminal.Send(SendBuffer)
-                Socket_Terminal.Receive(Receive_Data)
+                ReceiveReply(Socket_Terminal, Receive_Data)
                 Socket_Terminal.Close()
             Else
                 If Me.__AccessKey.Trim.Length <> 17 Then
@@ -382,7 +382,7 @@ Partial Public Class oTerminal
                 SendBuffer2(15) = CType(CheckSum(SendBuffer2, UBound(SendBuffer2)), Byte)
                 SendBuffer2(16) = 3
                 Socket_Terminal.Send(SendBuffer2)
-                Socket_Terminal.Receive(Receive_Data)
+                ReceiveReply(Socket_Terminal, Receive_Data)
                 Socket_Terminal.Close()
             End If
 
@@ -423,7 +423,7 @@ Partial Public Class oTerminal
                 SendBuffer(8) = CType(CheckSum(SendBuffer, UBound(SendBuffer)), Byte)
                 SendBuffer(9) = 3
                 Socket_Terminal.Send(SendBuffer)
-                Socket_Terminal.Receive(Receive_Data)
+                ReceiveReply(Socket_Terminal, Receive_Data)
                 Socket_Terminal.Close()
             Else
                 If Me.__AccessKey.Trim.Length <> 17 Then
@@ -446,7 +446,7 @@ Partial Public Class oTerminal
                 SendBuffer2(14) = CType(CheckSum(SendBuffer2, UBound(SendBuffer2)), Byte)
                 SendBuffer2(15) = 3
                 Socket_Terminal.Send(SendBuffer2)
-                Socket_Terminal.Receive(Receive_Data)
+                ReceiveReply(Socket_Terminal, Receive_Data)
                 Socket_Terminal.Close()
             End If
 

@@ -45,7 +45,7 @@ Partial Public Class oTerminal
                 bMsgOut(9) = CheckSum(bMsgOut, UBound(bMsgOut))
                 bMsgOut(10) = 3
                 cSocket.Send(bMsgOut)
-                cSocket.Receive(bMsgIN)
+                ReceiveReply(cSocket, bMsgIN)
                 cSocket.Close()
             Else
 
@@ -79,7 +79,7 @@ Partial Public Class oTerminal
                 bMsgOut(15) = CheckSum(bMsgOut, UBound(bMsgOut))
                 bMsgOut(16) = 3
                 cSocket.Send(bMsgOut)
-                cSocket.Receive(bMsgIN)
+                ReceiveReply(cSocket, bMsgIN)
                 cSocket.Close()
 
             End If
@@ -136,7 +136,7 @@ Partial Public Class oTerminal
                 bMsgOut(9) = CheckSum(bMsgOut, UBound(bMsgOut))
                 bMsgOut(10) = 3
                 cSocket.Send(bMsgOut)
-                cSocket.Receive(bMsgIN)
+                ReceiveReply(cSocket, bMsgIN)
                 cSocket.Close()
             Else
 
@@ -163,7 +163,7 @@ Partial Public Class oTerminal
                 bMsgOut(15) = CheckSum(bMsgOut, UBound(bMsgOut))
                 bMsgOut(16) = 3
                 cSocket.Send(bMsgOut)
-                cSocket.Receive(bMsgIN)
+                ReceiveReply(cSocket, bMsgIN)
                 cSocket.Close()
 
             End If
@@ -220,7 +220,7 @@ Partial Public Class oTerminal
                 bMsgOut(9) = CheckSum(bMsgOut, UBound(bMsgOut))
                 bMsgOut(10) = 3
                 cSocket.Send(bMsgOut)
-                cSocket.Receive(bMsgIN)
+                ReceiveReply(cSocket, bMsgIN)
                 cSocket.Close()
 
             Else
@@ -248,7 +248,7 @@ Partial Public Class oTerminal
                 bMsgOut(15) = CheckSum(bMsgOut, UBound(bMsgOut))
                 bMsgOut(16) = 3
                 cSocket.Send(bMsgOut)
-                cSocket.Receive(bMsgIN)
+                ReceiveReply(cSocket, bMsgIN)
                 cSocket.Close()
 
             End If
@@ -325,7 +325,7 @@ Partial Public Class oTerminal
                 bSet(9 + (nCount * 5)) = CheckSum(bSet, UBound(bSet))
                 bSet((10 + (nCount * 5))) = 3
                 cSocket.Send(bSet)
-                cSocket.Receive(bMsgIN)
+                ReceiveReply(cSocket, bMsgIN)
                 cSocket.Close()
             Else
 
@@ -357,7 +357,7 @@ Partial Public Class oTerminal
                 bSet(15 + (nCount * 5)) = CheckSum(bSet, UBound(bSet))
                 bSet((16 + (nCount * 5))) = 3
                 cSocket.Send(bSet)
-                cSocket.Receive(bMsgIN)
+                ReceiveReply(cSocket, bMsgIN)
                 cSocket.Close()
 
             End If
@@ -407,7 +407,7 @@ Partial Public Class oTerminal
                 bMsgOut(9) = CheckSum(bMsgOut, UBound(bMsgOut))
                 bMsgOut(10) = 3
                 cSocket.Send(bMsgOut)
-                cSocket.Receive(bMsgIN)
+                ReceiveReply(cSocket, bMsgIN)
                 cSocket.Close()
             Else
 
@@ -434,7 +434,7 @@ Partial Public Class oTerminal
                 bMsgOut(15) = CheckSum(bMsgOut, UBound(bMsgOut))
                 bMsgOut(16) = 3
                 cSocket.Send(bMsgOut)
-                cSocket.Receive(bMsgIN)
+                ReceiveReply(cSocket, bMsgIN)
                 cSocket.Close()
 
             End If
@@ -483,7 +483,7 @@ Partial Public Class oTerminal
                 bMsgOut(8) = CheckSum(bMsgOut, UBound(bMsgOut))
                 bMsgOut(9) = 3
                 cSocket.Send(bMsgOut)
-                cSocket.Receive(bMsgIN)
+                ReceiveReply(cSocket, bMsgIN)
                 cSocket.Close()
             Else
 
@@ -509,7 +509,7 @@ Partial Public Class oTerminal
                 bMsgOut(14) = CheckSum(bMsgOut, UBound(bMsgOut))
                 bMsgOut(15) = 3
                 cSocket.Send(bMsgOut)
-                cSocket.Receive(bMsgIN)
+                ReceiveReply(cSocket, bMsgIN)
                 cSocket.Close()
 
             End If

@@ -96,6 +96,23 @@ Partial Public Class oTerminal
     End Function
 
     ''' <summary>
+    ''' Receives one reply into Buffer and returns its byte count. Reply bytes 2 to 5 hold the frame
+    ''' length, big-endian, so it reads until that many bytes, or a full Buffer, are in. A connection
+    ''' that ends before then raises SocketException, as a receive timeout does.
+    ''' </summary>
+    Private Function ReceiveReply(ByVal Sock As Socket, ByVal Buffer() As Byte) As Integer
+        Dim Count As Integer = 0
+        Dim Length As Long = 8
+        Do While Count < Math.Min(Length, Buffer.Length)
+            Dim Got As Integer = Sock.Receive(Buffer, Count, CInt(Math.Min(Length, Buffer.Length)) - Count, SocketFlags.None)
+            If Got = 0 Then Throw New SocketException(CInt(SocketError.ConnectionReset))
+            Count += Got
+            If Count >= 6 Then Length = Math.Max(8, Buffer(2) * 16777216L + Buffer(3) * 65536L + Buffer(4) * 256L + Buffer(5))
+        Loop
+        Return Count
+    End Function
+
+    ''' <summary>
     ''' Expects the uppercase digits that Hex produces; any character below "A" is taken as a digit
     ''' 0 to 9. For example "01F4" gives 1*256 + 15*16 + 4 = 500, and an empty string gives 0.
     ''' </summary>
@@ -455,7 +472,7 @@ Exit_Function:
                 SendByte(9) = 3                             'ETX
                 xSocket.Send(SendByte)
 
-                xSocket.Receive(xReceiveBuf)
+                ReceiveReply(xSocket, xReceiveBuf)
 
                 xSocket.Close()
             Else
@@ -486,7 +503,7 @@ Exit_Function:
                 SendByte(15) = 3                             'ETX
                 xSocket.Send(SendByte)
 
-                xSocket.Receive(xReceiveBuf)
+                ReceiveReply(xSocket, xReceiveBuf)
 
                 xSocket.Close()
 
@@ -563,7 +580,7 @@ Exit_Function:
 
                 xSocket.Send(SendByte)
 
-                xSocket.Receive(xReceiveBuf)
+                ReceiveReply(xSocket, xReceiveBuf)
 
                 xSocket.Close()
             Else
@@ -604,7 +621,7 @@ Exit_Function:
 
                 xSocket.Send(SendByte)
 
-                xSocket.Receive(xReceiveBuf)
+                ReceiveReply(xSocket, xReceiveBuf)
 
                 xSocket.Close()
             End If
@@ -679,7 +696,7 @@ Exit_Function:
                 SendByte(9) = 3                             'ETX
                 xSocket.Send(SendByte)
 
-                xSocket.Receive(xReceiveBuf)
+                ReceiveReply(xSocket, xReceiveBuf)
 
                 xSocket.Close()
             Else
@@ -706,7 +723,7 @@ Exit_Function:
                 SendByte(15) = 3                             'ETX
                 xSocket.Send(SendByte)
 
-                xSocket.Receive(xReceiveBuf)
+                ReceiveReply(xSocket, xReceiveBuf)
 
                 xSocket.Close()
             End If

@@ -218,7 +218,7 @@ Partial Public Class oTerminal
                 End Select
 
                 conn.Send(DATA)
-                conn.Receive(Ack)
+                ReceiveReply(conn, Ack)
                 conn.Close()
 
             Else
@@ -353,7 +353,7 @@ Partial Public Class oTerminal
                 End Select
 
                 conn.Send(DATA1)
-                conn.Receive(Ack)
+                ReceiveReply(conn, Ack)
                 conn.Close()
             End If
 

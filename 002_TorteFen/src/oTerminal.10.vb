@@ -37,7 +37,7 @@ Partial Public Class oTerminal
                 SendBuffer(9) = &H3
 
                 sock.Send(SendBuffer) ' Send our buffer to the server
-                sock.Receive(ReceiveBuffer)
+                ReceiveReply(sock, ReceiveBuffer)
                 sock.Close()
             Else
                 If Me.__AccessKey.Trim.Length <> 17 Then
@@ -65,7 +65,7 @@ Partial Public Class oTerminal
                 SendBuffer1(14) = CheckSum(SendBuffer1, UBound(SendBuffer1))
                 SendBuffer1(15) = &H3
                 sock.Send(SendBuffer1)
-                sock.Receive(ReceiveBuffer)
+                ReceiveReply(sock, ReceiveBuffer)
                 sock.Close()
             End If
             ' Byte 7 of the reply is the terminal's status. It is stored before the check so
@@ -112,7 +112,7 @@ Partial Public Class oTerminal
                 ' The reply is read only after this one-second pause, so the caller can block for
                 ' up to one second plus the receive timeout.
                 System.Threading.Thread.Sleep(1000)
-                sock.Receive(ReceiveBuffer)
+                ReceiveReply(sock, ReceiveBuffer)
                 sock.Close()
             Else
                 If Me.__AccessKey.Trim.Length <> 17 Then
@@ -136,7 +136,7 @@ Partial Public Class oTerminal
                 SendBuffer(15) = &H3
                 sock.Send(SendBuffer)
                 System.Threading.Thread.Sleep(1000)
-                sock.Receive(ReceiveBuffer)
+                ReceiveReply(sock, ReceiveBuffer)
                 sock.Close()
             End If
 
@@ -177,7 +177,7 @@ Partial Public Class oTerminal
                 SendBuffer(13) = &H3
 
                 sock.Send(SendBuffer) ' Send our buffer to the server
-                sock.Receive(ReceiveBuffer)
+                ReceiveReply(sock, ReceiveBuffer)
                 sock.Close()
             Else
                 If Me.__AccessKey.Trim.Length <> 17 Then
@@ -201,7 +201,7 @@ Partial Public Class oTerminal
                 SendBuffer1(18) = CheckSum(SendBuffer1, UBound(SendBuffer1))
                 SendBuffer1(19) = &H3
                 sock.Send(SendBuffer1)
-                sock.Receive(ReceiveBuffer)
+                ReceiveReply(sock, ReceiveBuffer)
                 sock.Close()
             End If
 
@@ -244,7 +244,7 @@ Partial Public Class oTerminal
                 SendBuffer(9) = &H3
 
                 sock.Send(SendBuffer) ' Send our buffer to the server
-                sock.Receive(ReceiveBuffer)
+                ReceiveReply(sock, ReceiveBuffer)
                 sock.Close()
             Else
                 If Me.__AccessKey.Trim.Length <> 17 Then
@@ -267,7 +267,7 @@ Partial Public Class oTerminal
                 SendBuffer1(14) = CheckSum(SendBuffer1, UBound(SendBuffer1))
                 SendBuffer1(15) = &H3
                 sock.Send(SendBuffer1)
-                sock.Receive(ReceiveBuffer)
+                ReceiveReply(sock, ReceiveBuffer)
                 sock.Close()
             End If
 
@@ -312,7 +312,7 @@ Partial Public Class oTerminal
                 SendBuffer(9) = &H3
 
                 sock.Send(SendBuffer) ' Send our buffer to the server
-                sock.Receive(ReceiveBuffer)
+                ReceiveReply(sock, ReceiveBuffer)
                 sock.Close()
             Else
                 If Me.__AccessKey.Trim.Length <> 17 Then
@@ -336,7 +336,7 @@ Partial Public Class oTerminal
                 SendBuffer1(15) = &H3
                 sock.Send(SendBuffer1)
 
-                sock.Receive(ReceiveBuffer)
+                ReceiveReply(sock, ReceiveBuffer)
                 sock.Close()
             End If
             __Result = ReceiveBuffer(7)
@@ -381,7 +381,7 @@ Partial Public Class oTerminal
                 SendBuffer(9) = CheckSum(SendBuffer, UBound(SendBuffer)) ' Populate Byte Check Sum
                 SendBuffer(10) = &H3
                 mySocket.Send(SendBuffer) ' Send our buffer to the server
-                mySocket.Receive(ReceiveBuffer)
+                ReceiveReply(mySocket, ReceiveBuffer)
                 mySocket.Close()
             Else
                 If Me.__AccessKey.Trim.Length <> 17 Then
@@ -404,7 +404,7 @@ Partial Public Class oTerminal
                 SendBuffer(15) = CheckSum(SendBuffer, UBound(SendBuffer))
                 SendBuffer(16) = &H3
                 mySocket.Send(SendBuffer)
-                mySocket.Receive(ReceiveBuffer)
+                ReceiveReply(mySocket, ReceiveBuffer)
                 mySocket.Close()
             End If
         Catch e As System.Net.Sockets.SocketException
@@ -437,7 +437,7 @@ Partial Public Class oTerminal
                 SendBuffer(9) = CheckSum(SendBuffer, UBound(SendBuffer)) ' Populate Byte Check Sum
                 SendBuffer(10) = &H3
                 sock.Send(SendBuffer) ' Send our buffer to the server
-                sock.Receive(ReceiveBuffer)
+                ReceiveReply(sock, ReceiveBuffer)
 
 
             Else
@@ -462,7 +462,7 @@ Partial Public Class oTerminal
                 SendBuffer(15) = CheckSum(SendBuffer, UBound(SendBuffer))
                 SendBuffer(16) = &H3
                 sock.Send(SendBuffer)
-                sock.Receive(ReceiveBuffer)
+                ReceiveReply(sock, ReceiveBuffer)
 
             End If
 

@@ -52,7 +52,7 @@ Partial Public Class oTerminal
                 CMDBuffer(13) = &H3
 
                 tcpSocket.Send(CMDBuffer)
-                tcpSocket.Receive(ReadBuffer)
+                ReceiveReply(tcpSocket, ReadBuffer)
 
                 tcpSocket.Close()
             Else
@@ -92,7 +92,7 @@ Partial Public Class oTerminal
                     SendBuffer(19) = &H3
 
                     tcpSocket.Send(SendBuffer)
-                    tcpSocket.Receive(ReadBuffer)
+                    ReceiveReply(tcpSocket, ReadBuffer)
 
                     tcpSocket.Close()
                 End If
@@ -141,7 +141,7 @@ Partial Public Class oTerminal
                 CMDBuffer(9) = &H3
 
                 tcpSocket.Send(CMDBuffer)
-                tcpSocket.Receive(ReadBuffer)
+                ReceiveReply(tcpSocket, ReadBuffer)
 
                 tcpSocket.Close()
             Else
@@ -170,7 +170,7 @@ Partial Public Class oTerminal
                     SendBuffer(15) = &H3
 
                     tcpSocket.Send(SendBuffer)
-                    tcpSocket.Receive(ReadBuffer)
+                    ReceiveReply(tcpSocket, ReadBuffer)
 
                     tcpSocket.Close()
                 End If
@@ -231,7 +231,7 @@ Partial Public Class oTerminal
                 CMDBuffer(12) = &H3
 
                 tcpSocket.Send(CMDBuffer)
-                tcpSocket.Receive(ReadBuffer)
+                ReceiveReply(tcpSocket, ReadBuffer)
 
                 tcpSocket.Close()
             Else
@@ -261,7 +261,7 @@ Partial Public Class oTerminal
                     SendBuffer(18) = &H3
 
                     tcpSocket.Send(SendBuffer)
-                    tcpSocket.Receive(ReadBuffer)
+                    ReceiveReply(tcpSocket, ReadBuffer)
 
                     tcpSocket.Close()
                 End If
@@ -315,7 +315,7 @@ Partial Public Class oTerminal
                 CMDBuffer(10) = &H3
 
                 tcpSocket.Send(CMDBuffer)
-                tcpSocket.Receive(ReadBuffer)
+                ReceiveReply(tcpSocket, ReadBuffer)
 
                 tcpSocket.Close()
             Else
@@ -343,7 +343,7 @@ Partial Public Class oTerminal
                     SendBuffer(16) = &H3
 
                     tcpSocket.Send(SendBuffer)
-                    tcpSocket.Receive(ReadBuffer)
+                    ReceiveReply(tcpSocket, ReadBuffer)
 
                     tcpSocket.Close()
                 End If
@@ -390,7 +390,7 @@ Partial Public Class oTerminal
                 CMDBuffer(9) = &H3
 
                 tcpSocket.Send(CMDBuffer)
-                tcpSocket.Receive(ReadBuffer)
+                ReceiveReply(tcpSocket, ReadBuffer)
 
                 tcpSocket.Close()
             Else
@@ -417,7 +417,7 @@ Partial Public Class oTerminal
                     SendBuffer(15) = &H3
 
                     tcpSocket.Send(SendBuffer)
-                    tcpSocket.Receive(ReadBuffer)
+                    ReceiveReply(tcpSocket, ReadBuffer)
 
                     tcpSocket.Close()
                 End If
@@ -604,7 +604,7 @@ Partial Public Class oTerminal
                 CMDBuffer(25) = &H3
 
                 tcpSocket.Send(CMDBuffer)
-                tcpSocket.Receive(ReadBuffer)
+                ReceiveReply(tcpSocket, ReadBuffer)
 
                 tcpSocket.Close()
             Else
@@ -640,7 +640,7 @@ Partial Public Class oTerminal
                     SendBuffer(31) = &H3
 
                     tcpSocket.Send(SendBuffer)
-                    tcpSocket.Receive(ReadBuffer)
+                    ReceiveReply(tcpSocket, ReadBuffer)
 
                     tcpSocket.Close()
                 End If

@@ -132,7 +132,7 @@ Partial Public Class oTerminal
                 bytOut(10) = &H3
 
                 tcpSocket.Send(bytOut)
-                tcpSocket.Receive(bytIn)
+                ReceiveReply(tcpSocket, bytIn)
                 tcpSocket.Close()
             Else
                 ' A key of the wrong length fails locally with -9, and no frame is sent.
@@ -163,7 +163,7 @@ Partial Public Class oTerminal
                 bytOut(16) = &H3
 
                 tcpSocket.Send(bytOut)
-                tcpSocket.Receive(bytIn)
+                ReceiveReply(tcpSocket, bytIn)
                 tcpSocket.Close()
             End If
 
@@ -220,7 +220,7 @@ Partial Public Class oTerminal
                 bytOut(15) = &H3
 
                 tcpSocket.Send(bytOut)
-                tcpSocket.Receive(bytIn)
+                ReceiveReply(tcpSocket, bytIn)
                 tcpSocket.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -251,7 +251,7 @@ Partial Public Class oTerminal
                 bytOut(21) = &H3
 
                 tcpSocket.Send(bytOut)
-                tcpSocket.Receive(bytIn)
+                ReceiveReply(tcpSocket, bytIn)
                 tcpSocket.Close()
             End If
 
@@ -294,7 +294,7 @@ Partial Public Class oTerminal
                 bytOut(9) = &H3
 
                 tcpSocket.Send(bytOut)
-                tcpSocket.Receive(bytIn)
+                ReceiveReply(tcpSocket, bytIn)
                 tcpSocket.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -319,7 +319,7 @@ Partial Public Class oTerminal
                 bytOut(15) = &H3
 
                 tcpSocket.Send(bytOut)
-                tcpSocket.Receive(bytIn)
+                ReceiveReply(tcpSocket, bytIn)
                 tcpSocket.Close()
             End If
 
@@ -373,7 +373,7 @@ Partial Public Class oTerminal
                 bytOut(10) = &H3
 
                 tcpSocket.Send(bytOut)
-                tcpSocket.Receive(bytIn)
+                ReceiveReply(tcpSocket, bytIn)
                 tcpSocket.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -399,7 +399,7 @@ Partial Public Class oTerminal
                 bytOut(16) = &H3
 
                 tcpSocket.Send(bytOut)
-                tcpSocket.Receive(bytIn)
+                ReceiveReply(tcpSocket, bytIn)
                 tcpSocket.Close()
             End If
 
@@ -448,7 +448,7 @@ Partial Public Class oTerminal
                 bytOut(10) = &H3
 
                 tcpSocket.Send(bytOut)
-                tcpSocket.Receive(bytIn)
+                ReceiveReply(tcpSocket, bytIn)
                 tcpSocket.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -478,7 +478,7 @@ Partial Public Class oTerminal
                 bytOut(16) = &H3
 
                 tcpSocket.Send(bytOut)
-                tcpSocket.Receive(bytIn)
+                ReceiveReply(tcpSocket, bytIn)
                 tcpSocket.Close()
             End If
 
@@ -523,7 +523,7 @@ Partial Public Class oTerminal
                 bytOut(9) = &H3
 
                 tcpSocket.Send(bytOut)
-                tcpSocket.Receive(bytIn)
+                ReceiveReply(tcpSocket, bytIn)
                 tcpSocket.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -548,7 +548,7 @@ Partial Public Class oTerminal
                 bytOut(15) = &H3
 
                 tcpSocket.Send(bytOut)
-                tcpSocket.Receive(bytIn)
+                ReceiveReply(tcpSocket, bytIn)
                 tcpSocket.Close()
             End If
 

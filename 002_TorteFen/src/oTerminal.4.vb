@@ -140,7 +140,7 @@ Partial Public Class oTerminal
                 bSend(10 + nParamLen) = &H3
                 '----> 패킷 전송
                 socket.Send(bSend)
-                socket.Receive(bTemp)
+                ReceiveReply(socket, bTemp)
                 socket.Close()
 
             Else
@@ -186,7 +186,7 @@ Partial Public Class oTerminal
                 bSend(16 + nParamLen) = &H3
                 '----> 패킷 전송
                 socket.Send(bSend)
-                socket.Receive(bTemp)
+                ReceiveReply(socket, bTemp)
                 socket.Close()
 
             End If
@@ -294,7 +294,7 @@ Partial Public Class oTerminal
                 bSend(10) = &H3
                 '----> 패킷 전송
                 socket.Send(bSend)
-                socket.Receive(bTemp)
+                ReceiveReply(socket, bTemp)
                 socket.Close()
 
             Else
@@ -328,7 +328,7 @@ Partial Public Class oTerminal
                 bSend(16) = &H3
                 '----> 패킷 전송
                 socket.Send(bSend)
-                socket.Receive(bTemp)
+                ReceiveReply(socket, bTemp)
                 socket.Close()
 
             End If
@@ -437,7 +437,7 @@ Partial Public Class oTerminal
                 bSend(92) = &H3
                 '----> 패킷 전송
                 socket.Send(bSend)
-                socket.Receive(bTemp)
+                ReceiveReply(socket, bTemp)
                 socket.Close()
 
             Else
@@ -478,7 +478,7 @@ Partial Public Class oTerminal
                 bSend(98) = &H3
                 '----> 패킷 전송
                 socket.Send(bSend)
-                socket.Receive(bTemp)
+                ReceiveReply(socket, bTemp)
                 socket.Close()
 
             End If
@@ -545,7 +545,7 @@ Partial Public Class oTerminal
                 bSend(10) = &H3
                 '----> 패킷 전송
                 socket.Send(bSend)
-                socket.Receive(bTemp)
+                ReceiveReply(socket, bTemp)
                 socket.Close()
 
             Else
@@ -578,7 +578,7 @@ Partial Public Class oTerminal
                 bSend(16) = &H3
                 '----> 패킷 전송
                 socket.Send(bSend)
-                socket.Receive(bTemp)
+                ReceiveReply(socket, bTemp)
                 socket.Close()
 
             End If
@@ -687,7 +687,7 @@ Partial Public Class oTerminal
                     bSend(10 + (nCount * 4)) = &H3
                     '----> 패킷 전송
                     socket.Send(bSend)
-                    socket.Receive(bTemp)
+                    ReceiveReply(socket, bTemp)
                     socket.Close()
 
                 Else
@@ -729,7 +729,7 @@ Partial Public Class oTerminal
                     bSend(16 + (nCount * 4)) = &H3
                     '----> 패킷 전송
                     socket.Send(bSend)
-                    socket.Receive(bTemp)
+                    ReceiveReply(socket, bTemp)
                     socket.Close()
 
                 End If
@@ -787,7 +787,7 @@ Partial Public Class oTerminal
                 bSend(8) = CheckSum(bSend, UBound(bSend))
                 bSend(9) = &H3
                 socket.Send(bSend)
-                socket.Receive(bTemp)
+                ReceiveReply(socket, bTemp)
                 socket.Close()
 
             Else
@@ -818,7 +818,7 @@ Partial Public Class oTerminal
                 bSend(14) = CheckSum(bSend, UBound(bSend))
                 bSend(15) = &H3
                 socket.Send(bSend)
-                socket.Receive(bTemp)
+                ReceiveReply(socket, bTemp)
                 socket.Close()
 
             End If
@@ -889,7 +889,7 @@ ProtocolType.Tcp)
                 bSend(8) = CheckSum(bSend, UBound(bSend))
                 bSend(9) = &H3
                 socket.Send(bSend)
-                socket.Receive(bTemp)
+                ReceiveReply(socket, bTemp)
                 socket.Close()
 
             Else
@@ -921,7 +921,7 @@ ProtocolType.Tcp)
                 bSend(15) = &H3
 
                 socket.Send(bSend)
-                socket.Receive(bTemp)
+                ReceiveReply(socket, bTemp)
                 socket.Close()
 
             End If

@@ -43,7 +43,7 @@ Partial Public Class oTerminal
                 SendBuffer(8) = CByte(CheckSum(SendBuffer, UBound(SendBuffer)))
                 SendBuffer(9) = 3
                 TCPSocket.Send(SendBuffer)
-                TCPSocket.Receive(ReceivedBuffer)
+                ReceiveReply(TCPSocket, ReceivedBuffer)
                 TCPSocket.Close()
             Else
                 If (__AccessKey.Trim().Length <> 17) Then
@@ -70,7 +70,7 @@ Partial Public Class oTerminal
                 SendBuffer_Extra(14) = CByte(CheckSum(SendBuffer_Extra, UBound(SendBuffer_Extra)))
                 SendBuffer_Extra(15) = 3
                 TCPSocket.Send(SendBuffer_Extra)
-                TCPSocket.Receive(ReceivedBuffer)
+                ReceiveReply(TCPSocket, ReceivedBuffer)
                 TCPSocket.Close()
             End If
             ' A 0 in byte 7 of the reply is the only case reported as success.
@@ -121,7 +121,7 @@ Partial Public Class oTerminal
                 SendBuffer(9) = CByte(CheckSum(SendBuffer, UBound(SendBuffer)))
                 SendBuffer(10) = 3
                 TCPSocket.Send(SendBuffer)
-                TCPSocket.Receive(ReceivedBuffer)
+                ReceiveReply(TCPSocket, ReceivedBuffer)
                 TCPSocket.Close()
             Else
                 If (__AccessKey.Trim().Length <> 17) Then
@@ -145,7 +145,7 @@ Partial Public Class oTerminal
                 SendBuffer_Extra(15) = CByte(CheckSum(SendBuffer_Extra, UBound(SendBuffer_Extra)))
                 SendBuffer_Extra(16) = 3
                 TCPSocket.Send(SendBuffer_Extra)
-                TCPSocket.Receive(ReceivedBuffer)
+                ReceiveReply(TCPSocket, ReceivedBuffer)
                 TCPSocket.Close()
             End If
             __Result = ReceivedBuffer(7)
@@ -219,7 +219,7 @@ Partial Public Class oTerminal
                 SendBuffer(9 + nCount * 5) = CByte(CheckSum(SendBuffer, UBound(SendBuffer)))
                 SendBuffer(10 + nCount * 5) = 3
                 TCPSocket.Send(SendBuffer)
-                TCPSocket.Receive(ReceivedBuffer)
+                ReceiveReply(TCPSocket, ReceivedBuffer)
                 TCPSocket.Close()
             Else
                 If (__AccessKey.Trim().Length <> 17) Then
@@ -248,7 +248,7 @@ Partial Public Class oTerminal
                 SendBuffer_Extra(15 + nCount * 5) = CByte(CheckSum(SendBuffer_Extra, UBound(SendBuffer_Extra)))
                 SendBuffer_Extra(16 + nCount * 5) = 3
                 TCPSocket.Send(SendBuffer_Extra)
-                TCPSocket.Receive(ReceivedBuffer)
+                ReceiveReply(TCPSocket, ReceivedBuffer)
                 TCPSocket.Close()
             End If
             __Result = ReceivedBuffer(7)
@@ -286,7 +286,7 @@ Partial Public Class oTerminal
                 SendBuffer(9) = CByte(CheckSum(SendBuffer, UBound(SendBuffer)))
                 SendBuffer(10) = 3
                 TCPSocket.Send(SendBuffer)
-                TCPSocket.Receive(ReceivedBuffer)
+                ReceiveReply(TCPSocket, ReceivedBuffer)
                 TCPSocket.Close()
             Else
                 If (__AccessKey.Trim().Length <> 17) Then
@@ -310,7 +310,7 @@ Partial Public Class oTerminal
                 SendBuffer_Extra(15) = CByte(CheckSum(SendBuffer_Extra, UBound(SendBuffer_Extra)))
                 SendBuffer_Extra(16) = 3
                 TCPSocket.Send(SendBuffer_Extra)
-                TCPSocket.Receive(ReceivedBuffer)
+                ReceiveReply(TCPSocket, ReceivedBuffer)
                 TCPSocket.Close()
             End If
             __Result = ReceivedBuffer(7)
@@ -346,7 +346,7 @@ Partial Public Class oTerminal
                 SendBuffer(8) = CByte(CheckSum(SendBuffer, UBound(SendBuffer)))
                 SendBuffer(9) = 3
                 TCPSocket.Send(SendBuffer)
-                TCPSocket.Receive(ReceivedBuffer)
+                ReceiveReply(TCPSocket, ReceivedBuffer)
                 TCPSocket.Close()
             Else
                 If (__AccessKey.Trim().Length <> 17) Then
@@ -369,7 +369,7 @@ Partial Public Class oTerminal
                 SendBuffer_Extra(14) = CByte(CheckSum(SendBuffer_Extra, UBound(SendBuffer_Extra)))
                 SendBuffer_Extra(15) = 3
                 TCPSocket.Send(SendBuffer_Extra)
-                TCPSocket.Receive(ReceivedBuffer)
+                ReceiveReply(TCPSocket, ReceivedBuffer)
                 TCPSocket.Close()
             End If
             __Result = ReceivedBuffer(7)
@@ -442,7 +442,7 @@ Partial Public Class oTerminal
                 SendBuffer(46) = CByte(CheckSum(SendBuffer, UBound(SendBuffer)))
                 SendBuffer(47) = 3
                 TCPSocket.Send(SendBuffer)
-                TCPSocket.Receive(ReceivedBuffer)
+                ReceiveReply(TCPSocket, ReceivedBuffer)
                 TCPSocket.Close()
             Else
                 If __AccessKey.Trim().Length <> 17 Then
@@ -489,7 +489,7 @@ Partial Public Class oTerminal
                 SendBuffer_Extra(52) = CByte(CheckSum(SendBuffer_Extra, UBound(SendBuffer_Extra)))
                 SendBuffer_Extra(53) = 3
                 TCPSocket.Send(SendBuffer_Extra)
-                TCPSocket.Receive(ReceivedBuffer)
+                ReceiveReply(TCPSocket, ReceivedBuffer)
                 TCPSocket.Close()
             End If
             __Result = ReceivedBuffer(7)
@@ -539,7 +539,7 @@ Partial Public Class oTerminal
                 SendBuffer(10) = CByte(CheckSum(SendBuffer, UBound(SendBuffer)))
                 SendBuffer(11) = 3
                 TCPSocket.Send(SendBuffer)
-                TCPSocket.Receive(ReceivedBuffer)
+                ReceiveReply(TCPSocket, ReceivedBuffer)
                 TCPSocket.Close()
             Else
                 If __AccessKey.Trim().Length <> 17 Then
@@ -564,7 +564,7 @@ Partial Public Class oTerminal
                 SendBuffer_Extra(16) = CByte(CheckSum(SendBuffer_Extra, UBound(SendBuffer_Extra)))
                 SendBuffer_Extra(17) = 3
                 TCPSocket.Send(SendBuffer_Extra)
-                TCPSocket.Receive(ReceivedBuffer)
+                ReceiveReply(TCPSocket, ReceivedBuffer)
                 TCPSocket.Close()
             End If
             __Result = ReceivedBuffer(7)

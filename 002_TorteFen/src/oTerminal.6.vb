@@ -59,7 +59,7 @@ Partial Public Class oTerminal
                 byteOutput(12) = 3
                 oSocket.Send(byteOutput)
 
-                oSocket.Receive(byteData)
+                ReceiveReply(oSocket, byteData)
                 oSocket.Close()
 
             Else 'Access Key Mode
@@ -97,7 +97,7 @@ Partial Public Class oTerminal
                 byteOutput(18) = 3
                 oSocket.Send(byteOutput)
 
-                oSocket.Receive(byteData)
+                ReceiveReply(oSocket, byteData)
                 oSocket.Close()
 
             End If
@@ -148,7 +148,7 @@ Partial Public Class oTerminal
                 byteOutput(9) = 3
                 oSocket.Send(byteOutput)
 
-                oSocket.Receive(byteData)
+                ReceiveReply(oSocket, byteData)
                 oSocket.Close()
 
             Else 'Access Key Mode
@@ -174,7 +174,7 @@ Partial Public Class oTerminal
                 byteOutput(14) = CheckSum(byteOutput, UBound(byteOutput))
                 byteOutput(15) = 3
                 oSocket.Send(byteOutput)
-                oSocket.Receive(byteData)
+                ReceiveReply(oSocket, byteData)
                 oSocket.Close()
 
             End If
@@ -242,7 +242,7 @@ Partial Public Class oTerminal
                 byteOutput(12) = 3
                 oSocket.Send(byteOutput)
 
-                oSocket.Receive(byteData)
+                ReceiveReply(oSocket, byteData)
                 oSocket.Close()
 
             Else 'Access Key Mode
@@ -272,7 +272,7 @@ Partial Public Class oTerminal
                 byteOutput(18) = 3
                 oSocket.Send(byteOutput)
 
-                oSocket.Receive(byteData)
+                ReceiveReply(oSocket, byteData)
                 oSocket.Close()
 
             End If
@@ -319,7 +319,7 @@ Partial Public Class oTerminal
                 byteOutput(9) = 3
                 oSocket.Send(byteOutput)
 
-                oSocket.Receive(byteData)
+                ReceiveReply(oSocket, byteData)
                 oSocket.Close()
 
             Else 'Access Key Mode
@@ -345,7 +345,7 @@ Partial Public Class oTerminal
                 byteOutput(14) = CheckSum(byteOutput, UBound(byteOutput))
                 byteOutput(15) = 3
                 oSocket.Send(byteOutput)
-                oSocket.Receive(byteData)
+                ReceiveReply(oSocket, byteData)
                 oSocket.Close()
 
             End If
@@ -407,7 +407,7 @@ Partial Public Class oTerminal
                 byteOutput(11) = CheckSum(byteOutput, UBound(byteOutput))
                 byteOutput(12) = 3
                 oSocket.Send(byteOutput)
-                oSocket.Receive(byteData)
+                ReceiveReply(oSocket, byteData)
                 oSocket.Close()
             Else 'Access Key Mode
                 If __AccessKey.Trim.Length <> 17 Then
@@ -440,7 +440,7 @@ Partial Public Class oTerminal
                 byteOutput(17) = CheckSum(byteOutput, UBound(byteOutput))
                 byteOutput(18) = 3
                 oSocket.Send(byteOutput)
-                oSocket.Receive(byteData)
+                ReceiveReply(oSocket, byteData)
                 oSocket.Close()
             End If
             __Result = byteData(7)
@@ -481,7 +481,7 @@ Partial Public Class oTerminal
                 byteOutput(9) = 3
 
                 oSocket.Send(byteOutput)
-                oSocket.Receive(byteData)
+                ReceiveReply(oSocket, byteData)
                 oSocket.Close()
 
             Else 'Access Key Mode
@@ -509,7 +509,7 @@ Partial Public Class oTerminal
                 byteOutput(14) = CheckSum(byteOutput, UBound(byteOutput))
                 byteOutput(15) = 3
                 oSocket.Send(byteOutput)
-                oSocket.Receive(byteData)
+                ReceiveReply(oSocket, byteData)
                 oSocket.Close()
 
             End If
@@ -570,7 +570,7 @@ Partial Public Class oTerminal
                 byteOutput(9) = CheckSum(byteOutput, UBound(byteOutput))
                 byteOutput(10) = 3
                 oSocket.Send(byteOutput)
-                oSocket.Receive(byteData)
+                ReceiveReply(oSocket, byteData)
                 oSocket.Close()
 
             Else 'Access Key Mode
@@ -601,7 +601,7 @@ Partial Public Class oTerminal
                 byteOutput(15) = CheckSum(byteOutput, UBound(byteOutput))
                 byteOutput(16) = 3
                 oSocket.Send(byteOutput)
-                oSocket.Receive(byteData)
+                ReceiveReply(oSocket, byteData)
                 oSocket.Close()
 
             End If
@@ -647,7 +647,7 @@ Partial Public Class oTerminal
                 byteOutput(9) = 3
 
                 oSocket.Send(byteOutput)
-                oSocket.Receive(byteData)
+                ReceiveReply(oSocket, byteData)
                 oSocket.Close()
 
             Else 'Access Key Mode
@@ -674,7 +674,7 @@ Partial Public Class oTerminal
                 byteOutput(15) = 3
 
                 oSocket.Send(byteOutput)
-                oSocket.Receive(byteData)
+                ReceiveReply(oSocket, byteData)
                 oSocket.Close()
 
             End If

@@ -72,7 +72,7 @@ Partial Public Class oTerminal
                 byOutDat(12) = CheckSum(byOutDat, UBound(byOutDat))
                 byOutDat(13) = 3
                 Sock.Send(byOutDat)
-                Sock.Receive(byInDat)
+                ReceiveReply(Sock, byInDat)
 
                 Sock.Close()
             Else
@@ -116,7 +116,7 @@ Partial Public Class oTerminal
                 byOutDat(18) = CheckSum(byOutDat, UBound(byOutDat))
                 byOutDat(19) = 3
                 Sock.Send(byOutDat)
-                Sock.Receive(byInDat)
+                ReceiveReply(Sock, byInDat)
 
                 Sock.Close()
 
@@ -173,7 +173,7 @@ Partial Public Class oTerminal
                 byOutDat(8) = CheckSum(byOutDat, UBound(byOutDat))
                 byOutDat(9) = 3
                 Sock.Send(byOutDat)
-                Sock.Receive(byInDat)
+                ReceiveReply(Sock, byInDat)
                 Sock.Close()
 
             Else
@@ -199,7 +199,7 @@ Partial Public Class oTerminal
                 byOutDat(14) = CheckSum(byOutDat, UBound(byOutDat))
                 byOutDat(15) = 3
                 Sock.Send(byOutDat)
-                Sock.Receive(byInDat)
+                ReceiveReply(Sock, byInDat)
                 Sock.Close()
 
             End If
@@ -254,7 +254,7 @@ Partial Public Class oTerminal
                 byOutDat(8) = CheckSum(byOutDat, UBound(byOutDat))
                 byOutDat(9) = 3
                 Sock.Send(byOutDat)
-                Sock.Receive(byInDat)
+                ReceiveReply(Sock, byInDat)
                 Sock.Close()
             Else
 
@@ -279,7 +279,7 @@ Partial Public Class oTerminal
                 byOutDat(14) = CheckSum(byOutDat, UBound(byOutDat))
                 byOutDat(15) = 3
                 Sock.Send(byOutDat)
-                Sock.Receive(byInDat)
+                ReceiveReply(Sock, byInDat)
                 Sock.Close()
             End If
             __Result = byInDat(7)
@@ -351,7 +351,7 @@ Partial Public Class oTerminal
                 byOutDat(12) = 3 'End of Message
 
                 Sock.Send(byOutDat) 'Send out data string to sock (byOutDat)
-                Sock.Receive(byInDat) 'get in data string from sock
+                ReceiveReply(Sock, byInDat) 'get in data string from sock
 
                 Sock.Close()
             Else
@@ -390,7 +390,7 @@ Partial Public Class oTerminal
                 byOutDat(18) = 3 'End of Message
 
                 Sock.Send(byOutDat) 'Send out data string to sock (byOutDat)
-                Sock.Receive(byInDat) 'get in data string from sock
+                ReceiveReply(Sock, byInDat) 'get in data string from sock
 
                 Sock.Close()
             End If
@@ -462,7 +462,7 @@ Partial Public Class oTerminal
                 'Send out data string to sock (byOutDat)
                 Sock.Send(byOutDat)
                 'get in data string from sock
-                Sock.Receive(byInDat)
+                ReceiveReply(Sock, byInDat)
 
 
                 Sock.Close()
@@ -500,7 +500,7 @@ Partial Public Class oTerminal
                 'Send out data string to sock (byOutDat)
                 Sock.Send(byOutDat)
                 'get in data string from sock
-                Sock.Receive(byInDat)
+                ReceiveReply(Sock, byInDat)
 
 
                 Sock.Close()
@@ -551,7 +551,7 @@ Partial Public Class oTerminal
                 byOutDat(9) = CheckSum(byOutDat, UBound(byOutDat))
                 byOutDat(10) = 3
                 Sock.Send(byOutDat)
-                Sock.Receive(byInDat)
+                ReceiveReply(Sock, byInDat)
 
                 Sock.Close()
             Else
@@ -579,7 +579,7 @@ Partial Public Class oTerminal
                 byOutDat(15) = CheckSum(byOutDat, UBound(byOutDat))
                 byOutDat(16) = 3
                 Sock.Send(byOutDat)
-                Sock.Receive(byInDat)
+                ReceiveReply(Sock, byInDat)
 
                 Sock.Close()
             End If
@@ -624,7 +624,7 @@ Partial Public Class oTerminal
                 byOutDat(8) = CheckSum(byOutDat, UBound(byOutDat))
                 byOutDat(9) = 3
                 Sock.Send(byOutDat)
-                Sock.Receive(byInDat)
+                ReceiveReply(Sock, byInDat)
                 Sock.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -649,7 +649,7 @@ Partial Public Class oTerminal
                 byOutDat(14) = CheckSum(byOutDat, UBound(byOutDat))
                 byOutDat(15) = 3
                 Sock.Send(byOutDat)
-                Sock.Receive(byInDat)
+                ReceiveReply(Sock, byInDat)
                 Sock.Close()
             End If
             __Result = byInDat(7)
@@ -701,7 +701,7 @@ Partial Public Class oTerminal
                 byOutDat(8) = CheckSum(byOutDat, UBound(byOutDat))
                 byOutDat(9) = 3
                 Sock.Send(byOutDat)
-                Sock.Receive(byInDat)
+                ReceiveReply(Sock, byInDat)
                 Sock.Close()
             Else
 
@@ -727,7 +727,7 @@ Partial Public Class oTerminal
                 byOutDat(14) = CheckSum(byOutDat, UBound(byOutDat))
                 byOutDat(15) = 3
                 Sock.Send(byOutDat)
-                Sock.Receive(byInDat)
+                ReceiveReply(Sock, byInDat)
                 Sock.Close()
 
             End If

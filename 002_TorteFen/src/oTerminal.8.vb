@@ -313,7 +313,7 @@ Partial Public Class oTerminal
                 m_clientSocket.Send(STR_SEND)
 
                 'Receive Allow Data
-                m_clientSocket.Receive(STR_ARRAY)
+                ReceiveReply(m_clientSocket, STR_ARRAY)
 
                 'Disconnect
                 m_clientSocket.Close()
@@ -487,7 +487,7 @@ Partial Public Class oTerminal
                 m_clientSocket.Send(STR_SEND)
 
                 'Receive Allow Data
-                m_clientSocket.Receive(STR_ARRAY)
+                ReceiveReply(m_clientSocket, STR_ARRAY)
 
                 'Disconnect
                 m_clientSocket.Close()
@@ -584,7 +584,7 @@ Partial Public Class oTerminal
                 ' record time to arrive in full. The keyed path below has no pause.
                 System.Threading.Thread.Sleep(500)
                 'Receive Allow Data
-                m_clientSocket.Receive(STR_ARRAY)
+                ReceiveReply(m_clientSocket, STR_ARRAY)
 
                 'Disconnect
                 m_clientSocket.Close()
@@ -621,7 +621,7 @@ Partial Public Class oTerminal
                 m_clientSocket.Send(STR_SendData)
 
                 'Receive Allow Data
-                m_clientSocket.Receive(STR_ARRAY)
+                ReceiveReply(m_clientSocket, STR_ARRAY)
 
                 'Disconnect
                 m_clientSocket.Close()
@@ -726,7 +726,7 @@ Partial Public Class oTerminal
                 m_clientSocket.Send(STR_SendData)
 
                 'Receive Allow Data
-                m_clientSocket.Receive(STR_ARRAY)
+                ReceiveReply(m_clientSocket, STR_ARRAY)
 
                 'Closed Socket
                 m_clientSocket.Close()
@@ -765,7 +765,7 @@ Partial Public Class oTerminal
                 m_clientSocket.Send(STR_SendData)
 
                 'Receive Allow Data
-                m_clientSocket.Receive(STR_ARRAY)
+                ReceiveReply(m_clientSocket, STR_ARRAY)
 
                 'Closed Socket
                 m_clientSocket.Close()

@@ -42,7 +42,7 @@ Partial Public Class oTerminal
                 D(9) = CByte(Me.CheckSum(D, UBound(D)))   'контрольная сумма
                 D(10) = &H3                         'конец заголовка
                 s.Send(D)                           'отправка сообщения
-                s.Receive(rep)
+                ReceiveReply(s, rep)
 
                 s.Close()
 
@@ -79,7 +79,7 @@ Partial Public Class oTerminal
                 D(15) = CByte(Me.CheckSum(D, UBound(D)))   'контрольная сумма
                 D(16) = &H3                         'конец заголовка
                 s.Send(D)                           'отправка сообщения
-                s.Receive(rep)
+                ReceiveReply(s, rep)
 
                 s.Close()
 
@@ -126,7 +126,7 @@ Partial Public Class oTerminal
                 D(8) = CByte(Me.CheckSum(D, UBound(D)))   'контрольная сумма
                 D(9) = &H3                         'конец заголовка
                 s.Send(D)                           'отправка сообщения
-                s.Receive(rep)
+                ReceiveReply(s, rep)
 
                 s.Close()
 
@@ -152,7 +152,7 @@ Partial Public Class oTerminal
                 D(14) = CByte(Me.CheckSum(D, UBound(D)))   'контрольная сумма
                 D(15) = &H3                         'конец заголовка
                 s.Send(D)                           'отправка сообщения
-                s.Receive(rep)
+                ReceiveReply(s, rep)
 
                 s.Close()
 
@@ -197,7 +197,7 @@ Partial Public Class oTerminal
                 A(8) = CByte(Me.CheckSum(A, UBound(A)))   'контрольная сумма
                 A(9) = &H3                         'конец заголовка
                 s.Send(A)                           'отправка сообщения
-                s.Receive(rep)
+                ReceiveReply(s, rep)
                 s.Close()
             Else
                 If Me.__AccessKey.Trim.Length <> 17 Then
@@ -221,7 +221,7 @@ Partial Public Class oTerminal
                 A(14) = CByte(Me.CheckSum(A, UBound(A)))   'контрольная сумма
                 A(15) = &H3                         'конец заголовка
                 s.Send(A)                           'отправка сообщения
-                s.Receive(rep)
+                ReceiveReply(s, rep)
                 s.Close()
             End If
 
@@ -294,7 +294,7 @@ Partial Public Class oTerminal
                 D(24) = CByte(Me.CheckSum(D, UBound(D)))   'контрольная сумма
                 D(25) = &H3                         'конец заголовка
                 s.Send(D)                           'отправка сообщения
-                s.Receive(rep)
+                ReceiveReply(s, rep)
 
                 s.Close()
             Else
@@ -326,7 +326,7 @@ Partial Public Class oTerminal
                 D(30) = CByte(Me.CheckSum(D, UBound(D)))   'контрольная сумма
                 D(31) = &H3                         'конец заголовка
                 s.Send(D)                           'отправка сообщения
-                s.Receive(rep)
+                ReceiveReply(s, rep)
 
                 s.Close()
 
@@ -368,7 +368,7 @@ Partial Public Class oTerminal
                 D(9) = CByte(Me.CheckSum(D, UBound(D)))   'контрольная сумма
                 D(10) = &H3                         'конец заголовка
                 s.Send(D)                           'отправка сообщения
-                s.Receive(rep)
+                ReceiveReply(s, rep)
 
                 s.Close()
 
@@ -397,7 +397,7 @@ Partial Public Class oTerminal
                 D(15) = CByte(Me.CheckSum(D, UBound(D)))   'контрольная сумма
                 D(16) = &H3                         'конец заголовка
                 s.Send(D)                           'отправка сообщения
-                s.Receive(rep)
+                ReceiveReply(s, rep)
 
                 s.Close()
 
@@ -440,7 +440,7 @@ Partial Public Class oTerminal
                 D(8) = CByte(Me.CheckSum(D, UBound(D)))   'контрольная сумма
                 D(9) = &H3                         'конец заголовка
                 s.Send(D)                           'отправка сообщения
-                s.Receive(rep)
+                ReceiveReply(s, rep)
 
                 s.Close()
 
@@ -466,7 +466,7 @@ Partial Public Class oTerminal
                 D(14) = CByte(Me.CheckSum(D, UBound(D)))   'контрольная сумма
                 D(15) = &H3                         'конец заголовка
                 s.Send(D)                           'отправка сообщения
-                s.Receive(rep)
+                ReceiveReply(s, rep)
 
                 s.Close()
 
@@ -514,7 +514,7 @@ Partial Public Class oTerminal
                 A(8) = CByte(Me.CheckSum(A, UBound(A)))   'контрольная сумма
                 A(9) = &H3                         'конец заголовка
                 s.Send(A)                           'отправка сообщения
-                s.Receive(rep)
+                ReceiveReply(s, rep)
                 s.Close()
             Else
                 If Me.__AccessKey.Trim.Length <> 17 Then
@@ -538,7 +538,7 @@ Partial Public Class oTerminal
                 A(14) = CByte(Me.CheckSum(A, UBound(A)))   'контрольная сумма
                 A(15) = &H3                         'конец заголовка
                 s.Send(A)                           'отправка сообщения
-                s.Receive(rep)
+                ReceiveReply(s, rep)
                 s.Close()
             End If
 
@@ -595,7 +595,7 @@ Partial Public Class oTerminal
                 A(8) = CByte(Me.CheckSum(A, UBound(A)))   'контрольная сумма
                 A(9) = &H3                         'конец заголовка
                 s.Send(A)                           'отправка сообщения
-                s.Receive(rep)
+                ReceiveReply(s, rep)
 
                 s.Close()
 
@@ -630,7 +630,7 @@ Partial Public Class oTerminal
                 A(14) = CByte(Me.CheckSum(A, UBound(A)))   'контрольная сумма
                 A(15) = &H3                         'конец заголовка
                 s.Send(A)                           'отправка сообщения
-                s.Receive(rep)
+                ReceiveReply(s, rep)
 
                 s.Close()
 

@@ -123,6 +123,23 @@ Partial Public Class oTerminal
     End Function
 
     ''' <summary>
+    ''' Receives one reply into Buffer and returns its byte count. Reply bytes 2 to 5 hold the frame
+    ''' length, big-endian, so it reads until that many bytes, or a full Buffer, are in. A connection
+    ''' that ends before then raises SocketException, as a receive timeout does.
+    ''' </summary>
+    Private Function ReceiveReply(ByVal Sock As Socket, ByVal Buffer() As Byte) As Integer
+        Dim Count As Integer = 0
+        Dim Length As Long = 8
+        Do While Count < Math.Min(Length, Buffer.Length)
+            Dim Got As Integer = Sock.Receive(Buffer, Count, CInt(Math.Min(Length, Buffer.Length)) - Count, SocketFlags.None)
+            If Got = 0 Then Throw New SocketException(CInt(SocketError.ConnectionReset))
+            Count += Got
+            If Count >= 6 Then Length = Math.Max(8, Buffer(2) * 16777216L + Buffer(3) * 65536L + Buffer(4) * 256L + Buffer(5))
+        Loop
+        Return Count
+    End Function
+
+    ''' <summary>
     ''' Expects upper-case hex. Any character code from 65 up is read as a letter (code minus 55),
     ''' and anything below as a digit (code minus 48). Hex() output fits this. Example: "01F4" gives
     ''' 1*256 + 15*16 + 4 = 500. An empty string gives 0.
@@ -454,7 +471,7 @@ Partial Public Class oTerminal
                 SendData(12) = CheckSum(SendData, UBound(SendData))
                 SendData(13) = &H3
                 Client.Send(SendData)
-                Client.Receive(ReceiveData)
+                ReceiveReply(Client, ReceiveData)
                 Client.Close()
             Else
 
@@ -483,7 +500,7 @@ Partial Public Class oTerminal
                 SendData(18) = CheckSum(SendData, UBound(SendData))
                 SendData(19) = &H3
                 Client.Send(SendData)
-                Client.Receive(ReceiveData)
+                ReceiveReply(Client, ReceiveData)
 
                 Client.Close()
             End If
@@ -540,7 +557,7 @@ Partial Public Class oTerminal
                 ' Reading starts only after a fixed one-second pause, so a call can wait that
                 ' second plus INT_ReceiveTimeOut.
                 Thread.Sleep(1000)
-                Client.Receive(ReceiveData)
+                ReceiveReply(Client, ReceiveData)
                 Client.Close()
             Else
                 If (__AccessKey.Trim().Length <> 17) Then '//È·±£³¤¶È=17£¬ÀýÈç:"31 31 31 31 31 31"
@@ -563,7 +580,7 @@ Partial Public Class oTerminal
                 SendData(15) = &H3
                 Client.Send(SendData)
                 Thread.Sleep(1000)
-                Client.Receive(ReceiveData)
+                ReceiveReply(Client, ReceiveData)
                 Client.Close()
             End If
             __Result = ReceiveData(7)
@@ -611,7 +628,7 @@ Partial Public Class oTerminal
                 SendData(8) = CheckSum(SendData, UBound(SendData))  '8
                 SendData(9) = &H3
                 Client.Send(SendData)
-                Client.Receive(ReceiveData)
+                ReceiveReply(Client, ReceiveData)
                 Client.Close()
             Else
                 If (__AccessKey.Trim().Length <> 17) Then '//È·±£³¤¶È=17£¬ÀýÈç:"31 31 31 31 31 31"
@@ -635,7 +652,7 @@ Partial Public Class oTerminal
                 SendData(14) = CheckSum(SendData, UBound(SendData))
                 SendData(15) = &H3
                 Client.Send(SendData)
-                Client.Receive(ReceiveData)
+                ReceiveReply(Client, ReceiveData)
                 Client.Close()
             End If
             __Result = ReceiveData(7)
@@ -686,7 +703,7 @@ Partial Public Class oTerminal
                 SendData(8) = CheckSum(SendData, UBound(SendData))  '8
                 SendData(9) = &H3
                 Client.Send(SendData)
-                Client.Receive(ReceiveData)
+                ReceiveReply(Client, ReceiveData)
                 Client.Close()
             Else
                 If (__AccessKey.Trim().Length <> 17) Then '//È·±£³¤¶È=17£¬ÀýÈç:"31 31 31 31 31 31"
@@ -708,7 +725,7 @@ Partial Public Class oTerminal
                 SendData(14) = CheckSum(SendData, UBound(SendData))
                 SendData(15) = &H3
                 Client.Send(SendData)
-                Client.Receive(ReceiveData)
+                ReceiveReply(Client, ReceiveData)
                 Client.Close()
             End If
             __Result = ReceiveData(7)
@@ -759,7 +776,7 @@ Partial Public Class oTerminal
                 SendData(8) = CheckSum(SendData, UBound(SendData))  '8
                 SendData(9) = &H3
                 Client.Send(SendData)
-                Client.Receive(ReceiveData)
+                ReceiveReply(Client, ReceiveData)
                 Client.Close()
             Else
                 If (__AccessKey.Trim().Length <> 17) Then '//È·±£³¤¶È=17£¬ÀýÈç:"31 31 31 31 31 31"
@@ -782,7 +799,7 @@ Partial Public Class oTerminal
                 SendData(14) = CheckSum(SendData, UBound(SendData))
                 SendData(15) = &H3
                 Client.Send(SendData)
-                Client.Receive(ReceiveData)
+                ReceiveReply(Client, ReceiveData)
                 Client.Close()
             End If
             __Result = ReceiveData(7)

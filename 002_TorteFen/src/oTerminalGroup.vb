@@ -33,7 +33,7 @@ Partial Public Class oTerminal
                 aSData(9) = &H3
 
                 winSock.Send(aSData)
-                winSock.Receive(aRData)
+                ReceiveReply(winSock, aRData)
                 winSock.Close()
             Else
                 ' The key is checked only after connecting. A wrong length gives -9 and nothing is
@@ -63,7 +63,7 @@ Partial Public Class oTerminal
                 aSData(15) = &H3
 
                 winSock.Send(aSData)
-                winSock.Receive(aRData)
+                ReceiveReply(winSock, aRData)
                 winSock.Close()
             End If
 
@@ -141,7 +141,7 @@ Partial Public Class oTerminal
                 aSData(9) = &H3
 
                 winSock.Send(aSData)
-                winSock.Receive(aRData)
+                ReceiveReply(winSock, aRData)
                 winSock.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -166,7 +166,7 @@ Partial Public Class oTerminal
                 aSData(15) = &H3
 
                 winSock.Send(aSData)
-                winSock.Receive(aRData)
+                ReceiveReply(winSock, aRData)
                 winSock.Close()
             End If
 
@@ -233,7 +233,7 @@ Partial Public Class oTerminal
                 aSData(10 + nCount * 25) = &H3
 
                 winSock.Send(aSData)
-                winSock.Receive(aRData)
+                ReceiveReply(winSock, aRData)
                 winSock.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -262,7 +262,7 @@ Partial Public Class oTerminal
                 aSData(16 + nCount * 25) = &H3
 
                 winSock.Send(aSData)
-                winSock.Receive(aRData)
+                ReceiveReply(winSock, aRData)
                 winSock.Close()
             End If
 
@@ -306,7 +306,7 @@ Partial Public Class oTerminal
                 aSData(10) = &H3
 
                 winSock.Send(aSData)
-                winSock.Receive(aRData)
+                ReceiveReply(winSock, aRData)
                 winSock.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -332,7 +332,7 @@ Partial Public Class oTerminal
                 aSData(16) = &H3
 
                 winSock.Send(aSData)
-                winSock.Receive(aRData)
+                ReceiveReply(winSock, aRData)
                 winSock.Close()
             End If
 
@@ -371,7 +371,7 @@ Partial Public Class oTerminal
                 aSData(9) = &H3
 
                 winSock.Send(aSData)
-                winSock.Receive(aRData)
+                ReceiveReply(winSock, aRData)
                 winSock.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -396,7 +396,7 @@ Partial Public Class oTerminal
                 aSData(15) = &H3
 
                 winSock.Send(aSData)
-                winSock.Receive(aRData)
+                ReceiveReply(winSock, aRData)
                 winSock.Close()
             End If
 
@@ -446,7 +446,7 @@ Partial Public Class oTerminal
                 aSData(10) = &H3
 
                 winSock.Send(aSData)
-                winSock.Receive(aRData)
+                ReceiveReply(winSock, aRData)
                 winSock.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -472,7 +472,7 @@ Partial Public Class oTerminal
                 aSData(16) = &H3
 
                 winSock.Send(aSData)
-                winSock.Receive(aRData)
+                ReceiveReply(winSock, aRData)
                 winSock.Close()
             End If
 
@@ -537,7 +537,7 @@ Partial Public Class oTerminal
                 aSData(10 + nCount * 40) = &H3
 
                 winSock.Send(aSData)
-                winSock.Receive(aRData)
+                ReceiveReply(winSock, aRData)
                 winSock.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -566,7 +566,7 @@ Partial Public Class oTerminal
                 aSData(16 + nCount * 40) = &H3
 
                 winSock.Send(aSData)
-                winSock.Receive(aRData)
+                ReceiveReply(winSock, aRData)
                 winSock.Close()
             End If
 
@@ -611,7 +611,7 @@ Partial Public Class oTerminal
                 aSData(10) = &H3
 
                 winSock.Send(aSData)
-                winSock.Receive(aRData)
+                ReceiveReply(winSock, aRData)
                 winSock.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -637,7 +637,7 @@ Partial Public Class oTerminal
                 aSData(16) = &H3
 
                 winSock.Send(aSData)
-                winSock.Receive(aRData)
+                ReceiveReply(winSock, aRData)
                 winSock.Close()
             End If
 
