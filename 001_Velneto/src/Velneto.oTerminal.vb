@@ -47,8 +47,8 @@ Partial Public Class oTerminal
                 arr_Command(9) = &H3
 
                 sock_Velneto.Send(arr_Command)
-                ' A single Receive fills the 513-byte buffer; a timeout raises SocketException and
-                ' the method returns the default array.
+                ' A timeout or a closed connection raises SocketException and the method returns
+                ' the default array with Result -5.
                 ReceiveReply(sock_Velneto, in_arr_ReadData)
                 sock_Velneto.Close()
             Else
@@ -92,7 +92,10 @@ Partial Public Class oTerminal
             End If
             Return out_arr_Result
         Catch ex As Net.Sockets.SocketException
+            __Result = -5
             Return out_arr_Result
+        Finally
+            sock_Velneto.Close()
         End Try
     End Function
 
@@ -107,6 +110,7 @@ Partial Public Class oTerminal
    Net.Sockets.ProtocolType.Tcp)
         If ToleranceTime < 0 Or ToleranceTime > 65535 Then
             __Result = -9
+            sock_Velneto.Close()
             Return False
         End If
         Try
@@ -181,7 +185,10 @@ Partial Public Class oTerminal
             End If
             Return False
         Catch ex As Net.Sockets.SocketException
+            __Result = -5
             Return False
+        Finally
+            sock_Velneto.Close()
         End Try
     End Function
     ''' <summary>
@@ -253,7 +260,10 @@ Partial Public Class oTerminal
             End If
             Return out_arr_Result
         Catch ex As Net.Sockets.SocketException
+            __Result = -5
             Return out_arr_Result
+        Finally
+            sock_Velneto.Close()
         End Try
     End Function
 
@@ -329,7 +339,10 @@ Partial Public Class oTerminal
             End If
             Return False
         Catch ex As Net.Sockets.SocketException
+            __Result = -5
             Return False
+        Finally
+            sock_Velneto.Close()
         End Try
     End Function
 
@@ -395,7 +408,10 @@ Partial Public Class oTerminal
             End If
             Return -1
         Catch ex As Net.Sockets.SocketException
+            __Result = -5
             Return -1
+        Finally
+            sock_Velneto.Close()
         End Try
     End Function
 
@@ -412,6 +428,7 @@ Partial Public Class oTerminal
 
         If Password.Trim.Length > 3 Then
             __Result = -9
+            sock_Velneto.Close()
             Return False
         End If
 
@@ -493,7 +510,10 @@ Partial Public Class oTerminal
             End If
             Return False
         Catch ex As Net.Sockets.SocketException
+            __Result = -5
             Return False
+        Finally
+            sock_Velneto.Close()
         End Try
     End Function
 

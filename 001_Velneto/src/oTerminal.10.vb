@@ -28,7 +28,7 @@ Partial Public Class oTerminal
         Dim Buffer(512) As Byte
         ' Sends function &HA9 with one door's settings. Returns True only when the reply status
         ' byte at index 7 is 0. A SocketException, including a receive timeout, returns False and
-        ' leaves __Result unchanged.
+        ' sets __Result to -5.
         Dim TCPClient As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
         Dim i As Integer
 
@@ -84,8 +84,7 @@ Partial Public Class oTerminal
                 SendData(46) = CheckSum(SendData, UBound(SendData))
                 SendData(47) = 3
                 TCPClient.Send(SendData)
-                ' Single read, and the parsing below assumes the whole reply arrived in this one
-                ' call.
+                ' Reads the whole reply, up to the length in its bytes 2 to 5.
                 ReceiveReply(TCPClient, Buffer)
                 TCPClient.Close()
             Else    'HAS ACCESS KEY
@@ -148,7 +147,10 @@ Partial Public Class oTerminal
             End If
 
         Catch ex As SocketException
+            __Result = -5
             Return False
+        Finally
+            TCPClient.Close()
         End Try
 
     End Function
@@ -224,7 +226,10 @@ Partial Public Class oTerminal
                 Return _arrDS
             End If
         Catch ex As SocketException
+            __Result = -5
             'nothing to catch
+        Finally
+            TCPClient.Close()
         End Try
 
         Return _arrDS
@@ -233,8 +238,8 @@ Partial Public Class oTerminal
 
     ''' <summary>
     ''' Switches security bypass for one door with function &amp;HB9, sending a state byte of 1 for
-    ''' on and 0 for off. A SocketException falls through the empty handler, and the function
-    ''' returns the default False.
+    ''' on and 0 for off. A SocketException sets Result to -5, and the function returns the
+    ''' default False.
     ''' </summary>
     Public Function SetSecurityByPass(ByVal nDoor As Integer, ByVal isON As Boolean) As Boolean
         Dim Buffer(512) As Byte
@@ -304,7 +309,10 @@ Partial Public Class oTerminal
                 Return False
             End If
         Catch ex As SocketException
+            __Result = -5
 
+        Finally
+            TCPClient.Close()
         End Try
 
     End Function
@@ -368,7 +376,10 @@ Partial Public Class oTerminal
                 Return _arrSP
             End If
         Catch ex As SocketException
+            __Result = -5
 
+        Finally
+            TCPClient.Close()
         End Try
 
         Return _arrSP
@@ -450,7 +461,10 @@ Partial Public Class oTerminal
                 Return False
             End If
         Catch ex As SocketException
+            __Result = -5
 
+        Finally
+            TCPClient.Close()
         End Try
 
     End Function

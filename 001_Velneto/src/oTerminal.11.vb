@@ -83,8 +83,11 @@ Partial Public Class oTerminal
             GetAntiDuress = ID
 
         Catch ex As SocketException
+            __Result = -5
 
             GetAntiDuress = ID
+        Finally
+            s.Close()
         End Try
 
     End Function
@@ -155,13 +158,16 @@ Partial Public Class oTerminal
             GetDoorStatus = ID
 
         Catch ex As SocketException
+            __Result = -5
 
             GetDoorStatus = ID
+        Finally
+            s.Close()
         End Try
 
     End Function
     ''' <summary>
-    ''' Returns 0 for an out-of-range door or relay and -1 for a bad key or a socket error.
+    ''' Returns -1 for an out-of-range door or relay, a bad key or a socket error.
     ''' Otherwise it returns the terminal's result code.
     ''' </summary>
     Public Function BF20RelayControl(ByVal nDoor As Integer, _
@@ -172,12 +178,12 @@ Partial Public Class oTerminal
 
         ' Doors are limited to 1 to 9 and relays to 1 to 2. Each value is sent as a single byte.
         If nDoor < 1 Or nDoor > 9 Then
-            BF20RelayControl = 0
+            BF20RelayControl = -1
             __Result = -9
             Exit Function
         End If
         If RelayNo < 1 Or RelayNo > 2 Then
-            BF20RelayControl = 0
+            BF20RelayControl = -1
             __Result = -9
             Exit Function
         End If
@@ -249,8 +255,11 @@ Partial Public Class oTerminal
             BF20RelayControl = readBuf(7)
 
         Catch ex As SocketException
+            __Result = -5
 
             BF20RelayControl = -1
+        Finally
+            s.Close()
         End Try
     End Function
     Public Function AddHoliday(ByVal nCount As Integer, ByVal aHoliday() As Byte) As Boolean
@@ -340,9 +349,12 @@ Partial Public Class oTerminal
             End If
             AddHoliday = False
         Catch ex As SocketException
+            __Result = -5
 
             AddHoliday = False
 
+        Finally
+            s.Close()
         End Try
 
     End Function
@@ -408,9 +420,12 @@ Partial Public Class oTerminal
             End If
             DeleteOneHoliday = False
         Catch ex As SocketException
+            __Result = -5
 
             DeleteOneHoliday = False
 
+        Finally
+            s.Close()
         End Try
 
     End Function
@@ -474,9 +489,12 @@ Partial Public Class oTerminal
             End If
             DeleteAllHoliday = False
         Catch ex As SocketException
+            __Result = -5
 
             DeleteAllHoliday = False
 
+        Finally
+            s.Close()
         End Try
 
     End Function

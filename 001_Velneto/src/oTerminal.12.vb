@@ -81,13 +81,16 @@ Partial Public Class oTerminal
                     Next i
                 End If
                 ' Nothing is returned when the count is zero, when the terminal reports an error,
-                ' and on a socket error; a socket error leaves __Result unchanged.
+                ' and on a socket error, which sets __Result to -5.
                 GetAllHoliday = tempData
             Else
                 GetAllHoliday = tempData
             End If
         Catch ex As SocketException
+            __Result = -5
             GetAllHoliday = tempData
+        Finally
+            newSocket.Close()
         End Try
     End Function
 
@@ -274,8 +277,7 @@ Partial Public Class oTerminal
                         bv(TemplateSize * 2 + 99) = 3
                 End Select
 
-                ' This uses the caller's socket and leaves it open; a single Receive is taken as
-                ' the whole reply.
+                ' This uses the caller's socket and leaves it open.
                 mySocket.Send(bv)
                 ReceiveReply(mySocket, inBuffer)
             Else

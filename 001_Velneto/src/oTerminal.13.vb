@@ -362,6 +362,8 @@ Partial Public Class oTerminal
             MsgBox(ex.Message)
             __Result = -5
             RegUserData = False
+        Finally
+            Sk.Close()
         End Try
     End Function
 End Class

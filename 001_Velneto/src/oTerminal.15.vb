@@ -385,6 +385,8 @@ Partial Public Class oTerminal
             __Result = 99
             RegUserData_RU = False
             Throw New ArgumentException(msgEx.Message)
+        Finally
+            ConSocket.Close()
         End Try
     End Function
 End Class

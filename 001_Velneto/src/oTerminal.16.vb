@@ -23,7 +23,7 @@ Partial Public Class oTerminal
             __Result = -9 : Return False
         Else
             Try
-                If CLng(CardID) > 4294967295L Then Return False
+                If CLng(CardID) > 4294967295L Then __Result = -9 : Return False
             Catch ex As Exception
                 __Result = -9 : Return False
             End Try
@@ -221,8 +221,11 @@ Partial Public Class oTerminal
             'Fail message
             If reData(7) = 0 Then Return True Else Return False
         Catch SocketEx As SocketException
+            __Result = -5
             'Error message
             Return False
+        Finally
+            mySocket.Close()
         End Try
     End Function
 
@@ -321,6 +324,7 @@ Partial Public Class oTerminal
                 Return rcUserData
             End If
         Catch SocketEx As SocketException
+            __Result = -5
             'Error message
             MsgBox("--" & SocketEx.Message)
             Return rcUserData

@@ -164,9 +164,12 @@ Partial Public Class oTerminal
             End If
 
         Catch se As SocketException
-            ' On a socket error __Result keeps its previous value and Nothing is returned.
+            ' On a socket error __Result is -5 and Nothing is returned.
+            __Result = -5
             MsgBox(se.Message)
             Return RetData
+        Finally
+            ClientSock.Close()
         End Try
 
     End Function
@@ -304,6 +307,8 @@ Partial Public Class oTerminal
             ClientSock.Close()
             GetUserData_RU = RetData
             Throw New ArgumentException(se.Message)
+        Finally
+            ClientSock.Close()
         End Try
 
     End Function
@@ -437,8 +442,8 @@ Partial Public Class oTerminal
         Dim i As Integer
 
         ' Only the trimmed length is checked. The bytes actually sent come from up to 15 untrimmed
-        ' characters.
-        If (idxDepartment < 0) Or (Department.Trim.Length > 15) Then
+        ' characters. The index must fit its one-byte field.
+        If (idxDepartment < 0) Or (idxDepartment > 255) Or (Department.Trim.Length > 15) Then
             AddDepartment = False
             __Result = -9
             Exit Function
@@ -468,8 +473,7 @@ Partial Public Class oTerminal
                 CalcIntToNByte(26, Msg, 2, 5)
                 Msg(6) = TerminalID
                 Msg(7) = &HAD
-                ' Stored in one byte, so the index must be 0 to 255. A larger value raises an
-                ' overflow exception during the implicit conversion.
+                ' Stored in one byte; the index was checked to be 0 to 255 above.
                 Msg(8) = idxDepartment
                 For i = 9 To 23
                     Msg(i) = StrByte(i - 9)
@@ -524,9 +528,10 @@ Partial Public Class oTerminal
             End If
 
         Catch se As SocketException
-            ' __Result is not updated on a socket error, so it still holds the previous command's
-            ' code.
+            __Result = -5
             AddDepartment = False
+        Finally
+            ClientSock.Close()
         End Try
 
     End Function
@@ -539,6 +544,12 @@ Partial Public Class oTerminal
         System.Net.Sockets.SocketType.Stream, _
         System.Net.Sockets.ProtocolType.Tcp)
 
+        If (idxDepartment < 0) Or (idxDepartment > 255) Then
+            DeleteOneDepartment = False
+            __Result = -9
+            Exit Function
+        End If
+
         Try
             ClientSock.ReceiveTimeout = __INT_ReceiveTimeOut
             ClientSock.ReceiveBufferSize = 512
@@ -550,8 +561,7 @@ Partial Public Class oTerminal
                 CalcIntToNByte(11, Msg, 2, 5)
                 Msg(6) = TerminalID
                 Msg(7) = &HBD
-                ' No range check is made here. The index must fit in a byte (0 to 255), or the
-                ' implicit conversion throws.
+                ' The index was checked above to fit in a byte (0 to 255).
                 Msg(8) = idxDepartment
                 Msg(9) = CheckSum(Msg, UBound(Msg))
                 Msg(10) = &H3
@@ -595,7 +605,10 @@ Partial Public Class oTerminal
             End If
 
         Catch se As SocketException
+            __Result = -5
             DeleteOneDepartment = False
+        Finally
+            ClientSock.Close()
         End Try
 
     End Function

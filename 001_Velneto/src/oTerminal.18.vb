@@ -6,7 +6,7 @@ Partial Public Class oTerminal
     ''' <summary>
     ''' Sends command 205 and returns True only when the terminal's result byte is 0; that byte is
     ''' also stored in __Result. A SocketException, including a receive timeout, returns False and
-    ''' leaves __Result at its previous value.
+    ''' sets __Result to -5.
     ''' </summary>
     Public Function DeleteAllDepartment() As Boolean
         Dim msg(512) As Byte
@@ -40,8 +40,8 @@ Partial Public Class oTerminal
                 ReceiveReply(cp, msg)
                 cp.Close()
             Else
-                ' This check runs after Connect, so a bad key still opens a connection before
-                ' returning with -9.
+                ' This check runs after Connect, so a bad key still opens a connection (closed in
+                ' Finally) before returning with -9.
                 If __AccessKey.Trim.Length <> 17 Then
                     DeleteAllDepartment = False
                     __Result = -9
@@ -77,7 +77,10 @@ Partial Public Class oTerminal
                 DeleteAllDepartment = False
             End If
         Catch ex As SocketException
+            __Result = -5
             DeleteAllDepartment = False
+        Finally
+            cp.Close()
         End Try
     End Function
 #End Region
@@ -152,7 +155,10 @@ Partial Public Class oTerminal
                 GetAllDepartment = g
             End If
         Catch ex As SocketException
+            __Result = -5
             GetAllDepartment = g
+        Finally
+            cp.Close()
         End Try
     End Function
 #End Region
@@ -169,10 +175,9 @@ Partial Public Class oTerminal
         Dim b() As Byte = New Byte(14) {}
         Dim ec As Encoding = Encoding.Default
         Dim i As Integer
-        ' Only negative indexes are rejected here. An index above 255 does not fit its Byte slot
-        ' and fails the conversion. Or evaluates both sides, so a Nothing name throws here even
-        ' when the index is negative.
-        If idxDesignation < 0 Or Designation.Trim.Length > 15 Then
+        ' An index outside 0 to 255 does not fit its Byte slot and is rejected. Or evaluates both
+        ' sides, so a Nothing name throws here even when the index is out of range.
+        If idxDesignation < 0 Or idxDesignation > 255 Or Designation.Trim.Length > 15 Then
             AddDesignation = False
             __Result = -9
             Exit Function
@@ -243,7 +248,10 @@ Partial Public Class oTerminal
                 AddDesignation = False
             End If
         Catch ex As SocketException
+            __Result = -5
             AddDesignation = False
+        Finally
+            cp.Close()
         End Try
     End Function
 #End Region
@@ -257,6 +265,11 @@ Partial Public Class oTerminal
         Dim SendMsg() As Byte
         Dim SendMsg2() As Byte
         Dim cp As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
+        If idxDesignation < 0 Or idxDesignation > 255 Then
+            DeleteOneDesignation = False
+            __Result = -9
+            Exit Function
+        End If
         Try
             cp.ReceiveTimeout = __INT_ReceiveTimeOut
             cp.ReceiveBufferSize = 512
@@ -306,7 +319,10 @@ Partial Public Class oTerminal
                 DeleteOneDesignation = False
             End If
         Catch ex As SocketException
+            __Result = -5
             DeleteOneDesignation = False
+        Finally
+            cp.Close()
         End Try
     End Function
 #End Region
@@ -367,7 +383,10 @@ Partial Public Class oTerminal
                 DeleteAllDesignation = False
             End If
         Catch ex As SocketException
+            __Result = -5
             DeleteAllDesignation = False
+        Finally
+            cp.Close()
         End Try
     End Function
 #End Region
@@ -438,7 +457,10 @@ Partial Public Class oTerminal
                 GetAllDesignation = g
             End If
         Catch ex As SocketException
+            __Result = -5
             GetAllDesignation = g
+        Finally
+            cp.Close()
         End Try
     End Function
 #End Region

@@ -97,7 +97,10 @@ Partial Public Class oTerminal
                 Return RetArray
             End If
         Catch objException As SocketException
+            __Result = -5
             Return RetArray
+        Finally
+            MyDevice.Close()
         End Try
     End Function
 
@@ -164,7 +167,10 @@ Partial Public Class oTerminal
                 Return -1
             End If
         Catch objException As SocketException
+            __Result = -5
             Return -1
+        Finally
+            MyDevice.Close()
         End Try
     End Function
 
@@ -228,7 +234,10 @@ Partial Public Class oTerminal
                 Return False
             End If
         Catch objException As SocketException
+            __Result = -5
             Return False
+        Finally
+            MyDevice.Close()
         End Try
     End Function
 
@@ -241,6 +250,11 @@ Partial Public Class oTerminal
         Dim MyDevice As Socket = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
 
         Try
+            If idxLog < 0 Or idxLog > 4294967295L Then
+                DeleteOneLog = False
+                __Result = -9 'idxLog does not fit its four bytes
+                Exit Function
+            End If
             MyDevice.ReceiveTimeout = __INT_ReceiveTimeOut
             MyDevice.ReceiveBufferSize = 512
             MyDevice.Connect(IPAddress, Port)
@@ -296,7 +310,10 @@ Partial Public Class oTerminal
                 Return False
             End If
         Catch objException As SocketException
+            __Result = -5
             Return False
+        Finally
+            MyDevice.Close()
         End Try
     End Function
 
@@ -359,7 +376,10 @@ Partial Public Class oTerminal
                 Return -1
             End If
         Catch objException As SocketException
+            __Result = -5
             Return -1
+        Finally
+            MyDevice.Close()
         End Try
     End Function
 
@@ -416,8 +436,7 @@ Partial Public Class oTerminal
                 MyDevice.Close()
             End If
 
-            ' When the key check fails, __Result is -9; when a SocketException is raised, it keeps
-            ' its earlier value.
+            ' When the key check fails, __Result is -9; on a SocketException it is -5.
             __Result = RcvByte(7)
 
             If RcvByte(7) = 0 Then
@@ -431,7 +450,10 @@ Partial Public Class oTerminal
                 Return RetArray
             End If
         Catch objException As SocketException
+            __Result = -5
             Return RetArray
+        Finally
+            MyDevice.Close()
         End Try
     End Function
 #End Region

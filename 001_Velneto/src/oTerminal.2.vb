@@ -15,7 +15,7 @@ Partial Public Class oTerminal
 
     ''' <summary>
     ''' This sends function code 1 with UserID packed into four bytes. It returns True only when the
-    ''' reply status is 0. CLng accepts the full Long range before the value is packed.
+    ''' reply status is 0. A UserID outside 0 to 4294967295 sets -9 and returns False unsent.
     ''' </summary>
     Public Function DeleteUser(ByVal UserID As String) As Boolean
         '-- Initialize Result Bytes
@@ -24,11 +24,14 @@ Partial Public Class oTerminal
         '-- Create New Socket
         Dim mySocket As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
         Try
+            If CLng(UserID) < 0 Or CLng(UserID) > UInteger.MaxValue Then
+                __Result = -9
+                Return False
+            End If
             '-- Set Receive Timeout and buffer size
             mySocket.ReceiveTimeout = __INT_ReceiveTimeOut
-            ' This sets the socket's own buffer, not the read size. Receive is called once and
-            ' fills at most the 513 bytes of ResultBytes, whose bounds run from 0 to 512. Any byte
-            ' not received stays zero.
+            ' This sets the socket's own buffer, not the read size. ReceiveReply reads the reply
+            ' up to its frame length into the 513 bytes of ResultBytes.
             mySocket.ReceiveBufferSize = 512
 
             '-- Connect
@@ -130,8 +133,8 @@ Partial Public Class oTerminal
             End If
 
             ' Byte 7 of the reply is the terminal's status, and it is kept in __Result as a value
-            ' from 0 to 255. That range cannot collide with the -9 set for a bad key length. After
-            ' a SocketException, __Result keeps the value from the previous call.
+            ' from 0 to 255. That range cannot collide with the -9 set for a bad key length or
+            ' the -5 set for a SocketException.
             __Result = ResultBytes(7)
 
             '-- A value of 0 (Zero) in the eighth byte of the reply indicates no error
@@ -145,7 +148,10 @@ Partial Public Class oTerminal
             ' Only SocketException is caught here, which covers a failed connect and a receive
             ' that runs past ReceiveTimeout. A non-numeric UserID or a non-hex pair in the key
             ' raises a different exception, and that one reaches the caller.
+            __Result = -5
             Return False
+        Finally
+            mySocket.Close()
         End Try
     End Function
     ''' <summary>
@@ -256,13 +262,17 @@ Partial Public Class oTerminal
             End If
 
         Catch exSocket As SocketException
+            __Result = -5
             Return False
+        Finally
+            mySocket.Close()
         End Try
     End Function
     ''' <summary>
     ''' This sends function code 3 and returns True only for status 0. A nonzero status, a socket
     ''' failure and a bad key all return False, and __Result tells them apart. UserID goes through
-    ''' CLng, as in DeleteUser, so any card number from 0 to 4294967295 fits the four bytes.
+    ''' CLng, as in DeleteUser, so any card number from 0 to 4294967295 fits the four bytes;
+    ''' others set -9.
     ''' </summary>
     Public Function QueryUserRegStatus(ByVal UserID As String) As Boolean
         '-- Initialize Result Bytes
@@ -272,6 +282,10 @@ Partial Public Class oTerminal
         Dim mySocket As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
 
         Try
+            If CLng(UserID) < 0 Or CLng(UserID) > UInteger.MaxValue Then
+                __Result = -9
+                Return False
+            End If
             '-- Set Receive Timeout and buffer size
             mySocket.ReceiveTimeout = __INT_ReceiveTimeOut
             mySocket.ReceiveBufferSize = 512
@@ -367,7 +381,10 @@ Partial Public Class oTerminal
                 QueryUserRegStatus = False
             End If
         Catch exSocket As SocketException
+            __Result = -5
             Return False
+        Finally
+            mySocket.Close()
         End Try
     End Function
     ''' <summary>
@@ -478,7 +495,10 @@ Partial Public Class oTerminal
                 QueryCurrentRegUsers = -1
             End If
         Catch exSocket As SocketException
+            __Result = -5
             Return -1
+        Finally
+            mySocket.Close()
         End Try
     End Function
     ''' <summary>
@@ -585,7 +605,10 @@ Partial Public Class oTerminal
                 QueryMaxAllowRegUsers = -1
             End If
         Catch exSocket As SocketException
+            __Result = -5
             Return -1
+        Finally
+            mySocket.Close()
         End Try
     End Function
     ''' <summary>
@@ -695,7 +718,10 @@ Partial Public Class oTerminal
                 QueryDateOfTheTerminal = "-1"
             End If
         Catch exSocket As SocketException
+            __Result = -5
             Return "-1"
+        Finally
+            mySocket.Close()
         End Try
     End Function
 #End Region

@@ -4,8 +4,8 @@ Partial Public Class oTerminal
 
     ''' <summary>
     ''' Sends the acknowledge frame (command &amp;H3A, sub-byte &amp;H3) on a socket the caller
-    ''' has already connected. It reads one reply, then closes that socket. Socket errors are
-    ''' shown in a message box, not rethrown.
+    ''' has already connected. It reads one reply, then closes that socket. Socket errors set
+    ''' Result to -5 and are shown in a message box, not rethrown.
     ''' </summary>
     Private Sub HostACK(ByVal mySocket As Socket)
         Dim BufferRec(512) As Byte
@@ -61,6 +61,7 @@ Partial Public Class oTerminal
                 End If
             End If
         Catch exp As SocketException
+            __Result = -5
             MsgBox(exp.Message)
         End Try
     End Sub
@@ -175,7 +176,10 @@ Partial Public Class oTerminal
                 RetOldestNoACKLogB = ReturnBuffer
             End If
         Catch exp As SocketException
+            __Result = -5
             RetOldestNoACKLogB = ReturnBuffer
+        Finally
+            my_Socket.Close()
         End Try
     End Function
 
@@ -193,7 +197,6 @@ Partial Public Class oTerminal
         Dim ReturnBuffer(0) As Byte
         Dim ReturnArray As New Collections.ArrayList
         Dim i As Long
-        ' The receive loop below may stop once the received byte count reaches this value.
         i = QueryNumberOfLog()
         Try
             my_Socket.ReceiveTimeout = __INT_ReceiveTimeOut
@@ -237,8 +240,8 @@ Partial Public Class oTerminal
             ' not count against the idle limit.
             System.Threading.Thread.Sleep(100)
             ' ReceDataCounter counts consecutive empty polls of 100 ms and is reset by every
-            ' chunk. The loop therefore ends after about 10 s of silence (100 × 100 ms) but
-            ' has no overall time limit while data keeps arriving.
+            ' chunk. The loop ends once the frame length in reply bytes 2 to 5 is in, or
+            ' after about 10 s of silence (100 × 100 ms).
             While ReceDataCounter < 100
                 If my_Socket.Available > 0 Then
                     ReceDataCounter = 0
@@ -253,7 +256,7 @@ Partial Public Class oTerminal
                     AllLogRecLen += recLen
                     System.Threading.Thread.Sleep(200)
                 Else
-                    If AllLogRecLen >= i Then
+                    If AllLogRecLen >= 8 AndAlso AllLogRecLen >= ReturnBuffer(2) * 16777216L + ReturnBuffer(3) * 65536L + ReturnBuffer(4) * 256L + ReturnBuffer(5) Then
                         Exit While
                     End If
                     ReceDataCounter += 1
@@ -261,21 +264,23 @@ Partial Public Class oTerminal
                 End If
             End While
             my_Socket.Close()
-            ' If no bytes arrived, ReturnBuffer still has one element, and reading index 7
-            ' throws IndexOutOfRangeException. That is not a SocketException, so the handler
-            ' below does not catch it.
+            ' Reaching the idle limit means the whole frame never came: fail as a socket error.
+            If ReceDataCounter >= 100 Then Throw New SocketException(CInt(SocketError.TimedOut))
             __Result = ReturnBuffer(7)
             ReturnArray.Add(ReturnBuffer)
             RetAllLog = ReturnArray
         Catch exp As SocketException
+            __Result = -5
             RetAllLog = ReturnArray
+        Finally
+            my_Socket.Close()
         End Try
 
     End Function
 
     ''' <summary>
     ''' Same exchange as RetAllLog, but returns the byte array itself. On a wrong key length or
-    ''' a socket error, that array is the single initial element.
+    ''' a socket error before any byte arrives, that array is the single initial element.
     ''' </summary>
     Public Function RetAllLog_B() As Array
         Dim BufferRec(16383) As Byte
@@ -336,7 +341,7 @@ Partial Public Class oTerminal
                     AllLogRecLen += recLen
                     System.Threading.Thread.Sleep(200)
                 Else
-                    If AllLogRecLen >= i Then
+                    If AllLogRecLen >= 8 AndAlso AllLogRecLen >= ReturnBuffer(2) * 16777216L + ReturnBuffer(3) * 65536L + ReturnBuffer(4) * 256L + ReturnBuffer(5) Then
                         Exit While
                     End If
                     ReceDataCounter += 1
@@ -344,10 +349,14 @@ Partial Public Class oTerminal
                 End If
             End While
             my_Socket.Close()
+            If ReceDataCounter >= 100 Then Throw New SocketException(CInt(SocketError.TimedOut))
             __Result = ReturnBuffer(7)
             RetAllLog_B = ReturnBuffer
         Catch exp As SocketException
+            __Result = -5
             RetAllLog_B = ReturnBuffer
+        Finally
+            my_Socket.Close()
         End Try
 
     End Function
@@ -414,7 +423,7 @@ Partial Public Class oTerminal
                     AllLogRecLen += recLen
                     System.Threading.Thread.Sleep(200)
                 Else
-                    If AllLogRecLen >= i Then
+                    If AllLogRecLen >= 8 AndAlso AllLogRecLen >= ReturnBuffer(2) * 16777216L + ReturnBuffer(3) * 65536L + ReturnBuffer(4) * 256L + ReturnBuffer(5) Then
                         Exit While
                     End If
                     ReceDataCounter += 1
@@ -422,10 +431,14 @@ Partial Public Class oTerminal
                 End If
             End While
             my_Socket.Close()
+            If ReceDataCounter >= 100 Then Throw New SocketException(CInt(SocketError.TimedOut))
             __Result = ReturnBuffer(7)
             RetAllNoACKLogB = ReturnBuffer
         Catch exp As SocketException
+            __Result = -5
             RetAllNoACKLogB = ReturnBuffer
+        Finally
+            my_Socket.Close()
         End Try
 
     End Function

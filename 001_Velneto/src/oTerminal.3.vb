@@ -170,10 +170,12 @@ Partial Public Class oTerminal
 
         Catch ex As SocketException
 
-            ' __Result is not updated on a socket error, so it still holds the status from an
-            ' earlier call.
+            __Result = -5
             SetDateToTerminal = False
             Exit Function
+
+        Finally
+            socketClient.Close()
 
         End Try
 
@@ -302,9 +304,13 @@ Partial Public Class oTerminal
 
         Catch ex As SocketException
 
+            __Result = -5
             '傳回-1表示執行失敗.
             QueryTimeOfTheTerminal = "-1"
             Exit Function
+
+        Finally
+            socketClient.Close()
 
         End Try
 
@@ -449,8 +455,12 @@ Partial Public Class oTerminal
 
         Catch ex As SocketException
 
+            __Result = -5
             SetTimeToTerminal = False
             Exit Function
+
+        Finally
+            socketClient.Close()
 
         End Try
 
@@ -582,8 +592,12 @@ Partial Public Class oTerminal
 
         Catch ex As SocketException
 
+            __Result = -5
             ChangeTerminalID = False
             Exit Function
+
+        Finally
+            socketClient.Close()
 
         End Try
 
@@ -706,8 +720,12 @@ Partial Public Class oTerminal
 
         Catch ex As SocketException
 
+            __Result = -5
             TerminalReboot = False
             Exit Function
+
+        Finally
+            socketClient.Close()
 
         End Try
 

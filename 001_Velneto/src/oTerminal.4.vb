@@ -164,8 +164,8 @@ Partial Public Class oTerminal
         End Select
 
         Try
-            ' Timeout and buffer size are set before Connect so they also apply to the single
-            ' Receive below.
+            ' Timeout and buffer size are set before Connect so they also apply to the
+            ' ReceiveReply below.
             socket.ReceiveTimeout = __INT_ReceiveTimeOut
             socket.ReceiveBufferSize = 512
             socket.Connect(IPAddress, Port)
@@ -261,8 +261,10 @@ Partial Public Class oTerminal
             End If
 
         Catch ex As SocketException
-            ' On a socket error __Result keeps its earlier value.
+            __Result = -5
             SetFunctionKeyDEF = False
+        Finally
+            socket.Close()
         End Try
 
     End Function
@@ -483,7 +485,10 @@ Partial Public Class oTerminal
             End If
 
         Catch ex As SocketException
+            __Result = -5
             DeleteFunctionKey = False
+        Finally
+            socket.Close()
         End Try
 
     End Function

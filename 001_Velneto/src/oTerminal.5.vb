@@ -87,8 +87,7 @@ Partial Public Class oTerminal
                 End If
             End If
             ' Byte 7 of the reply is the terminal's status, and 0 means success. A socket error,
-            ' including a receive timeout, skips this line and leaves __Result holding whatever it
-            ' held before.
+            ' including a receive timeout, skips this line and sets __Result to -5.
             __Result = bBuffer(7)
             If bBuffer(7) = 0 Then
                 ChangeTerminalPassword = True
@@ -96,7 +95,10 @@ Partial Public Class oTerminal
                 ChangeTerminalPassword = False
             End If
         Catch ex As System.Net.Sockets.SocketException
+            __Result = -5
             ChangeTerminalPassword = False
+        Finally
+            SocketClient.Close()
         End Try
     End Function
 
@@ -163,7 +165,10 @@ Partial Public Class oTerminal
                 CheckSecurityLevel = -1
             End If
         Catch ex As System.Net.Sockets.SocketException
+            __Result = -5
             CheckSecurityLevel = -1
+        Finally
+            SocketClient.Close()
         End Try
     End Function
 
@@ -232,7 +237,10 @@ Partial Public Class oTerminal
                 AdjustSecurityLevel = False
             End If
         Catch ex As System.Net.Sockets.SocketException
+            __Result = -5
             AdjustSecurityLevel = False
+        Finally
+            SocketClient.Close()
         End Try
     End Function
 
@@ -311,7 +319,10 @@ Partial Public Class oTerminal
                 DuplicateFPEnrolled = False
             End If
         Catch ex As System.Net.Sockets.SocketException
+            __Result = -5
             DuplicateFPEnrolled = False
+        Finally
+            SocketClient.Close()
         End Try
     End Function
 
@@ -384,8 +395,11 @@ Partial Public Class oTerminal
             End If
 
         Catch ex As System.Net.Sockets.SocketException
+            __Result = -5
             GetTerminalPassword = "-1"
 
+        Finally
+            SocketClient.Close()
         End Try
     End Function
 
@@ -493,7 +507,10 @@ Partial Public Class oTerminal
                 SetSystemParameter = False
             End If
         Catch ex As System.Net.Sockets.SocketException
+            __Result = -5
             SetSystemParameter = False
+        Finally
+            SocketClient.Close()
         End Try
 
     End Function

@@ -123,7 +123,10 @@ Partial Public Class oTerminal
                 GetSystemParameter = myArray
             End If
         Catch ex As Net.Sockets.SocketException
+            __Result = -5
             GetSystemParameter = myArray
+        Finally
+            objSocket.Close()
         End Try
     End Function
 
@@ -237,7 +240,10 @@ Partial Public Class oTerminal
                 SetWEBLogOnPassword = False
             End If
         Catch ex As Net.Sockets.SocketException
+            __Result = -5
             SetWEBLogOnPassword = False
+        Finally
+            objSocket.Close()
         End Try
     End Function
 
@@ -324,7 +330,10 @@ Partial Public Class oTerminal
                 GetWEBLogOnPassword = "-1"
             End If
         Catch ex As Net.Sockets.SocketException
+            __Result = -5
             GetWEBLogOnPassword = "-1"
+        Finally
+            objSocket.Close()
         End Try
     End Function
 #End Region
@@ -333,9 +342,9 @@ Partial Public Class oTerminal
     Public Function SetAdministratorID(ByVal nCount As Integer, ByVal IDList() As Int32) As Boolean
         Dim RecBuffer(512) As Byte
         Dim objSocket As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
-        ' byID is sized before nCount is checked. nCount = 0 gives an empty array and a frame with
-        ' no IDs.
-        Dim byID(nCount * 4 - 1) As Byte
+        ' byID is sized before nCount is checked, so a negative count sizes it as 0. nCount = 0
+        ' gives an empty array and a frame with no IDs.
+        Dim byID(Math.Max(nCount, 0) * 4 - 1) As Byte
         Dim i As Integer
         If nCount < 0 Or nCount > 5 Then
             SetAdministratorID = False
@@ -353,7 +362,12 @@ Partial Public Class oTerminal
 
         For i = 0 To nCount - 1
             ' Each ID fills four bytes at i*4 to i*4+3, so three IDs give 12 bytes and a frame of
-            ' 11 + 12 = 23 bytes, or 29 with a key.
+            ' 11 + 12 = 23 bytes, or 29 with a key. A negative ID does not fit and is rejected.
+            If IDList(i) < 0 Then
+                SetAdministratorID = False
+                __Result = -9
+                Exit Function
+            End If
             CalcIntToNByte(IDList(i), byID, i * 4, i * 4 + 3)
         Next
 
@@ -419,7 +433,10 @@ Partial Public Class oTerminal
                 SetAdministratorID = False
             End If
         Catch ex As Net.Sockets.SocketException
+            __Result = -5
             SetAdministratorID = False
+        Finally
+            objSocket.Close()
         End Try
     End Function
 #End Region
@@ -497,7 +514,10 @@ Partial Public Class oTerminal
                 GetAdministratorID = byID
             End If
         Catch ex As Net.Sockets.SocketException
+            __Result = -5
             GetAdministratorID = byID
+        Finally
+            objSocket.Close()
         End Try
     End Function
 #End Region

@@ -36,7 +36,8 @@ Partial Public Class oTerminal
                 rSaveConfiguration(8) = CheckSum(rSaveConfiguration, UBound(rSaveConfiguration))
                 rSaveConfiguration(9) = 3
                 sock.Send(rSaveConfiguration)
-                ' Only one Receive call is made, so byte 7 is taken from whatever arrives first.
+                ' ReceiveReply reads the whole reply; a connection that ends first raises
+                ' SocketException.
                 ReceiveReply(sock, aConfigTemplate)
                 sock.Close()
             Else
@@ -78,7 +79,10 @@ Partial Public Class oTerminal
             End If
 
         Catch ex As SocketException
+            __Result = -5
             Return False
+        Finally
+            sock.Close()
         End Try
     End Function
 
@@ -92,7 +96,8 @@ Partial Public Class oTerminal
     ''' </returns>
     Public Function GetUserIDList() As Array
         ' Returns the IDs as Long values. It returns Nothing when the key is malformed, the device
-        ' reports an error, the length does not fit, or the socket fails.
+        ' reports an error, the length does not fit, fewer than 8 bytes arrive, or the socket
+        ' fails.
         Dim aRPacket(0) As Byte
         Dim aPacket(20480) As Byte
         Dim t1 As Integer
@@ -174,6 +179,11 @@ Partial Public Class oTerminal
                 Loop
                 sock.Close()
             End If
+            ' Fewer than 8 bytes in the polling window fails like a socket error.
+            If t1 < 8 Then
+                __Result = -5
+                Return DirectCast(Nothing, Array)
+            End If
             __Result = aRPacket(7)
 
             If aRPacket(7) = 0 Then
@@ -215,11 +225,14 @@ Partial Public Class oTerminal
             End If
 
         Catch ex As SocketException
+            __Result = -5
 
             ' Only this method shows a message box on a socket error. The box blocks the calling
             ' thread until it is dismissed, and then Nothing is returned.
             MsgBox(ex.Message)
             Return DirectCast(Nothing, Array)
+        Finally
+            sock.Close()
         End Try
     End Function
 
@@ -293,7 +306,10 @@ Partial Public Class oTerminal
             End If
 
         Catch ex As SocketException
+            __Result = -5
             Return "-1"
+        Finally
+            sock.Close()
         End Try
     End Function
     ''' <summary>
@@ -311,7 +327,7 @@ Partial Public Class oTerminal
         Dim rDummy(0) As Byte
         Dim sock As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
 
-        If nCount < 1 Then
+        If nCount < 1 Or nCount > 255 Then
             __Result = -9
             Return False
         End If
@@ -390,7 +406,10 @@ Partial Public Class oTerminal
             Return False
 
         Catch ex As SocketException
+            __Result = -5
             Return False
+        Finally
+            sock.Close()
         End Try
     End Function
 
@@ -407,6 +426,11 @@ Partial Public Class oTerminal
         Dim aConfigTemplate(512) As Byte
         Dim sock As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
 
+        If idxGroup < 0 Or idxGroup > 255 Then
+            __Result = -9
+            Return False
+        End If
+
         Try
             sock.ReceiveTimeout = __INT_ReceiveTimeOut
             sock.ReceiveBufferSize = 512
@@ -419,7 +443,7 @@ Partial Public Class oTerminal
                 CalcIntToNByte(11, rDeleteOneGroup, 2, 5)
                 rDeleteOneGroup(6) = TerminalID
                 rDeleteOneGroup(7) = &HB8
-                ' The group index is sent in one byte, so it must lie between 0 and 255.
+                ' The group index is sent in one byte; values outside 0 to 255 are rejected above.
                 rDeleteOneGroup(8) = idxGroup
                 rDeleteOneGroup(9) = CheckSum(rDeleteOneGroup, UBound(rDeleteOneGroup))
                 rDeleteOneGroup(10) = 3
@@ -459,7 +483,10 @@ Partial Public Class oTerminal
             Return False
 
         Catch ex As SocketException
+            __Result = -5
             Return False
+        Finally
+            sock.Close()
         End Try
     End Function
 

@@ -34,8 +34,8 @@ Partial Public Class oTerminal
                 SendBuffer(8) = CType(CheckSum(SendBuffer, UBound(SendBuffer)), Byte)
                 SendBuffer(9) = 3
                 Socket_Terminal.Send(SendBuffer)
-                ' Only one Receive is made per command. Bytes that arrive after that read are
-                ' never examined.
+                ' ReceiveReply reads the whole reply; a connection that ends first raises
+                ' SocketException.
                 ReceiveReply(Socket_Terminal, Receive_Data)
                 Socket_Terminal.Close()
             Else
@@ -69,7 +69,7 @@ Partial Public Class oTerminal
             End If
 
             ' Offset 7 of the reply holds the terminal's result code. After a SocketException,
-            ' __Result keeps its earlier value.
+            ' __Result is -5.
             __Result = Receive_Data(7)
             If Receive_Data(7) = 0 Then
                 Return True
@@ -78,7 +78,10 @@ Partial Public Class oTerminal
             End If
 
         Catch exp As SocketException
+            __Result = -5
             Return False
+        Finally
+            Socket_Terminal.Close()
         End Try
     End Function
 
@@ -94,6 +97,11 @@ Partial Public Class oTerminal
         Dim Receive_Data(512) As Byte
         Dim i As Integer
 
+        If nIndex < 0 Or nIndex > 255 Then
+            __Result = -9
+            Return Nothing
+        End If
+
         Try
             Socket_Terminal.ReceiveTimeout = __INT_ReceiveTimeOut
             Socket_Terminal.ReceiveBufferSize = 512
@@ -106,8 +114,7 @@ Partial Public Class oTerminal
                 Me.CalcIntToNByte(11, SendBuffer, 2, 5)
                 SendBuffer(6) = CType(TerminalID, Byte)
                 SendBuffer(7) = &HD8
-                ' nIndex must lie in 0 to 255. Outside that range, CType throws OverflowException,
-                ' and this method does not catch it.
+                ' nIndex is sent in one byte; values outside 0 to 255 are rejected above with -9.
                 SendBuffer(8) = CType(nIndex, Byte)
                 SendBuffer(9) = CType(CheckSum(SendBuffer, UBound(SendBuffer)), Byte)
                 SendBuffer(10) = 3
@@ -155,7 +162,10 @@ Partial Public Class oTerminal
             End If
 
         Catch exp As System.Net.Sockets.SocketException
+            __Result = -5
             Return Nothing
+        Finally
+            Socket_Terminal.Close()
         End Try
     End Function
 
@@ -172,7 +182,7 @@ Partial Public Class oTerminal
 
         ' Bad counts are rejected before connecting, with __Result set to -9. A TimeZone of
         ' Nothing throws NullReferenceException at the length check, outside the Try.
-        If nCount < 1 Then
+        If nCount < 1 Or nCount > 255 Then
             AddTimeZone = False
             __Result = -9
             Exit Function
@@ -197,8 +207,7 @@ Partial Public Class oTerminal
                 Me.CalcIntToNByte(11 + (nCount * 40), SendBuffer, 2, 5)
                 SendBuffer(6) = CType(TerminalID, Byte)
                 SendBuffer(7) = &HA7
-                ' nCount is sent as one byte, so it must not exceed 255. CType throws
-                ' OverflowException above that.
+                ' nCount is sent as one byte, so counts above 255 are rejected above.
                 SendBuffer(8) = CType(nCount, Byte)
                 ' Records are copied in order, so TimeZone byte 0 lands at offset 9, or at offset
                 ' 15 in the keyed frame.
@@ -247,7 +256,10 @@ Partial Public Class oTerminal
             End If
 
         Catch exp As SocketException
+            __Result = -5
             Return False
+        Finally
+            Socket_Terminal.Close()
         End Try
     End Function
     ''' <summary>
@@ -261,7 +273,7 @@ Partial Public Class oTerminal
         Dim Receive_Data(512) As Byte
         Dim i As Integer
 
-        If nCount < 1 Then
+        If nCount < 1 Or nCount > 255 Then
             AddTimeZone_16 = False
             __Result = -9
             Exit Function
@@ -329,7 +341,10 @@ Partial Public Class oTerminal
             End If
 
         Catch exp As SocketException
+            __Result = -5
             Return False
+        Finally
+            Socket_Terminal.Close()
         End Try
     End Function
     ''' <summary>
@@ -341,6 +356,12 @@ Partial Public Class oTerminal
         Dim SendBuffer() As Byte
         Dim SendBuffer2() As Byte
         Dim Receive_Data(512) As Byte
+
+        If nIndex < 0 Or nIndex > 255 Then
+            DeleteOneTimeZone = False
+            __Result = -9
+            Exit Function
+        End If
 
         Try
             Socket_Terminal.ReceiveTimeout = __INT_ReceiveTimeOut
@@ -394,7 +415,10 @@ Partial Public Class oTerminal
             End If
 
         Catch exp As SocketException
+            __Result = -5
             Return False
+        Finally
+            Socket_Terminal.Close()
         End Try
     End Function
 
@@ -459,7 +483,10 @@ Partial Public Class oTerminal
             End If
 
         Catch exp As SocketException
+            __Result = -5
             Return False
+        Finally
+            Socket_Terminal.Close()
         End Try
     End Function
 

@@ -99,10 +99,13 @@ Partial Public Class oTerminal
 
 
         Catch e As System.Net.Sockets.SocketException
+            __Result = -5
 
             GetOneTimeZone = bTZ
             Exit Function
 
+        Finally
+            cSocket.Close()
         End Try
 
     End Function
@@ -182,10 +185,13 @@ Partial Public Class oTerminal
 
 
         Catch e As System.Net.Sockets.SocketException
+            __Result = -5
 
             GetOneTimeZone_16 = bTZ
             Exit Function
 
+        Finally
+            cSocket.Close()
         End Try
 
     End Function
@@ -267,10 +273,13 @@ Partial Public Class oTerminal
 
 
         Catch e As System.Net.Sockets.SocketException
+            __Result = -5
 
             GetOneTimeSet = bSet
             Exit Function
 
+        Finally
+            cSocket.Close()
         End Try
 
     End Function
@@ -372,10 +381,13 @@ Partial Public Class oTerminal
 
 
         Catch e As System.Net.Sockets.SocketException
+            __Result = -5
 
             AddTimeSet = False
             Exit Function
 
+        Finally
+            cSocket.Close()
         End Try
 
     End Function
@@ -448,10 +460,13 @@ Partial Public Class oTerminal
             End If
 
         Catch e As System.Net.Sockets.SocketException
+            __Result = -5
 
             DeleteOneTimeSet = False
             Exit Function
 
+        Finally
+            cSocket.Close()
         End Try
 
     End Function
@@ -523,10 +538,13 @@ Partial Public Class oTerminal
             End If
 
         Catch e As System.Net.Sockets.SocketException
+            __Result = -5
 
             DeleteAllTimeSet = False
             Exit Function
 
+        Finally
+            cSocket.Close()
         End Try
 
     End Function

@@ -11,8 +11,8 @@ Partial Public Class oTerminal
     Dim __AccessKey As String
     ''' <summary>
     ''' Stays -1 until a TCP request sets it. A value of -9 means the access key was not 17
-    ''' characters after trimming; otherwise it holds byte 7 of the terminal's reply, where 0 means
-    ''' success.
+    ''' characters after trimming and -5 a socket error or timeout; otherwise it holds byte 7 of
+    ''' the terminal's reply, where 0 means success.
     ''' </summary>
     Dim __Result As Integer = -1
     ''' <summary>
@@ -182,14 +182,13 @@ Partial Public Class oTerminal
         xCommand(19) = 0
         '-------------------------------------------------------------------------------------------------------    
         Dim xResult As Boolean
+        Dim udpSocket As New UdpClient
         Try
 
-            Dim udpSocket As UdpClient
             Dim ipepServer As System.Net.IPEndPoint
             Dim intRecv As Integer
             ' The UDP port is fixed at 5050; the Port property is used only by the TCP methods.
             ipepServer = New System.Net.IPEndPoint(System.Net.IPAddress.Parse(__IPAddress), 5050)
-            udpSocket = New UdpClient
             udpSocket.Connect(ipepServer)
 
             intRecv = udpSocket.Send(xCommand, 20)
@@ -223,6 +222,8 @@ Partial Public Class oTerminal
             '----------------------------------------------------------------------
         Catch ex As Exception
             xResult = False
+        Finally
+            udpSocket.Close()
         End Try
 Exit_Function:
         Return xResult
@@ -238,7 +239,7 @@ Exit_Function:
     Public Function TerminalInfo(Optional ByVal nReceTimeOut As Integer = 100) As Array
         Dim xCommand(19) As Byte
         Dim xReceiveBuf(8192) As Byte
-        Dim UDPServer As UdpClient
+        Dim UDPServer As New UdpClient
         Dim xSendByte As Integer
         Dim RetByteIndex As Integer
         Dim nDateTime As Integer
@@ -299,7 +300,6 @@ Exit_Function:
             Dim ipepServer As System.Net.IPEndPoint
             ipepServer = New System.Net.IPEndPoint(System.Net.IPAddress.Parse(__IPAddress), 5050)
 
-            UDPServer = New UdpClient
             UDPServer.Connect(ipepServer)
 
             '----------------------------------------------------------------------
@@ -432,6 +432,8 @@ Exit_Function:
 
         Catch ex As Exception
             Return SendArray
+        Finally
+            UDPServer.Close()
         End Try
     End Function
 
@@ -517,7 +519,10 @@ Exit_Function:
 
         Catch ex As SocketException
 
+            __Result = -5
             Return False
+        Finally
+            xSocket.Close()
         End Try
 
     End Function
@@ -635,7 +640,10 @@ Exit_Function:
 
         Catch ex As SocketException
 
+            __Result = -5
             Return False
+        Finally
+            xSocket.Close()
         End Try
     End Function
     ''' <summary>
@@ -731,8 +739,8 @@ Exit_Function:
             If xReceiveBuf(7) = 0 Then
 
                 ' Bytes 9 to 24 and 25 to 40 decode like the UDP text fields, double-byte codes
-                ' included, into slots 0 and 1. Only one Receive is made, so reply bytes it did
-                ' not deliver read as zero.
+                ' included, into slots 0 and 1. Bytes past the reply's frame length read as
+                ' zero.
                 For RetByteIndex = 9 To 24
                     If xReceiveBuf(RetByteIndex) > 127 Then
                         UniCodeNum = UniCodeNum + 1
@@ -833,7 +841,10 @@ Exit_Function:
 
             Return SendArray
         Catch ex As SocketException
+            __Result = -5
             Return SendArray
+        Finally
+            xSocket.Close()
         End Try
 
     End Function

@@ -372,6 +372,8 @@ Partial Public Class oTerminal
             MsgBox(ex.Message)
             __Result = -5
             Return False
+        Finally
+            conn.Close()
         End Try
 
     End Function

@@ -80,9 +80,11 @@ Partial Public Class oTerminal
                 QueryNumberOfLog = -1
             End If
         Catch e As System.Net.Sockets.SocketException
-            ' Connect, send, receive and timeout failures all end here, and none of them update
-            ' __Result.
+            __Result = -5
+            ' Connect, send, receive and timeout failures all end here.
             QueryNumberOfLog = -1
+        Finally
+            sock.Close()
         End Try
 
 
@@ -147,18 +149,26 @@ Partial Public Class oTerminal
                 DeleteAllLog = False
             End If
         Catch e As System.Net.Sockets.SocketException
+            __Result = -5
             DeleteAllLog = False
+        Finally
+            sock.Close()
         End Try
 
     End Function
     ''' <summary>
     ''' Deletes the log at idxLog with command 0x34. Returns True only on status 0; False covers bad
-    ''' key length, nonzero status and socket errors alike.
+    ''' key length or index, nonzero status and socket errors alike.
     ''' </summary>
     Public Function DeleteOneLog(ByVal idxLog As Long) As Boolean
         Dim ReceiveBuffer(512) As Byte
         Dim sock As New System.Net.Sockets.Socket(System.Net.Sockets.AddressFamily.InterNetwork, System.Net.Sockets.SocketType.Stream, System.Net.Sockets.ProtocolType.Tcp)
 
+        If idxLog < 0 Or idxLog > 4294967295L Then
+            DeleteOneLog = False
+            __Result = -9
+            Exit Function
+        End If
         Try
             sock.ReceiveTimeout = __INT_ReceiveTimeOut
             sock.ReceiveBufferSize = 512 ' Set the buffer size
@@ -212,7 +222,10 @@ Partial Public Class oTerminal
                 DeleteOneLog = False
             End If
         Catch e As System.Net.Sockets.SocketException
+            __Result = -5
             DeleteOneLog = False
+        Finally
+            sock.Close()
         End Try
 
     End Function
@@ -279,7 +292,10 @@ Partial Public Class oTerminal
             End If
 
         Catch e As System.Net.Sockets.SocketException
+            __Result = -5
             QueryMaxLogCapacity = -1
+        Finally
+            sock.Close()
         End Try
 
 
@@ -355,7 +371,10 @@ Partial Public Class oTerminal
             End If
 
         Catch e As System.Net.Sockets.SocketException
+            __Result = -5
             RetOldestNoACKLog = ByErr1
+        Finally
+            sock.Close()
         End Try
 
 
@@ -408,6 +427,7 @@ Partial Public Class oTerminal
                 mySocket.Close()
             End If
         Catch e As System.Net.Sockets.SocketException
+            __Result = -5
             MsgBox(e.Message)
         End Try
     End Sub
@@ -522,7 +542,10 @@ Partial Public Class oTerminal
             End If
 
         Catch e As System.Net.Sockets.SocketException
+            __Result = -5
             RetOldestNoACKLogB = ByErr1
+        Finally
+            sock.Close()
         End Try
 
 

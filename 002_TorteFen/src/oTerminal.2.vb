@@ -107,7 +107,10 @@ Partial Public Class oTerminal
 
             Return False
         Catch ex As SocketException
+            Me.__Result = -5
             Return False
+        Finally
+            tcpSocket.Close()
         End Try
     End Function
 
@@ -185,7 +188,10 @@ Partial Public Class oTerminal
                 Return "-1"
             End If
         Catch ex As SocketException
+            Me.__Result = -5
             Return "-1"
+        Finally
+            tcpSocket.Close()
         End Try
     End Function
 
@@ -274,7 +280,10 @@ Partial Public Class oTerminal
 
             Return False
         Catch ex As SocketException
+            Me.__Result = -5
             Return False
+        Finally
+            tcpSocket.Close()
         End Try
 
     End Function
@@ -356,7 +365,10 @@ Partial Public Class oTerminal
 
             Return False
         Catch ex As SocketException
+            Me.__Result = -5
             Return False
+        Finally
+            tcpSocket.Close()
         End Try
     End Function
 
@@ -430,7 +442,10 @@ Partial Public Class oTerminal
 
             Return False
         Catch ex As SocketException
+            Me.__Result = -5
             Return False
+        Finally
+            tcpSocket.Close()
         End Try
     End Function
 
@@ -451,6 +466,7 @@ Partial Public Class oTerminal
         ' All argument checks run before the Try, so a rejected call never connects.
         If strFKey <> "F1" And strFKey <> "F2" And strFKey <> "F3" And strFKey <> "F4" Then
             Me.__Result = -9
+            tcpSocket.Close()
             Return False
         End If
 
@@ -458,6 +474,7 @@ Partial Public Class oTerminal
         ' InvalidCastException here, which is outside the Try and before any connection.
         If strNumber <> "None" AndAlso (CInt(strNumber) <= 0 Or CInt(strNumber) > 9) Then
             Me.__Result = -9
+            tcpSocket.Close()
             Return False
         End If
 
@@ -653,7 +670,10 @@ Partial Public Class oTerminal
 
             Return False
         Catch ex As SocketException
+            Me.__Result = -5
             Return False
+        Finally
+            tcpSocket.Close()
         End Try
     End Function
 End Class

@@ -19,6 +19,7 @@ Partial Public Class oTerminal
         If strFKey <> "F1" And strFKey <> "F2" And strFKey <> "F3" And strFKey <> "F4" Then
             DeleteFunctionKey = False
             __Result = -9
+            tcpSocket.Close()
             Exit Function
         End If
 
@@ -28,6 +29,7 @@ Partial Public Class oTerminal
         If strNumber <> "None" AndAlso (CInt(strNumber) <= 0 Or CInt(strNumber) > 9) Then
             DeleteFunctionKey = False
             __Result = -9
+            tcpSocket.Close()
             Exit Function
         End If
 
@@ -167,8 +169,8 @@ Partial Public Class oTerminal
                 tcpSocket.Close()
             End If
 
-            ' The reply is taken from a single Receive. Index 7 is the status, where 0 means
-            ' success, and any data starts at index 8.
+            ' Index 7 of the reply is the status, where 0 means success, and any data starts
+            ' at index 8.
             __Result = bytIn(7)
             If bytIn(7) = &H0 Then
                 DeleteFunctionKey = True
@@ -177,7 +179,10 @@ Partial Public Class oTerminal
             End If
 
         Catch err As SocketException
+            __Result = -5
             DeleteFunctionKey = False
+        Finally
+            tcpSocket.Close()
         End Try
 
     End Function
@@ -263,7 +268,10 @@ Partial Public Class oTerminal
             End If
 
         Catch err As SocketException
+            __Result = -5
             ChangeTerminalPassword = False
+        Finally
+            tcpSocket.Close()
         End Try
 
     End Function
@@ -333,7 +341,10 @@ Partial Public Class oTerminal
             End If
 
         Catch err As SocketException
+            __Result = -5
             CheckSecurityLevel = -1
+        Finally
+            tcpSocket.Close()
         End Try
 
     End Function
@@ -411,7 +422,10 @@ Partial Public Class oTerminal
             End If
 
         Catch err As SocketException
+            __Result = -5
             AdjustSecurityLevel = False
+        Finally
+            tcpSocket.Close()
         End Try
 
     End Function
@@ -490,7 +504,10 @@ Partial Public Class oTerminal
             End If
 
         Catch err As SocketException
+            __Result = -5
             DuplicateFPEnrolled = False
+        Finally
+            tcpSocket.Close()
         End Try
 
     End Function
@@ -572,7 +589,10 @@ Partial Public Class oTerminal
             End If
 
         Catch err As SocketException
+            __Result = -5
             GetTerminalPassword = "-1"
+        Finally
+            tcpSocket.Close()
         End Try
 
     End Function

@@ -18,8 +18,8 @@ Partial Public Class oTerminal
 
     ''' <summary>
     ''' Sends one system parameter and returns True only when the reply's result code is 0. __Result
-    ''' is -9 for a rejected parameter number or access key, and otherwise holds the code the
-    ''' terminal sent back.
+    ''' is -9 for a rejected parameter number or access key, -5 for a socket error, and otherwise
+    ''' holds the code the terminal sent back.
     ''' </summary>
     Public Function SetSystemParameter(ByVal setParameter As Integer, ByVal bValue() As Byte) As Boolean '▣ Xml_Start
 
@@ -101,6 +101,7 @@ Partial Public Class oTerminal
 
                 SetSystemParameter = False
                 __Result = -9
+                socket.Close()
 
                 Exit Function
 
@@ -205,9 +206,10 @@ Partial Public Class oTerminal
             End If
 
         Catch ex As SocketException
-            ' __Result is not updated on a socket error, so it keeps whatever value an earlier
-            ' call left.
+            __Result = -5
             Return False
+        Finally
+            socket.Close()
         End Try
 
     End Function
@@ -270,6 +272,7 @@ Partial Public Class oTerminal
 
                 GetSystemParameter = Dim_You_Want_Data
                 __Result = -9
+                socket.Close()
                 Exit Function
 
         End Select
@@ -354,9 +357,12 @@ Partial Public Class oTerminal
             End If
 
         Catch ex As SocketException
+            __Result = -5
 
             Return Dim_You_Want_Data
 
+        Finally
+            socket.Close()
         End Try
 
     End Function
@@ -383,12 +389,14 @@ Partial Public Class oTerminal
         If nLevel < 0 Or nLevel > 1 Then
             SetWEBLogOnPassword = False
             __Result = -9
+            socket.Close()
             Exit Function
         End If
         '#. ID 체크
         If strID.Trim.Length = 0 Or strID.Trim.Length > 47 Then
             SetWEBLogOnPassword = False
             __Result = -9
+            socket.Close()
             Exit Function
         Else
             bTemp_Send = Encoding.ASCII.GetBytes(strID.ToCharArray)
@@ -400,6 +408,7 @@ Partial Public Class oTerminal
         If strPassword.Trim.Length = 0 Or strPassword.Trim.Length > 35 Then
             SetWEBLogOnPassword = False
             __Result = -9
+            socket.Close()
             Exit Function
         Else
             bTemp_Password = Encoding.ASCII.GetBytes(strPassword.ToCharArray)
@@ -495,7 +504,10 @@ Partial Public Class oTerminal
             End If
 
         Catch ex As SocketException
+            __Result = -5
             Return False
+        Finally
+            socket.Close()
         End Try
 
     End Function
@@ -522,6 +534,7 @@ Partial Public Class oTerminal
         If nLevel < 0 Or nLevel > 1 Then
             GetWEBLogOnPassword = "-1"
             __Result = -9
+            socket.Close()
             Exit Function
         End If
         Try
@@ -611,7 +624,10 @@ Partial Public Class oTerminal
             End If
 
         Catch ex As SocketException
+            __Result = -5
             Return "-1"
+        Finally
+            socket.Close()
         End Try
     End Function
 
@@ -636,6 +652,7 @@ Partial Public Class oTerminal
 
             SetAdministratorID = False
             __Result = -9
+            socket.Close()
 
             Exit Function
 
@@ -643,6 +660,7 @@ Partial Public Class oTerminal
 
             SetAdministratorID = False
             __Result = -9
+            socket.Close()
 
             Exit Function
 
@@ -745,7 +763,10 @@ Partial Public Class oTerminal
                 End If
 
             Catch ex As SocketException
+                __Result = -5
                 Return False
+            Finally
+                socket.Close()
             End Try
 
         End If
@@ -850,7 +871,10 @@ Partial Public Class oTerminal
             End If
 
         Catch ex As SocketException
+            __Result = -5
             Return bTemp_Send
+        Finally
+            socket.Close()
         End Try
 
     End Function
@@ -933,7 +957,10 @@ ProtocolType.Tcp)
             End If
 
         Catch ex As SocketException
+            __Result = -5
             Return False
+        Finally
+            socket.Close()
         End Try
 
     End Function

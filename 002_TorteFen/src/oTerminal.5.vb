@@ -82,15 +82,17 @@ Partial Public Class oTerminal
             End If
 
         Catch ex As System.Net.Sockets.SocketException
-            ' Only socket errors become False here; __Result is not updated on this path.
+            __Result = -5
             DeleteAllTimeZone = False
+        Finally
+            TCPSocket.Close()
         End Try
     End Function
 
     ''' <summary>
-    ''' Returns 9 bytes with &amp;HFF first when the key is rejected or a socket error occurs,
-    ''' otherwise 40 bytes copied from reply offsets 9 to 48, so callers can tell the cases apart by
-    ''' length.
+    ''' Returns 9 bytes with &amp;HFF first when the key is rejected, a socket error occurs or the
+    ''' status is not 0, otherwise 40 bytes copied from reply offsets 9 to 48, so callers can tell
+    ''' the cases apart by length.
     ''' </summary>
     Public Function GetOneTimeZone(ByVal nIndex As Integer) As Object
         Dim ReceivedBuffer(512) As Byte
@@ -149,9 +151,7 @@ Partial Public Class oTerminal
                 TCPSocket.Close()
             End If
             __Result = ReceivedBuffer(7)
-            ' ReceivedBuffer always has 513 elements, so this test does not depend on how many
-            ' bytes arrived, and the copy runs after every completed Receive.
-            If (ReceivedBuffer.Length > 11) Then
+            If (ReceivedBuffer(7) = 0) Then
                 ' ReturnBuffer has 9 elements at this point, so it is always reallocated to 40
                 ' zeroed bytes before the copy.
                 If (ReturnBuffer.Length < 40) Then ReDim ReturnBuffer(39)
@@ -164,7 +164,10 @@ Partial Public Class oTerminal
             End If
 
         Catch ex As System.Net.Sockets.SocketException
+            __Result = -5
             GetOneTimeZone = ReturnBuffer
+        Finally
+            TCPSocket.Close()
         End Try
     End Function
 
@@ -185,6 +188,7 @@ Partial Public Class oTerminal
         If (nCount < 1) Then
             AddTimeSet = False
             __Result = -9
+            TCPSocket.Close()
             Exit Function
         End If
 
@@ -193,6 +197,7 @@ Partial Public Class oTerminal
         If TimeSet.Length <> nCount * 5 Then
             AddTimeSet = False
             __Result = -9
+            TCPSocket.Close()
             Exit Function
         End If
 
@@ -259,7 +264,10 @@ Partial Public Class oTerminal
             End If
 
         Catch ex As System.Net.Sockets.SocketException
+            __Result = -5
             AddTimeSet = False
+        Finally
+            TCPSocket.Close()
         End Try
     End Function
     ''' <summary>
@@ -320,7 +328,10 @@ Partial Public Class oTerminal
                 DeleteOneTimeSet = False
             End If
         Catch ex As System.Net.Sockets.SocketException
+            __Result = -5
             DeleteOneTimeSet = False
+        Finally
+            TCPSocket.Close()
         End Try
     End Function
     ''' <summary>
@@ -379,7 +390,10 @@ Partial Public Class oTerminal
                 DeleteAllTimeSet = False
             End If
         Catch ex As System.Net.Sockets.SocketException
+            __Result = -5
             DeleteAllTimeSet = False
+        Finally
+            TCPSocket.Close()
         End Try
     End Function
     ''' <summary>
@@ -395,6 +409,7 @@ Partial Public Class oTerminal
         If nDoor < 1 Or nDoor > 9 Then
             DoorSetting = False
             __Result = -9
+            TCPSocket.Close()
             Exit Function
         End If
 
@@ -500,13 +515,16 @@ Partial Public Class oTerminal
             End If
 
         Catch ex As System.Net.Sockets.SocketException
+            __Result = -5
             DoorSetting = False
+        Finally
+            TCPSocket.Close()
         End Try
     End Function
     ''' <summary>
     ''' Always returns 36 bytes. They stay zero unless the reply has &amp;H31 at byte 5, so an
     ''' all-zero result may come from a rejected door, a rejected key, a socket error or an
-    ''' unexpected reply. Result is -9 for the first two.
+    ''' unexpected reply. Result is -9 for the first two and -5 for a socket error.
     ''' </summary>
     Public Function GetDoorSetting(ByVal nDoor As Integer) As Object
         Dim ReceivedBuffer(512) As Byte
@@ -517,6 +535,7 @@ Partial Public Class oTerminal
         If (nDoor < 1 Or nDoor > 9) Then
             GetDoorSetting = ReturnBuffer
             __Result = -9
+            TCPSocket.Close()
             Exit Function
         End If
 
@@ -581,7 +600,10 @@ Partial Public Class oTerminal
             End If
 
         Catch ex As System.Net.Sockets.SocketException
+            __Result = -5
             GetDoorSetting = ReturnBuffer
+        Finally
+            TCPSocket.Close()
         End Try
     End Function
 

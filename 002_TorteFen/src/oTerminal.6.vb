@@ -113,8 +113,11 @@ Partial Public Class oTerminal
             End If
 
         Catch erro As SocketException
+            __Result = -5
             SetSecurityByPass = False
             Exit Function
+        Finally
+            oSocket.Close()
         End Try
 
     End Function
@@ -194,8 +197,11 @@ Partial Public Class oTerminal
             End If
 
         Catch erro As SocketException
+            __Result = -5
             GetSecurityByPass = result
             Exit Function
+        Finally
+            oSocket.Close()
         End Try
 
     End Function
@@ -205,9 +211,9 @@ Partial Public Class oTerminal
         Dim byteData(512) As Byte
         Dim oSocket As New Socket(AddressFamily.InterNetwork, SocketType.Stream, _
              ProtocolType.Tcp)
-        ' Only event types 0 to 5 are accepted. HoldTime has no range check here and is written
-        ' into a single byte.
-        If EventType < 0 Or EventType > 5 Then
+        ' Only event types 0 to 5 are accepted. HoldTime is written into a single byte, so it
+        ' must be 0 to 255.
+        If EventType < 0 Or EventType > 5 Or HoldTime < 0 Or HoldTime > 255 Then
             SetBF20RelayTrigger = False
             __Result = -9
             Exit Function
@@ -287,8 +293,11 @@ Partial Public Class oTerminal
             End If
 
         Catch erro As SocketException
+            __Result = -5
             SetBF20RelayTrigger = False
             Exit Function
+        Finally
+            oSocket.Close()
         End Try
 
     End Function
@@ -366,8 +375,11 @@ Partial Public Class oTerminal
             End If
 
         Catch erro As SocketException
+            __Result = -5
             GetAllBF20RelayTrigger = result
             Exit Function
+        Finally
+            oSocket.Close()
         End Try
 
     End Function
@@ -452,8 +464,11 @@ Partial Public Class oTerminal
                 Exit Function
             End If
         Catch erro As SocketException
+            __Result = -5
             SetDoorAntiPassback = False
             Exit Function
+        Finally
+            oSocket.Close()
         End Try
     End Function
     Public Function GetDoorAntiPassback()
@@ -534,10 +549,13 @@ Partial Public Class oTerminal
             End If
 
         Catch erro As SocketException
+            __Result = -5
 
             GetDoorAntiPassback = result
             Exit Function
 
+        Finally
+            oSocket.Close()
         End Try
 
     End Function
@@ -616,8 +634,11 @@ Partial Public Class oTerminal
             End If
 
         Catch erro As SocketException
+            __Result = -5
             SetDualDoorInterlocking = False
             Exit Function
+        Finally
+            oSocket.Close()
         End Try
 
     End Function
@@ -691,8 +712,11 @@ Partial Public Class oTerminal
             End If
 
         Catch erro As SocketException
+            __Result = -5
             GetDualDoorInterlocking = -1
             Exit Function
+        Finally
+            oSocket.Close()
         End Try
 
     End Function

@@ -133,9 +133,12 @@ Partial Public Class oTerminal
 
 
         Catch ex As SocketException
+            __Result = -5
 
             SetAntiDuress = False
 
+        Finally
+            Sock.Close()
         End Try
 
     End Function
@@ -215,8 +218,11 @@ Partial Public Class oTerminal
             End If
 
         Catch ex As SocketException
+            __Result = -5
 
             GetAntiDuress = byAntiDuress
+        Finally
+            Sock.Close()
         End Try
 
     End Function
@@ -293,14 +299,18 @@ Partial Public Class oTerminal
             End If
 
         Catch ex As SocketException
+            __Result = -5
 
             GetDoorStatus = byDoorStatus
+        Finally
+            Sock.Close()
         End Try
 
     End Function
     ''' <summary>
     ''' Sends command 191 to switch relay RelayNo (1-2) of door nDoor (1-9); Action True sends 1,
-    ''' False sends 0. Returns reply byte 7, or -1 on a wrong-length key or a socket error.
+    ''' False sends 0. Returns reply byte 7, or -1 on an out-of-range door or relay, a wrong-length
+    ''' key or a socket error.
     ''' </summary>
     Public Function BF20RelayControl(nDoor As Integer, RelayNo As Integer, Action As Boolean) As Integer
 
@@ -312,13 +322,13 @@ Partial Public Class oTerminal
         ' Range checks run before Connect, so out-of-range values never reach the terminal and
         ' __Result becomes -9.
         If (nDoor < 1) Or (nDoor > 9) Then
-            BF20RelayControl = Nothing
+            BF20RelayControl = -1
             __Result = -9
             Exit Function
         End If
 
         If (RelayNo < 1) Or (RelayNo > 2) Then
-            BF20RelayControl = Nothing
+            BF20RelayControl = -1
             __Result = -9
             Exit Function
         End If
@@ -400,9 +410,12 @@ Partial Public Class oTerminal
             BF20RelayControl = byInDat(7)
 
         Catch ex As SocketException
+            __Result = -5
 
             BF20RelayControl = -1
 
+        Finally
+            Sock.Close()
         End Try
 
     End Function
@@ -422,7 +435,7 @@ Partial Public Class oTerminal
 
         ReDim nLength(0)
 
-        If nCount < 1 Then
+        If nCount < 1 Or nCount > 255 Then
             AddHoliday = False
             __Result = -9
             Exit Function
@@ -515,16 +528,19 @@ Partial Public Class oTerminal
             End If
 
         Catch ex As SocketException
+            __Result = -5
 
             AddHoliday = False
 
+        Finally
+            Sock.Close()
         End Try
 
     End Function
 
     ''' <summary>
-    ''' Sends command 186 with HolidayIdx as one byte. No range check is made, so it must fit in
-    ''' 0-255.
+    ''' Sends command 186 with HolidayIdx as one byte. An index outside 0-255 returns False with
+    ''' __Result -9 before anything is sent.
     ''' </summary>
     Public Function DeleteOneHoliday(HolidayIdx As Integer) As Boolean
 
@@ -532,6 +548,12 @@ Partial Public Class oTerminal
         Dim Sock As Socket
 
         Sock = New Socket(AddressFamily.InterNetwork, SocketType.Stream, System.Net.Sockets.ProtocolType.Tcp)
+
+        If HolidayIdx < 0 Or HolidayIdx > 255 Then
+            DeleteOneHoliday = False
+            __Result = -9
+            Exit Function
+        End If
 
         Try
 
@@ -591,9 +613,12 @@ Partial Public Class oTerminal
             End If
 
         Catch ex As SocketException
+            __Result = -5
 
             DeleteOneHoliday = False
 
+        Finally
+            Sock.Close()
         End Try
 
     End Function
@@ -660,16 +685,19 @@ Partial Public Class oTerminal
             End If
 
         Catch ex As SocketException
+            __Result = -5
 
             DeleteAllHoliday = False
 
+        Finally
+            Sock.Close()
         End Try
 
 
     End Function
     ''' <summary>
     ''' Sends command 218 and returns the holiday records as a Byte() inside an Object, or Nothing
-    ''' on a wrong-length key or a socket error.
+    ''' on a wrong-length key, a non-zero status or a socket error.
     ''' </summary>
     Public Function GetAllHoliday() As Object
 
@@ -734,7 +762,7 @@ Partial Public Class oTerminal
 
             __Result = byInDat(7)
 
-            If byInDat.Length > 11 Then
+            If byInDat(7) = 0 Then
 
                 ' Reply byte 9 is the record count, and the 23-byte records start at byte 10. Byte
                 ' * Integer widens to Integer, so 255 * 23 = 5865 does not overflow. A count of 0
@@ -753,8 +781,11 @@ Partial Public Class oTerminal
             End If
 
         Catch ex As SocketException
+            __Result = -5
 
             GetAllHoliday = byHoliday
+        Finally
+            Sock.Close()
         End Try
 
     End Function

@@ -76,15 +76,17 @@ Partial Public Class oTerminal
         Dim STR_SEND() As Byte
         Dim intCount As Integer
 
-        ' These rejections set __Result to -9. Negative values pass this check, yet every index
-        ' and mode is later stored in one byte, so each must be 0 to 255.
+        ' These rejections set __Result to -9. Every index and mode is later stored in one byte,
+        ' so each must be 0 to 255.
         If CardID.Trim.Length > 10 Or _
            FirstName.Trim.Length > 15 Or _
            LastName.Trim.Length > 15 Or _
            EmployeeID.Trim.Length > 15 Or _
-           idxGroup > 255 Or _
-           WorkMode > 6 Or _
-           RegisterMode > 4 Then
+           idxGroup < 0 Or idxGroup > 255 Or _
+           idxDesignation < 0 Or idxDesignation > 255 Or _
+           idxDepartment < 0 Or idxDepartment > 255 Or _
+           WorkMode < 0 Or WorkMode > 6 Or _
+           RegisterMode < 0 Or RegisterMode > 4 Then
             RegUserData = False
             __Result = -9
             Exit Function
@@ -101,10 +103,10 @@ Partial Public Class oTerminal
 
         Dim tmpCardID As Long
 
-        ' The card number is sent as four bytes through a UInt32 conversion, so it must be numeric
-        ' and lie between 0 and 4294967295.
+        ' The card number is sent as four bytes, so CUInt rejects anything that is not numeric or
+        ' not between 0 and 4294967295.
         Try
-            tmpCardID = CLng(CardID)
+            tmpCardID = CUInt(CardID)
         Catch ex As Exception
 
             RegUserData = False
@@ -496,8 +498,8 @@ Partial Public Class oTerminal
             'Set Result
             __Result = STR_ARRAY(7)
 
-            ' A single Receive reads up to 513 bytes. Byte 7 holds the terminal's result code, and
-            ' only 0 counts as success.
+            ' The reply is read into the 513-byte buffer. Byte 7 holds the terminal's result code,
+            ' and only 0 counts as success.
             Select Case STR_ARRAY(7)
 
                 Case Is = 0
@@ -508,8 +510,10 @@ Partial Public Class oTerminal
             End Select
 
         Catch ex As SocketException
-            ' __Result is not updated on this path.
+            __Result = -5
             Return False
+        Finally
+            m_clientSocket.Close()
         End Try
 
     End Function
@@ -550,7 +554,7 @@ Partial Public Class oTerminal
 
 
         Try
-            tmpCardID = CLng(CardID)
+            tmpCardID = CUInt(CardID)
         Catch ex As Exception
             GetUserData = err_code
             __Result = -9
@@ -580,8 +584,7 @@ Partial Public Class oTerminal
 
                 'Send Data
                 m_clientSocket.Send(STR_SEND)
-                ' A single Receive returns only bytes already arrived, and this pause gives the
-                ' record time to arrive in full. The keyed path below has no pause.
+                ' ReceiveReply reads the whole record on both paths; only this one pauses first.
                 System.Threading.Thread.Sleep(500)
                 'Receive Allow Data
                 ReceiveReply(m_clientSocket, STR_ARRAY)
@@ -659,7 +662,10 @@ Partial Public Class oTerminal
             End Select
 
         Catch ex As SocketException
+            __Result = -5
             Return (err_code)
+        Finally
+            m_clientSocket.Close()
         End Try
 
     End Function
@@ -689,9 +695,8 @@ Partial Public Class oTerminal
 
         strEncoding = Encoding.Default
 
-        ' Only a negative index is rejected here. An index above 255 does not fit the byte at
-        ' offset 8 or 14.
-        If idxDepartment < 0 Or Department.Trim.Length > 15 Then
+        ' The index goes into the byte at offset 8 or 14, so it must be 0 to 255.
+        If idxDepartment < 0 Or idxDepartment > 255 Or Department.Trim.Length > 15 Then
             AddDepartment = False
             __Result = -9
             Exit Function
@@ -781,8 +786,10 @@ Partial Public Class oTerminal
             End Select
 
         Catch ex As SocketException
-            ' __Result is not updated on this path.
+            __Result = -5
             Return False
+        Finally
+            m_clientSocket.Close()
         End Try
 
     End Function

@@ -13,12 +13,16 @@ Partial Public Class oTerminal
         Dim rep(512) As Byte
         Dim s As New System.Net.Sockets.Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
 
+        If idxDepartment < 0 Or idxDepartment > 255 Then
+            DeleteOneDepartment = False
+            Me.__Result = -9
+            Exit Function
+        End If
         Try
             ' A timeout of 0 makes Receive wait without limit. An expired timeout arrives as a
             ' SocketException, and the call then returns False.
             s.ReceiveTimeout = Me.__INT_ReceiveTimeOut
-            ' This sizes the socket's own buffer. The reply is read by one Receive into rep, and
-            ' bytes arriving after that call are not read.
+            ' This sizes the socket's own buffer. ReceiveReply reads the whole reply into rep.
             s.ReceiveBufferSize = 512
             s.Connect(Me.IPAddress, Me.Port)
             ' Nothing compares equal to "" in Visual Basic, so an unset key also selects the short
@@ -34,8 +38,8 @@ Partial Public Class oTerminal
 
                 D(6) = CByte(Me.TerminalID)   'номер автомата
                 D(7) = &HBD        'код команды
-                ' CByte raises OverflowException outside 0 to 255, and only SocketException is
-                ' caught, so such an index reaches the caller.
+                ' CByte raises OverflowException outside 0 to 255, so such an index is refused
+                ' with -9 before connecting.
                 D(8) = CByte(idxDepartment) ' код отдела
                 ' Every other byte must be set before this call, since CheckSum sees the frame as
                 ' it is now; this slot and the end byte are still zero.
@@ -86,7 +90,7 @@ Partial Public Class oTerminal
             End If
 
             ' Byte 7 of the reply is the status: 0 means done, and any other value is kept in
-            ' __Result for the caller. After a SocketException __Result keeps its previous value.
+            ' __Result for the caller. After a SocketException __Result is -5.
             Me.__Result = rep(7)
             If rep(7) = 0 Then
                 DeleteOneDepartment = True
@@ -94,11 +98,14 @@ Partial Public Class oTerminal
                 DeleteOneDepartment = False
             End If
         Catch SE As SocketException
+            Me.__Result = -5
 
             DeleteOneDepartment = False
 
             System.Diagnostics.Debug.WriteLine(SE.Message)
 
+        Finally
+            s.Close()
         End Try
 
     End Function
@@ -166,9 +173,12 @@ Partial Public Class oTerminal
                 DeleteAllDepartment = False
             End If
         Catch SE As SocketException
+            Me.__Result = -5
             DeleteAllDepartment = False
             System.Diagnostics.Debug.WriteLine(SE.Message)
 
+        Finally
+            s.Close()
         End Try
 
     End Function
@@ -241,8 +251,11 @@ Partial Public Class oTerminal
                 Next
             End If
         Catch SE As SocketException
+            Me.__Result = -5
 
             System.Diagnostics.Debug.WriteLine(SE.Message)
+        Finally
+            s.Close()
         End Try
         ' Returns Nothing after a rejected key, a socket error or a nonzero status byte, so
         ' callers must test for Nothing first.
@@ -259,8 +272,8 @@ Partial Public Class oTerminal
         Dim resByte(14) As Byte
         Dim en As Encoding = Encoding.Default
         ' Or does not short-circuit, so a Nothing Designation throws here even when the index is
-        ' negative. Indexes above 255 pass this check and raise OverflowException in CByte below.
-        If idxDesignation < 0 Or Designation.Trim.Length > 15 Then
+        ' out of range. The index must fit the CByte below.
+        If idxDesignation < 0 Or idxDesignation > 255 Or Designation.Trim.Length > 15 Then
             AddDesignation = False
             Me.__Result = -9
             Exit Function
@@ -340,8 +353,11 @@ Partial Public Class oTerminal
                 AddDesignation = False
             End If
         Catch SE As SocketException
+            Me.__Result = -5
             AddDesignation = False
             System.Diagnostics.Debug.WriteLine(SE.Message)
+        Finally
+            s.Close()
         End Try
 
     End Function
@@ -351,6 +367,11 @@ Partial Public Class oTerminal
         Dim rep(512) As Byte
         Dim s As New System.Net.Sockets.Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
 
+        If idxDesignation < 0 Or idxDesignation > 255 Then
+            DeleteOneDesignation = False
+            Me.__Result = -9
+            Exit Function
+        End If
         Try
             s.ReceiveTimeout = Me.__INT_ReceiveTimeOut
             s.ReceiveBufferSize = 512
@@ -411,9 +432,12 @@ Partial Public Class oTerminal
                 DeleteOneDesignation = False
             End If
         Catch SE As SocketException
+            Me.__Result = -5
             DeleteOneDesignation = False
             System.Diagnostics.Debug.WriteLine(SE.Message)
 
+        Finally
+            s.Close()
         End Try
 
     End Function
@@ -480,9 +504,12 @@ Partial Public Class oTerminal
                 DeleteAllDesignation = False
             End If
         Catch SE As SocketException
+            Me.__Result = -5
             DeleteAllDesignation = False
             System.Diagnostics.Debug.WriteLine(SE.Message)
 
+        Finally
+            s.Close()
         End Try
 
     End Function
@@ -554,9 +581,12 @@ Partial Public Class oTerminal
                 Next
             End If
         Catch SE As SocketException
+            Me.__Result = -5
 
             System.Diagnostics.Debug.WriteLine(SE.Message)
 
+        Finally
+            s.Close()
         End Try
         GetAllDesignation = D
     End Function
@@ -653,8 +683,11 @@ Partial Public Class oTerminal
                 Exit Function
             End If
         Catch SE As SocketException
+            Me.__Result = -5
             RetOneLog = D
             System.Diagnostics.Debug.WriteLine(SE.Message)
+        Finally
+            s.Close()
         End Try
         RetOneLog = D
     End Function

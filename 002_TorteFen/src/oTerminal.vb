@@ -73,8 +73,8 @@ Partial Public Class oTerminal
     End Property
 
     ''' <summary>
-    ''' Holds the status byte (index 7) of the last TCP reply, or -9 when the access key had the
-    ''' wrong length. A socket error leaves the previous value in place.
+    ''' Holds the status byte (index 7) of the last TCP reply, -9 when the access key had the
+    ''' wrong length, or -5 after a socket error.
     ''' </summary>
     Public ReadOnly Property Result() As Object
         Get
@@ -224,10 +224,10 @@ Partial Public Class oTerminal
         SendByte(18) = &H0
         SendByte(19) = &H0
 
+        Dim Client As New UdpClient
         Try
             ' UDP always goes to port 5050, not to the Port property.
             Dim myRemoteEndPoint As New IPEndPoint(System.Net.IPAddress.Parse(__IPAddress), 5050)
-            Dim Client As New UdpClient
             Client.Connect(myRemoteEndPoint)
 
             '// ¶ÁÈ¡·µ»ØÊý¾Ý
@@ -257,6 +257,8 @@ Partial Public Class oTerminal
         Catch ex As Exception
             ' Any failure, including an IPAddress that does not parse, reads as not alive.
             Return False
+        Finally
+            Client.Close()
         End Try
     End Function
 
@@ -305,9 +307,9 @@ Partial Public Class oTerminal
         SendByte(19) = &H0
 
         Dim length As Integer
+        Dim Client As New UdpClient
         Try
             Dim myRemoteEndPoint As New IPEndPoint(System.Net.IPAddress.Parse(__IPAddress), 5050)
-            Dim Client As New UdpClient
             Client.Connect(myRemoteEndPoint)
             length = Client.Send(SendByte, 20)
             System.Threading.Thread.Sleep(CInt(nReceTimeOut))
@@ -417,6 +419,8 @@ Partial Public Class oTerminal
         Catch ex As Exception
             Return strInfo
 
+        Finally
+            Client.Close()
         End Try
 
         Return Nothing
@@ -513,7 +517,10 @@ Partial Public Class oTerminal
                 Return False
             End If
         Catch ex As SocketException
+            __Result = -5
             Return False
+        Finally
+            Client.Close()
         End Try
 
     End Function
@@ -590,7 +597,10 @@ Partial Public Class oTerminal
                 Return False
             End If
         Catch ex As SocketException
+            __Result = -5
             Return False
+        Finally
+            Client.Close()
         End Try
     End Function
 
@@ -665,7 +675,10 @@ Partial Public Class oTerminal
                 Return -1
             End If
         Catch ex As SocketException
+            __Result = -5
             Return -1
+        Finally
+            Client.Close()
         End Try
     End Function
 
@@ -736,7 +749,10 @@ Partial Public Class oTerminal
                 Return -1
             End If
         Catch ex As SocketException
+            __Result = -5
             Return -1
+        Finally
+            Client.Close()
         End Try
 
 
@@ -811,7 +827,10 @@ Partial Public Class oTerminal
                 Return "-1"
             End If
         Catch ex As SocketException
+            __Result = -5
             Return "-1"
+        Finally
+            Client.Close()
         End Try
     End Function
 

@@ -110,9 +110,12 @@ Partial Public Class oTerminal
             End If
 
         Catch ex As System.Net.Sockets.SocketException
+            __Result = -5
             ' Only SocketException is handled here, which covers connect failures and receive
-            ' timeouts. __Result keeps whatever value it held before.
+            ' timeouts.
             GetUserIDList = arrUID
+        Finally
+            winSock.Close()
         End Try
     End Function
 
@@ -184,7 +187,10 @@ Partial Public Class oTerminal
             End If
 
         Catch ex As System.Net.Sockets.SocketException
+            __Result = -5
             GetSerialNumber = "-1"
+        Finally
+            winSock.Close()
         End Try
     End Function
 
@@ -196,7 +202,7 @@ Partial Public Class oTerminal
 
         Dim winSock As New Socket(Net.Sockets.AddressFamily.InterNetwork, Net.Sockets.SocketType.Stream, Net.Sockets.ProtocolType.Tcp)
         ' Bad counts are rejected before connecting, with __Result = -9.
-        If nCount < 1 Then
+        If nCount < 1 Or nCount > 255 Then
             AddGroup = False
             __Result = -9
             Exit Function
@@ -221,8 +227,6 @@ Partial Public Class oTerminal
                 CalcIntToNByte(11 + nCount * 25, aSData, 2, 5)
                 aSData(6) = CByte(TerminalID)
                 aSData(7) = &HA8
-                ' An nCount above 255 makes CByte raise OverflowException, which is not caught
-                ' here.
                 aSData(8) = CByte(nCount)
                 ' Records follow the count byte directly, from offset 9, or offset 15 with the
                 ' key.
@@ -277,18 +281,25 @@ Partial Public Class oTerminal
             End If
 
         Catch ex As System.Net.Sockets.SocketException
+            __Result = -5
             AddGroup = False
+        Finally
+            winSock.Close()
         End Try
     End Function
     ''' <summary>
-    ''' idxGroup must be 0 to 255. Outside that range CByte raises OverflowException, which the
-    ''' handler does not catch.
+    ''' idxGroup must be 0 to 255 for CByte. Outside that range it returns False with __Result -9.
     ''' </summary>
     Public Function DeleteOneGroup(ByVal idxGroup As Integer) As Boolean
         Dim aRData(512) As Byte 'RCV Buffer
 
         Dim winSock As New Socket(Net.Sockets.AddressFamily.InterNetwork, Net.Sockets.SocketType.Stream, Net.Sockets.ProtocolType.Tcp)
 
+        If idxGroup < 0 Or idxGroup > 255 Then
+            DeleteOneGroup = False
+            __Result = -9
+            Exit Function
+        End If
         Try
             winSock.ReceiveTimeout = __INT_ReceiveTimeOut
             winSock.ReceiveBufferSize = 512
@@ -347,7 +358,10 @@ Partial Public Class oTerminal
             End If
 
         Catch ex As System.Net.Sockets.SocketException
+            __Result = -5
             DeleteOneGroup = False
+        Finally
+            winSock.Close()
         End Try
     End Function
 
@@ -411,13 +425,17 @@ Partial Public Class oTerminal
             End If
 
         Catch ex As System.Net.Sockets.SocketException
+            __Result = -5
             DeleteAllGroup = False
+        Finally
+            winSock.Close()
         End Try
     End Function
 
     ''' <summary>
-    ''' Returns a 25-byte group record copied from reply offset 9. A malformed key or a socket error
-    ''' returns the nine-byte default with &amp;HFF first.
+    ''' Returns a 25-byte group record copied from reply offset 9. An index outside 0 to 255, a
+    ''' malformed key, a non-zero status or a socket error returns the nine-byte default with
+    ''' &amp;HFF first.
     ''' </summary>
     Public Function GetOneGroup(ByVal nIndex As Integer) As Object
         Dim aRData(512) As Byte 'RCV Buffer
@@ -429,6 +447,11 @@ Partial Public Class oTerminal
 
         Dim winSock As New Socket(Net.Sockets.AddressFamily.InterNetwork, Net.Sockets.SocketType.Stream, Net.Sockets.ProtocolType.Tcp)
 
+        If nIndex < 0 Or nIndex > 255 Then
+            GetOneGroup = arrData
+            __Result = -9
+            Exit Function
+        End If
         Try
             winSock.ReceiveTimeout = __INT_ReceiveTimeOut
             winSock.ReceiveBufferSize = 512
@@ -480,7 +503,7 @@ Partial Public Class oTerminal
 
             Dim i As Integer
 
-            If aRData.Length > 11 Then
+            If aRData(7) = 0 Then
                 ' Grows the default array so it holds one full 25-byte record.
                 If arrData.Length < 25 Then ReDim arrData(24)
                 For i = 0 To 24
@@ -495,7 +518,10 @@ Partial Public Class oTerminal
             End If
 
         Catch ex As System.Net.Sockets.SocketException
+            __Result = -5
             GetOneGroup = arrData
+        Finally
+            winSock.Close()
         End Try
     End Function
     ''' <summary>
@@ -506,7 +532,7 @@ Partial Public Class oTerminal
         Dim aRData(512) As Byte 'RCV Buffer
 
         Dim winSock As New Socket(Net.Sockets.AddressFamily.InterNetwork, Net.Sockets.SocketType.Stream, Net.Sockets.ProtocolType.Tcp)
-        If nCount < 1 Then
+        If nCount < 1 Or nCount > 255 Then
             AddTimeZone = False
             __Result = -9
             Exit Function
@@ -581,19 +607,27 @@ Partial Public Class oTerminal
             End If
 
         Catch ex As System.Net.Sockets.SocketException
+            __Result = -5
             AddTimeZone = False
+        Finally
+            winSock.Close()
         End Try
     End Function
 
     ''' <summary>
-    ''' nIndex must be 0 to 255 for CByte. It goes in the byte after the key, or at offset 8 without
-    ''' one.
+    ''' nIndex must be 0 to 255 for CByte, else it returns False with __Result -9. It goes in the
+    ''' byte after the key, or at offset 8 without one.
     ''' </summary>
     Public Function DeleteOneTimeZone(ByVal nIndex As Integer) As Boolean
         Dim aRData(512) As Byte 'RCV Buffer
 
         Dim winSock As New Socket(Net.Sockets.AddressFamily.InterNetwork, Net.Sockets.SocketType.Stream, Net.Sockets.ProtocolType.Tcp)
 
+        If nIndex < 0 Or nIndex > 255 Then
+            DeleteOneTimeZone = False
+            __Result = -9
+            Exit Function
+        End If
         Try
             winSock.ReceiveTimeout = __INT_ReceiveTimeOut
             winSock.ReceiveBufferSize = 512
@@ -652,7 +686,10 @@ Partial Public Class oTerminal
             End If
 
         Catch ex As System.Net.Sockets.SocketException
+            __Result = -5
             DeleteOneTimeZone = False
+        Finally
+            winSock.Close()
         End Try
     End Function
 End Class
