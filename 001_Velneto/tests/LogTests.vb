@@ -35,6 +35,13 @@ Public Class LogTests
     End Sub
 
     <Fact>
+    Public Sub ReadsAllRecordsWhenTheReplyPauses()
+        Dim t = Start(logLines:=Lines)
+        t.Port = Relay(12, 500)
+        Assert.Equal(Records(0, 1, 2), RecordsIn(t.RetAllLog_B()))
+    End Sub
+
+    <Fact>
     Public Sub EmptyLogAndBadKeyGiveNoRecord()
         Dim t = Start(TestKey)
         Assert.Equal(New Byte() {255, 0, 0, 0, 0, 0, 0, 0, 0}, t.RetOneLog(False))

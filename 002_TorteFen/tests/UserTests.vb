@@ -35,6 +35,8 @@ Public Class UserTests
         Dim t = Start(TestKey)
         Assert.False(t.RegUserData("12345678901", Nothing))
         Assert.Equal(-9, t.Result)
+        Assert.False(t.RegUserData("4294967296", Nothing))
+        Assert.Equal(-9, t.Result)
         Assert.False(t.RegUserData("x1", Nothing))
         Assert.Equal(-9, t.Result)
         Assert.False(t.RegUserData("1", Nothing, WorkTimeEnd:="1800"))
@@ -42,6 +44,8 @@ Public Class UserTests
         Assert.False(t.RegUserData("1", Nothing, LastName:="Sixteen-Letters!"))
         Assert.Equal(-9, t.Result)
         Assert.Equal(New Byte() {255}, t.GetUserData("12345678901"))
+        Assert.Equal(-9, t.Result)
+        Assert.Equal(New Byte() {255}, t.GetUserData("4294967296"))
         Assert.Equal(-9, t.Result)
 
         Assert.Equal(New Byte() {255}, t.GetUserData("99"))
