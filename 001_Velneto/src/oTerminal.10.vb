@@ -388,13 +388,13 @@ Partial Public Class oTerminal
 
     ''' <summary>
     ''' Assigns a relay to an event with function &amp;H69. EventType must be 0 to 5, and RelayNo
-    ''' must be 0, 2 or 3, with 1 rejected. HoldTime is not range-checked and must fit in a byte. A
+    ''' must be 0, 2 or 3, with 1 rejected. HoldTime is sent as one byte, so it must be 0 to 255. A
     ''' SocketException returns the default False.
     ''' </summary>
     Public Function SetBF20RelayTrigger(ByVal EventType As Integer, ByVal RelayNo As Integer, ByVal HoldTime As Integer) As Boolean
         Dim Buffer(512) As Byte
         Dim TCPClient As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
-        If EventType < 0 Or EventType > 5 Then
+        If EventType < 0 Or EventType > 5 Or HoldTime < 0 Or HoldTime > 255 Then
             __Result = -9
             Return False
         End If
