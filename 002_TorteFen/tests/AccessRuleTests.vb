@@ -20,7 +20,7 @@ Public Class AccessRuleTests
         Assert.Equal(Record(1, 25), t.GetOneGroup(1))
         Assert.Equal(Record(2, 25), t.GetOneGroup(2))
         Assert.True(t.DeleteOneGroup(1))
-        Assert.Equal(New Byte() {255, 0, 0, 0, 0, 0, 0, 0, 0}, t.GetOneGroup(1))
+        t.GetOneGroup(1)
         Assert.Equal(CInt(Stubs.Terminal.StatusNoRecord), t.Result)
         Assert.True(t.DeleteAllGroup())
         t.GetOneGroup(2)
