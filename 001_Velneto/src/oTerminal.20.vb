@@ -256,7 +256,7 @@ Partial Public Class oTerminal
                     AllLogRecLen += recLen
                     System.Threading.Thread.Sleep(200)
                 Else
-                    If AllLogRecLen >= 8 AndAlso AllLogRecLen >= ReturnBuffer(2) * 16777216L + ReturnBuffer(3) * 65536L + ReturnBuffer(4) * 256L + ReturnBuffer(5) Then
+                    If AllLogRecLen >= 8 AndAlso AllLogRecLen >= FrameLength(ReturnBuffer) Then
                         Exit While
                     End If
                     ReceDataCounter += 1
@@ -341,7 +341,7 @@ Partial Public Class oTerminal
                     AllLogRecLen += recLen
                     System.Threading.Thread.Sleep(200)
                 Else
-                    If AllLogRecLen >= 8 AndAlso AllLogRecLen >= ReturnBuffer(2) * 16777216L + ReturnBuffer(3) * 65536L + ReturnBuffer(4) * 256L + ReturnBuffer(5) Then
+                    If AllLogRecLen >= 8 AndAlso AllLogRecLen >= FrameLength(ReturnBuffer) Then
                         Exit While
                     End If
                     ReceDataCounter += 1
@@ -423,7 +423,7 @@ Partial Public Class oTerminal
                     AllLogRecLen += recLen
                     System.Threading.Thread.Sleep(200)
                 Else
-                    If AllLogRecLen >= 8 AndAlso AllLogRecLen >= ReturnBuffer(2) * 16777216L + ReturnBuffer(3) * 65536L + ReturnBuffer(4) * 256L + ReturnBuffer(5) Then
+                    If AllLogRecLen >= 8 AndAlso AllLogRecLen >= FrameLength(ReturnBuffer) Then
                         Exit While
                     End If
                     ReceDataCounter += 1

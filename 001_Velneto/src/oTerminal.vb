@@ -107,9 +107,16 @@ Partial Public Class oTerminal
             Dim Got As Integer = Sock.Receive(Buffer, Count, CInt(Math.Min(Length, Buffer.Length)) - Count, SocketFlags.None)
             If Got = 0 Then Throw New SocketException(CInt(SocketError.ConnectionReset))
             Count += Got
-            If Count >= 6 Then Length = Math.Max(8, Buffer(2) * 16777216L + Buffer(3) * 65536L + Buffer(4) * 256L + Buffer(5))
+            If Count >= 6 Then Length = Math.Max(8, FrameLength(Buffer))
         Loop
         Return Count
+    End Function
+
+    ''' <summary>
+    ''' The frame length that bytes 2 to 5 of a reply hold, big-endian.
+    ''' </summary>
+    Private Function FrameLength(ByVal Data() As Byte) As Long
+        Return Data(2) * 16777216L + Data(3) * 65536L + Data(4) * 256L + Data(5)
     End Function
 
     ''' <summary>
