@@ -2,7 +2,6 @@ Imports System.IO
 Imports System.Text
 Imports System.Net
 Imports System.Net.Sockets
-Imports TorteFen.Functions
 Imports System.Runtime.Serialization.Formatters.Binary
 
 Partial Public Class oTerminal
