@@ -429,11 +429,8 @@ Partial Public Class oTerminal
         Dim byOutDat As Byte()
 
         Dim Sock As Socket
-        Dim nLength As Byte()
 
         Sock = New Socket(AddressFamily.InterNetwork, SocketType.Stream, System.Net.Sockets.ProtocolType.Tcp)
-
-        ReDim nLength(0)
 
         If nCount < 1 Or nCount > 255 Then
             AddHoliday = False

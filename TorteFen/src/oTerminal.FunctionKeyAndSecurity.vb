@@ -283,7 +283,6 @@ Partial Public Class oTerminal
     Public Function CheckSecurityLevel() As Integer
         Dim bytIn(512) As Byte
         Dim bytOut() As Byte
-        Dim bytPassword(6 - 1) As Byte
         Dim tcpSocket As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
 
         Try
@@ -356,7 +355,6 @@ Partial Public Class oTerminal
     Public Function AdjustSecurityLevel(ByVal nSecurityLevel As Integer) As Boolean
         Dim bytIn(512) As Byte
         Dim bytOut() As Byte
-        Dim bytPassword(6 - 1) As Byte
         Dim tcpSocket As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
 
         Try
@@ -436,7 +434,6 @@ Partial Public Class oTerminal
     Public Function DuplicateFPEnrolled(ByVal isAllow As Boolean) As Boolean
         Dim bytIn(512) As Byte
         Dim bytOut() As Byte
-        Dim bytPassword(6 - 1) As Byte
         Dim tcpSocket As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
 
         Try
@@ -519,7 +516,6 @@ Partial Public Class oTerminal
     Public Function GetTerminalPassword() As String
         Dim bytIn(512) As Byte
         Dim bytOut() As Byte
-        Dim bytPassword(6 - 1) As Byte
         Dim tcpSocket As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
         Dim strPasswordGet As String
 

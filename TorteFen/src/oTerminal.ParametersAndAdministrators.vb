@@ -36,7 +36,6 @@ Partial Public Class oTerminal
         '                       : 설정할 값의 ByteArray 값.
 
         Dim bTemp() As Byte = New Byte(512) {}
-        Dim bTemp_Send() As Byte = New Byte(5) {}
 
         Dim socket As New Socket(AddressFamily.InterNetwork, _
                        SocketType.Stream, _
@@ -381,7 +380,6 @@ Partial Public Class oTerminal
         Dim socket As New Socket(AddressFamily.InterNetwork, _
                        SocketType.Stream, _
                        ProtocolType.Tcp)
-        Dim nParamLen As Integer
         Dim nCount As Integer
         ReDim bTemp_Send(46)
 
@@ -520,15 +518,10 @@ Partial Public Class oTerminal
 
         'AccesKey모드로 동작(2013-11-28)
         Dim bTemp() As Byte = New Byte(512) {} ' - 수신 버퍼 설정
-        Dim bTemp_Send() As Byte
-        Dim bTemp_Password() As Byte = New Byte(34) {}
 
         Dim socket As New Socket(AddressFamily.InterNetwork, _
                        SocketType.Stream, _
                        ProtocolType.Tcp)
-        Dim nParamLen As Integer
-        Dim nCount As Integer
-        ReDim bTemp_Send(46)
 
         '#. nLevel 유호성체크
         If nLevel < 0 Or nLevel > 1 Then
@@ -645,7 +638,6 @@ Partial Public Class oTerminal
                        ProtocolType.Tcp)
         ' For nCount 0 the upper bound is -1, which gives an empty array.
         ReDim bTemp_Send((nCount * 4) - 1)
-        Dim nParamLen As Integer
         Dim n As Integer
 
         If nCount < 0 Or nCount > 5 Then '갯수 체크
@@ -890,7 +882,6 @@ Partial Public Class oTerminal
         Dim socket As New Socket(AddressFamily.InterNetwork, _
 SocketType.Stream, _
 ProtocolType.Tcp)
-        Dim nCount As Integer
 
         Try
 

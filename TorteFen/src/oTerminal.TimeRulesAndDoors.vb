@@ -178,8 +178,6 @@ Partial Public Class oTerminal
     Public Function AddTimeSet(ByVal nCount As Integer, ByVal TimeSet As Byte()) As Boolean
         Dim ReceivedBuffer(512) As Byte
         Dim TCPSocket As New System.Net.Sockets.Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
-        Dim ReturnBuffer() As Byte
-        ReDim ReturnBuffer(0)
 
         Dim i As Integer
         Dim SendBuffer() As Byte

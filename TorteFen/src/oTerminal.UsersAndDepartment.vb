@@ -129,7 +129,6 @@ Partial Public Class oTerminal
         Dim STR_FirstName(14) As Byte
         Dim STR_LastName(14) As Byte
         Dim STR_EmployeeID(14) As Byte
-        Dim STR_Password(14) As Byte
 
         Dim strEncoding As Encoding
 
