@@ -5,7 +5,6 @@ Imports System.Threading.Thread
 Imports System.Net.Sockets
 Imports System.Net
 Imports System.IO
-Imports oPAC = Velneto.oPalDAC
 
 Partial Public Class oTerminal
 
