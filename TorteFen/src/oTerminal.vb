@@ -232,7 +232,7 @@ Partial Public Class oTerminal
 
             '// ¶ÁÈ¡·µ»ØÊý¾Ý
 
-            Dim length As Integer = Client.Send(SendByte, 20)
+            Client.Send(SendByte, 20)
 
             ' The reply is checked once after a fixed 300 ms pause. A datagram arriving later
             ' counts as no answer, and INT_ReceiveTimeOut plays no part here.
@@ -306,12 +306,11 @@ Partial Public Class oTerminal
         SendByte(18) = &H0
         SendByte(19) = &H0
 
-        Dim length As Integer
         Dim Client As New UdpClient
         Try
             Dim myRemoteEndPoint As New IPEndPoint(System.Net.IPAddress.Parse(__IPAddress), 5050)
             Client.Connect(myRemoteEndPoint)
-            length = Client.Send(SendByte, 20)
+            Client.Send(SendByte, 20)
             System.Threading.Thread.Sleep(CInt(nReceTimeOut))
             '// ¶ÁÈ¡·µ»ØÊý¾Ý
             If Client.Available > 0 Then
@@ -327,7 +326,6 @@ Partial Public Class oTerminal
                 Dim sBuf6 As String = ""
                 Dim sBuf As String = ""
                 Dim sBuf8 As String = ""
-                Dim Count0 As Integer
                 Dim I As Integer
 
                 I = 20
@@ -336,7 +334,6 @@ Partial Public Class oTerminal
                 ' code, and the index skips the second byte.
                 Do Until I > 35
                     If ReceiveData(I) > 127 Then
-                        Count0 = Count0 + 1
                         sTmp = sTmp & Hex(ReceiveData(I)) & Hex(ReceiveData(I + 1))
                         sBuf1 = sBuf1 & CStr(Chr(Convert.ToInt32(sTmp, 16)))
                         sTmp = ""
@@ -352,7 +349,6 @@ Partial Public Class oTerminal
                 ' Bytes 36–51 hold a second 16-byte text field, decoded the same way.
                 Do Until I > 51
                     If ReceiveData(I) > 127 Then
-                        Count0 = Count0 + 1
                         sTmp1 = sTmp1 & Hex(ReceiveData(I)) & Hex(ReceiveData(I + 1))
                         sBuf2 = sBuf2 & CStr(Chr(Convert.ToInt32(sTmp1, 16)))
                         sTmp1 = ""
