@@ -96,7 +96,7 @@ Partial Public Class oTerminal
                     ' A key that is not exactly 17 characters after trimming stops here with -9.
                     ' Negative results are set locally and never by the terminal, whose status is
                     ' a byte from 0 to 255.
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Return False
                 End If
 
@@ -240,7 +240,7 @@ Partial Public Class oTerminal
                 If __AccessKey.Trim.Length <> 17 Then
                     '錯誤通知Key長度不夠.
                     QueryTimeOfTheTerminal = "-9"
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     ' Here a bad key length is reported as the string "-9". This keeps it apart
                     ' from "-1", which is used for a refused command and for socket errors.
                     Return "-9"
@@ -395,7 +395,7 @@ Partial Public Class oTerminal
                 If __AccessKey.Trim.Length <> 17 Then
                     '錯誤通知Key長度不夠.
                     SetTimeToTerminal = False
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Return False
                 End If
                 'O6=Start Byte(06)
@@ -533,7 +533,7 @@ Partial Public Class oTerminal
                 If __AccessKey.Trim.Length <> 17 Then
                     '錯誤通知Key長度不夠.
                     ChangeTerminalID = False
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Return False
                 End If
 
@@ -664,7 +664,7 @@ Partial Public Class oTerminal
                 If __AccessKey.Trim.Length <> 17 Then
                     '錯誤通知Key長度不夠.
                     TerminalReboot = False
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Return False
                 End If
 

@@ -45,7 +45,7 @@ Partial Public Class oTerminal
                 ' one separator, read at positions 1, 4, 7, 10, 13 and 16. The separator
                 ' characters are never read.
                 If __AccessKey.Trim.Length <> 17 Then
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Return False
                 End If
                 Dim rSaveConfiguration(15) As Byte
@@ -144,7 +144,7 @@ Partial Public Class oTerminal
                 sock.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Return DirectCast(Nothing, Array)
                 End If
                 Dim rGetUserIDList(15) As Byte
@@ -267,7 +267,7 @@ Partial Public Class oTerminal
                 sock.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Return "-1"
                 End If
                 Dim rGetUserIDList(15) As Byte
@@ -328,13 +328,13 @@ Partial Public Class oTerminal
         Dim sock As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
 
         If nCount < 1 Or nCount > 255 Then
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Return False
         End If
         ' Each group takes exactly 25 bytes, so aGroup must hold nCount * 25 bytes and must not be
         ' Nothing.
         If aGroup.Length <> nCount * 25 Then
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Return False
         End If
 
@@ -369,7 +369,7 @@ Partial Public Class oTerminal
                 sock.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Return False
                 End If
 
@@ -427,7 +427,7 @@ Partial Public Class oTerminal
         Dim sock As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
 
         If idxGroup < 0 Or idxGroup > 255 Then
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Return False
         End If
 
@@ -452,7 +452,7 @@ Partial Public Class oTerminal
                 sock.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Return False
                 End If
 

@@ -44,7 +44,7 @@ Partial Public Class oTerminal
                 ' Finally) before returning with -9.
                 If __AccessKey.Trim.Length <> 17 Then
                     DeleteAllDepartment = False
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
                 'Send Command
@@ -118,7 +118,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     GetAllDepartment = g
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
                 'Send Command
@@ -179,7 +179,7 @@ Partial Public Class oTerminal
         ' sides, so a Nothing name throws here even when the index is out of range.
         If idxDesignation < 0 Or idxDesignation > 255 Or Designation.Trim.Length > 15 Then
             AddDesignation = False
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Exit Function
         End If
         ' Encoding.Default is the system ANSI code page, where one character can take more than
@@ -214,7 +214,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     AddDesignation = False
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
                 ReDim SendMsg2(31)
@@ -267,7 +267,7 @@ Partial Public Class oTerminal
         Dim cp As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
         If idxDesignation < 0 Or idxDesignation > 255 Then
             DeleteOneDesignation = False
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Exit Function
         End If
         Try
@@ -290,7 +290,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     DeleteOneDesignation = False
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
                 ReDim SendMsg2(16)
@@ -354,7 +354,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     DeleteAllDesignation = False
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
                 'Send Command
@@ -422,7 +422,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     GetAllDesignation = g
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
                 'Send Command

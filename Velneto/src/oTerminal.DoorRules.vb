@@ -54,7 +54,7 @@ Partial Public Class oTerminal
             Else
                 ' The key is checked on its trimmed length, after Connect has already run.
                 If __AccessKey.Trim.Length <> 17 Then
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Return out_arr_Result
                 End If
 
@@ -109,7 +109,7 @@ Partial Public Class oTerminal
    Net.Sockets.AddressFamily.InterNetwork, Net.Sockets.SocketType.Stream,
    Net.Sockets.ProtocolType.Tcp)
         If ToleranceTime < 0 Or ToleranceTime > 65535 Then
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             sock_Velneto.Close()
             Return False
         End If
@@ -146,7 +146,7 @@ Partial Public Class oTerminal
                 sock_Velneto.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Return False
                 End If
 
@@ -227,7 +227,7 @@ Partial Public Class oTerminal
                 sock_Velneto.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Return out_arr_Result
                 End If
 
@@ -304,7 +304,7 @@ Partial Public Class oTerminal
                 sock_Velneto.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Return False
                 End If
 
@@ -378,7 +378,7 @@ Partial Public Class oTerminal
                 sock_Velneto.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Return -1
                 End If
 
@@ -427,7 +427,7 @@ Partial Public Class oTerminal
    Net.Sockets.ProtocolType.Tcp)
 
         If Password.Trim.Length > 3 Then
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             sock_Velneto.Close()
             Return False
         End If
@@ -472,7 +472,7 @@ Partial Public Class oTerminal
                 sock_Velneto.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Return False
                 End If
 

@@ -42,7 +42,7 @@ Partial Public Class oTerminal
                 ' SocketException handler does not catch.
                 If __AccessKey.Trim.Length <> 17 Then
                     GetAntiDuress = ID
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
                 ReDim byPacketBuff(15)
@@ -121,7 +121,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     GetDoorStatus = ID
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
                 ReDim byPacketBuff(15)
@@ -179,12 +179,12 @@ Partial Public Class oTerminal
         ' Doors are limited to 1 to 9 and relays to 1 to 2. Each value is sent as a single byte.
         If nDoor < 1 Or nDoor > 9 Then
             BF20RelayControl = -1
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Exit Function
         End If
         If RelayNo < 1 Or RelayNo > 2 Then
             BF20RelayControl = -1
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Exit Function
         End If
         Dim byPacketBuff() As Byte
@@ -219,7 +219,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     BF20RelayControl = -1
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
                 ReDim byPacketBuff(18)
@@ -270,13 +270,13 @@ Partial Public Class oTerminal
         ReDim byPacketBuff(0)
         If nCount < 1 Then
             AddHoliday = False
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Exit Function
         End If
         ' Each holiday record is exactly 23 bytes, so the array length must be nCount times 23.
         If aHoliday.Length <> nCount * 23 Then
             AddHoliday = False
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Exit Function
         End If
         Try
@@ -310,7 +310,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     AddHoliday = False
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
                 ' The keyed frame is 6 bytes longer. With nCount = 2 it is 63 bytes, with the
@@ -388,7 +388,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     DeleteOneHoliday = False
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
                 ReDim byPacketBuff(16)
@@ -459,7 +459,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     DeleteAllHoliday = False
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
                 ReDim byPacketBuff(15)

@@ -33,7 +33,7 @@ Partial Public Class oTerminal
 
         ' Doors are numbered 1 to 9, and this check runs before connecting.
         If nDoor < 1 Or nDoor > 9 Then
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Return False
         End If
 
@@ -91,7 +91,7 @@ Partial Public Class oTerminal
                 ' positions 1, 4, 7, 10, 13 and 16, with one unchecked character between pairs.
                 ' For example, "0A-1B-2C-3D-4E-5F" gives bytes 10, 27, 44, 61, 78 and 95.
                 If __AccessKey.Trim.Length <> 17 Then
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Return False
                 End If
                 Dim SendData(53) As Byte
@@ -165,7 +165,7 @@ Partial Public Class oTerminal
         Dim _arrDS(35) As Byte
 
         If nDoor < 1 Or nDoor > 9 Then
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Return _arrDS
         End If
 
@@ -189,7 +189,7 @@ Partial Public Class oTerminal
                 TCPClient.Close()
             Else    'HAS ACCESS KEY
                 If __AccessKey.Trim.Length <> 17 Then
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Return _arrDS
                 End If
                 Dim SendData(17) As Byte
@@ -246,7 +246,7 @@ Partial Public Class oTerminal
         Dim nnDoor As Integer
 
         If nDoor < 1 Or nDoor > 9 Then
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Return False
         End If
 
@@ -277,7 +277,7 @@ Partial Public Class oTerminal
                 TCPClient.Close()
             Else    'HAS ACCESS KEY
                 If __AccessKey.Trim.Length <> 17 Then
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Return False
                 End If
                 Dim SendData(18) As Byte
@@ -343,7 +343,7 @@ Partial Public Class oTerminal
                 TCPClient.Close()
             Else    'HAS ACCESS KEY
                 If __AccessKey.Trim.Length <> 17 Then
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Return _arrSP
                 End If
                 Dim SendData(15) As Byte
@@ -394,15 +394,15 @@ Partial Public Class oTerminal
         Dim Buffer(512) As Byte
         Dim TCPClient As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
         If EventType < 0 Or EventType > 5 Or HoldTime < 0 Or HoldTime > 255 Then
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Return False
         End If
         If RelayNo < 0 Or RelayNo > 3 Then
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Return False
         Else
             If RelayNo = 1 Then
-                __Result = -9
+                __Result = _ReturnCode._ERR_INPUT_ERROR
                 Return False
             End If
         End If
@@ -429,7 +429,7 @@ Partial Public Class oTerminal
                 TCPClient.Close()
             Else    'HAS ACCESS KEY
                 If __AccessKey.Trim.Length <> 17 Then
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Return False
                 End If
                 Dim SendData(18) As Byte

@@ -18,14 +18,14 @@ Partial Public Class oTerminal
 
         'Check CardID Number and return Result code when it's input parameter incorrect
         If CardID.Trim.Length > 10 Or FirstName.Trim.Length > 15 Or LastName.Trim.Length > 15 Or EmployeeID.Trim.Length > 15 Or idxGroup > 255 Or WorkMode > 6 Or RegisterMode > 4 Then
-            __Result = -9 : Return False
+            __Result = _ReturnCode._ERR_INPUT_ERROR : Return False
         ElseIf InStr(WorkTimeStart, ":") = 0 Or InStr(WorkTimeEnd, ":") = 0 Then
-            __Result = -9 : Return False
+            __Result = _ReturnCode._ERR_INPUT_ERROR : Return False
         Else
             Try
-                If CLng(CardID) > 4294967295L Then __Result = -9 : Return False
+                If CLng(CardID) > 4294967295L Then __Result = _ReturnCode._ERR_INPUT_ERROR : Return False
             Catch ex As Exception
-                __Result = -9 : Return False
+                __Result = _ReturnCode._ERR_INPUT_ERROR : Return False
             End Try
         End If
 
@@ -135,7 +135,7 @@ Partial Public Class oTerminal
                 ' The key must be 17 characters: six two-digit hex pairs at character positions 1,
                 ' 4, 7, 10, 13 and 16, each pair followed by one separator character.
                 If __AccessKey.Trim.Length <> 17 Then
-                    __Result = -9 : Return False
+                    __Result = _ReturnCode._ERR_INPUT_ERROR : Return False
                 End If
 
                 ' This is the keyless frame with six key bytes inserted after the command byte, so
@@ -245,13 +245,13 @@ Partial Public Class oTerminal
         Dim Counter As Integer
 
         If CardID.Trim.Length > 10 Then
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Return rcUserData
         Else
             Try
-                If CLng(CardID) > 4294967295L Then __Result = -9 : Return rcUserData
+                If CLng(CardID) > 4294967295L Then __Result = _ReturnCode._ERR_INPUT_ERROR : Return rcUserData
             Catch ex As Exception
-                __Result = -9 : Return rcUserData
+                __Result = _ReturnCode._ERR_INPUT_ERROR : Return rcUserData
             End Try
         End If
 
@@ -271,7 +271,7 @@ Partial Public Class oTerminal
                 mySocket.Send(sendData) : ReceiveReply(mySocket, reData)
             Else
                 If __AccessKey.Trim.Length <> 17 Then
-                    __Result = -9 : Return rcUserData
+                    __Result = _ReturnCode._ERR_INPUT_ERROR : Return rcUserData
                 End If
 
                 ReDim sendData(19) 'byte
@@ -308,7 +308,7 @@ Partial Public Class oTerminal
                 ' Rejects a reply whose templates would run past the 1025-byte receive buffer; two
                 ' 352-byte templates need 88 + 704 + 9 = 801.
                 If reData(95) <> 0 AndAlso (TmpTempSize < 0 OrElse 88 + (CLng(TmpTempSize) * reData(95)) + 9 > UBound(reData)) Then
-                    __Result = -9 : Return rcUserData
+                    __Result = _ReturnCode._ERR_INPUT_ERROR : Return rcUserData
                 End If
 
                 If reData(95) = 0 Then

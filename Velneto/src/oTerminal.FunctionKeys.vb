@@ -26,14 +26,14 @@ Partial Public Class oTerminal
         '' F1-F4のチェック
         If strFKey <> "F1" And strFKey <> "F2" And strFKey <> "F3" And strFKey <> "F4" Then
             SetFunctionKeyDEF = False
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Return SetFunctionKeyDEF
         End If
 
         '' 数字のチェック
         If strNumber <> "None" And strNumber <> "1" And strNumber <> "2" And strNumber <> "3" And strNumber <> "4" And strNumber <> "5" And strNumber <> "6" And strNumber <> "7" And strNumber <> "8" And strNumber <> "9" Then
             SetFunctionKeyDEF = False
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Return SetFunctionKeyDEF
         End If
 
@@ -210,7 +210,7 @@ Partial Public Class oTerminal
                 ' + 5 = 17 characters.
                 If __AccessKey.Trim.Length <> 17 Then
                     SetFunctionKeyDEF = False
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Return SetFunctionKeyDEF
                 End If
 
@@ -285,14 +285,14 @@ Partial Public Class oTerminal
         '' F1-F4のチェック
         If strFKey <> "F1" And strFKey <> "F2" And strFKey <> "F3" And strFKey <> "F4" Then
             DeleteFunctionKey = False
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Return DeleteFunctionKey
         End If
 
         '' 数字のチェック
         If strNumber <> "None" And strNumber <> "1" And strNumber <> "2" And strNumber <> "3" And strNumber <> "4" And strNumber <> "5" And strNumber <> "6" And strNumber <> "7" And strNumber <> "8" And strNumber <> "9" Then
             DeleteFunctionKey = False
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Return DeleteFunctionKey
         End If
 
@@ -445,7 +445,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     DeleteFunctionKey = False
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Return DeleteFunctionKey
                 End If
 

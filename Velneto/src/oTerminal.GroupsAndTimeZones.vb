@@ -44,7 +44,7 @@ Partial Public Class oTerminal
                 ' __Result to -9 and sends nothing.
                 If Me.__AccessKey.Trim.Length <> 17 Then
                     DeleteAllGroup = False
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
                 ReDim SendBuffer2(15)
@@ -98,7 +98,7 @@ Partial Public Class oTerminal
         Dim i As Integer
 
         If nIndex < 0 Or nIndex > 255 Then
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Return Nothing
         End If
 
@@ -124,7 +124,7 @@ Partial Public Class oTerminal
             Else
                 If Me.__AccessKey.Trim.Length <> 17 Then
                     GetOneGroup = Nothing
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
                 ReDim SendBuffer2(16)
@@ -184,11 +184,11 @@ Partial Public Class oTerminal
         ' Nothing throws NullReferenceException at the length check, outside the Try.
         If nCount < 1 Or nCount > 255 Then
             AddTimeZone = False
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Exit Function
         ElseIf TimeZone.Length <> nCount * 40 Then
             AddTimeZone = False
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Exit Function
         End If
 
@@ -222,7 +222,7 @@ Partial Public Class oTerminal
             Else
                 If Me.__AccessKey.Trim.Length <> 17 Then
                     AddTimeZone = False
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
                 ReDim SendBuffer2(16 + (nCount * 40))
@@ -275,11 +275,11 @@ Partial Public Class oTerminal
 
         If nCount < 1 Or nCount > 255 Then
             AddTimeZone_16 = False
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Exit Function
         ElseIf TimeZone.Length <> nCount * 144 Then
             AddTimeZone_16 = False
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Exit Function
         End If
 
@@ -307,7 +307,7 @@ Partial Public Class oTerminal
             Else
                 If Me.__AccessKey.Trim.Length <> 17 Then
                     AddTimeZone_16 = False
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
                 ReDim SendBuffer2(16 + (nCount * 144))
@@ -359,7 +359,7 @@ Partial Public Class oTerminal
 
         If nIndex < 0 Or nIndex > 255 Then
             DeleteOneTimeZone = False
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Exit Function
         End If
 
@@ -384,7 +384,7 @@ Partial Public Class oTerminal
             Else
                 If Me.__AccessKey.Trim.Length <> 17 Then
                     DeleteOneTimeZone = False
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
                 ReDim SendBuffer2(16)
@@ -452,7 +452,7 @@ Partial Public Class oTerminal
             Else
                 If Me.__AccessKey.Trim.Length <> 17 Then
                     DeleteAllTimeZone = False
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
                 ReDim SendBuffer2(15)

@@ -42,7 +42,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     GetAllHoliday = tempData
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
                 ReDim bv(15)
@@ -136,14 +136,14 @@ Partial Public Class oTerminal
         ' -9.
         If CardID.Trim.Length > 10 Or FirstName.Trim.Length > 15 Or LastName.Trim.Length > 15 Or EmployeeID.Trim.Length > 15 Or idxGroup > 255 Or WorkMode > 7 Or RegisterMode > 4 Then
             RegUserData = False
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Exit Function
         End If
         ' Work times must be "hours:minutes", and each part is sent as one byte, so "08:30"
         ' becomes 8 and 30.
         If InStr(WorkTimeStart, ":") = 0 Or InStr(WorkTimeEnd, ":") = 0 Then
             RegUserData = False
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Exit Function
         End If
 		
@@ -158,7 +158,7 @@ Partial Public Class oTerminal
 			End If
 		Catch ex As Exception
             RegUserData = False
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Exit Function
 		End Try
 		
@@ -283,7 +283,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     RegUserData = False
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
                 ' The keyed frame carries the six key bytes after the command byte, so it is six

@@ -53,7 +53,7 @@ Partial Public Class oTerminal
                     RetOneLog = RetArray
                     ' -9 is set locally and is never sent to the device, so callers can tell it
                     ' apart from a device code.
-                    __Result = -9 'Invalid AccessKey
+                    __Result = _ReturnCode._ERR_INPUT_ERROR 'Invalid AccessKey
                     Exit Function
                 End If
 
@@ -131,7 +131,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     QueryNumberOfLog = -1
-                    __Result = -9 'Invalid AccessKey
+                    __Result = _ReturnCode._ERR_INPUT_ERROR 'Invalid AccessKey
                     Exit Function
                 End If
 
@@ -203,7 +203,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     DeleteAllLog = False
-                    __Result = -9 'Invalid AccessKey
+                    __Result = _ReturnCode._ERR_INPUT_ERROR 'Invalid AccessKey
                     Exit Function
                 End If
 
@@ -252,7 +252,7 @@ Partial Public Class oTerminal
         Try
             If idxLog < 0 Or idxLog > 4294967295L Then
                 DeleteOneLog = False
-                __Result = -9 'idxLog does not fit its four bytes
+                __Result = _ReturnCode._ERR_INPUT_ERROR 'idxLog does not fit its four bytes
                 Exit Function
             End If
             MyDevice.ReceiveTimeout = __INT_ReceiveTimeOut
@@ -277,7 +277,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     DeleteOneLog = False
-                    __Result = -9 'Invalid AccessKey
+                    __Result = _ReturnCode._ERR_INPUT_ERROR 'Invalid AccessKey
                     Exit Function
                 End If
 
@@ -343,7 +343,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     QueryMaxLogCapacity = -1
-                    __Result = -9 'Invalid AccessKey
+                    __Result = _ReturnCode._ERR_INPUT_ERROR 'Invalid AccessKey
                     Exit Function
                 End If
 
@@ -413,7 +413,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     RetOldestLog = RetArray
-                    __Result = -9 'Invalid AccessKey
+                    __Result = _ReturnCode._ERR_INPUT_ERROR 'Invalid AccessKey
                     Exit Function
                 End If
 

@@ -33,7 +33,7 @@ Partial Public Class oTerminal
                 mySocket.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                 Else
                     ReDim BufferSend(16)
                     BufferSend(0) = &H6
@@ -98,7 +98,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     RetOldestNoACKLogB = ReturnBuffer
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 Else
                     ReDim BufferSend(16)
@@ -142,7 +142,7 @@ Partial Public Class oTerminal
                     my_Socket.Close()
                 Else
                     If __AccessKey.Trim.Length <> 17 Then
-                        __Result = -9
+                        __Result = _ReturnCode._ERR_INPUT_ERROR
                     Else
                         ReDim BufferSend(16)
                         BufferSend(0) = &H6
@@ -215,7 +215,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     ReturnArray.Add("False")
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     RetAllLog = ReturnArray
                     Exit Function
                 Else
@@ -310,7 +310,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     ReturnArray.Add("False")
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     RetAllLog_B = ReturnBuffer
                     Exit Function
                 Else
@@ -392,7 +392,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     ReturnArray.Add("False")
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     RetAllNoACKLogB = ReturnBuffer
                     Exit Function
                 Else

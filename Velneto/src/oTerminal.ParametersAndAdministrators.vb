@@ -21,7 +21,7 @@ Partial Public Class oTerminal
         Dim i As Integer
         Dim j As Integer
         ' i is the number of data bytes this parameter returns, and ReturnBuffer is sized to
-        ' match. Any other parameter number is rejected with __Result = -9 before a socket is
+        ' match. Any other parameter number is rejected with __Result = _ReturnCode._ERR_INPUT_ERROR before a socket is
         ' connected.
         Select Case getParameter
             Case 0, 1
@@ -41,7 +41,7 @@ Partial Public Class oTerminal
                 ReDim ReturnBuffer(1)
             Case Else
                 GetSystemParameter = myArray
-                __Result = -9
+                __Result = _ReturnCode._ERR_INPUT_ERROR
 
                 Exit Function
         End Select
@@ -74,7 +74,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     GetSystemParameter = myArray
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
                 'message with AccessKey
@@ -145,13 +145,13 @@ Partial Public Class oTerminal
         '參數檢查
         If nLevel < 0 Or nLevel > 1 Then
             SetWEBLogOnPassword = False
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Exit Function
         End If
 
         If strID.Trim.Length = 0 Or strID.Trim.Length > 47 Then
             SetWEBLogOnPassword = False
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Exit Function
         Else
             byID = System.Text.Encoding.ASCII.GetBytes(strID.ToCharArray)
@@ -163,7 +163,7 @@ Partial Public Class oTerminal
 
         If strPassword.Trim.Length = 0 Or strPassword.Trim.Length > 35 Then
             SetWEBLogOnPassword = False
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Exit Function
         Else
             PasswordBuffer = System.Text.Encoding.ASCII.GetBytes(strPassword.ToCharArray)
@@ -202,7 +202,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     SetWEBLogOnPassword = False
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
                 Dim SendBuffer(98) As Byte
@@ -257,7 +257,7 @@ Partial Public Class oTerminal
         Dim byID(46) As Byte
         If nLevel < 0 Or nLevel > 1 Then
             GetWEBLogOnPassword = "-1"
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Exit Function
         End If
 
@@ -284,7 +284,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     GetWEBLogOnPassword = "-1"
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
                 Dim SendBuffer(16) As Byte
@@ -348,7 +348,7 @@ Partial Public Class oTerminal
         Dim i As Integer
         If nCount < 0 Or nCount > 5 Then
             SetAdministratorID = False
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Exit Function
         End If
 
@@ -356,7 +356,7 @@ Partial Public Class oTerminal
         ' entries.
         If IDList.Length <> nCount Then
             SetAdministratorID = False
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Exit Function
         End If
 
@@ -365,7 +365,7 @@ Partial Public Class oTerminal
             ' 11 + 12 = 23 bytes, or 29 with a key. A negative ID does not fit and is rejected.
             If IDList(i) < 0 Then
                 SetAdministratorID = False
-                __Result = -9
+                __Result = _ReturnCode._ERR_INPUT_ERROR
                 Exit Function
             End If
             CalcIntToNByte(IDList(i), byID, i * 4, i * 4 + 3)
@@ -398,7 +398,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     SetAdministratorID = False
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
                 Dim SendBuffer(16 + nCount * 4) As Byte
@@ -472,7 +472,7 @@ Partial Public Class oTerminal
                     ' byID is never assigned on this path, so callers get Nothing. The same holds
                     ' for a nonzero status, a zero count or a socket error.
                     GetAdministratorID = byID
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
                 Dim SendBuffer(15) As Byte

@@ -38,13 +38,13 @@ Partial Public Class oTerminal
             EmployeeID.Trim.Length > 15 Or idxGroup > 255 Or WorkMode > 7 Or RegisterMode > 4 Then
             ' -9 marks invalid input. These checks run before any connection is made.
             RegUserData = False
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Exit Function
         End If
         If InStr(WorkTimeStart, ":") = 0 Or _
             InStr(WorkTimeEnd, ":") = 0 Then
             RegUserData = False
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Exit Function
         End If
         Dim templng As Long
@@ -60,7 +60,7 @@ Partial Public Class oTerminal
         Catch ex As Exception
             ' A card number that is not numeric returns -9, like the other input errors.
             RegUserData = False
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Exit Function
         End Try
 
@@ -219,7 +219,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     RegUserData = False
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
                 ' With an access key, the frame grows by 6 bytes at offsets 8 to 13. Every field

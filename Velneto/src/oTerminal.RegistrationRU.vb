@@ -16,11 +16,11 @@ Partial Public Class oTerminal
         ' card characters, 30 per name and 15 for the employee number.
         If CardID.Trim.Length > 10 Or FirstName.Trim.Length > 30 Or LastName.Trim.Length > 30 Or EmployeeID.Trim.Length > 15 _
            Or idxGroup > 255 Or WorkMode > 7 Or RegisterMode > 4 Then
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Return False
         End If
         If InStr(WorkTimeStart, ":") = 0 Or InStr(WorkTimeEnd, ":") = 0 Then
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Return False
         End If
         Try
@@ -33,7 +33,7 @@ Partial Public Class oTerminal
                 Return False
             End If
         Catch ex As Exception
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Return False
         End Try
 
@@ -215,7 +215,7 @@ Partial Public Class oTerminal
             Else
                 '==Confirm the length of AccessKey==
                 If Not (__AccessKey.Trim.Length = 17) Then
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Return False
                 End If
 

@@ -51,7 +51,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     ChangeTerminalPassword = False
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 Else
                     ' The authenticated frame inserts the six key bytes at 8 to 13 and moves the
@@ -133,7 +133,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     CheckSecurityLevel = -1
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 Else
                     ReDim bCommandAuthtication(15)
@@ -181,7 +181,7 @@ Partial Public Class oTerminal
             ' Only levels 1 to 5 are sent. Anything else returns False with -9 before connecting.
             If nSecurityLevel > 5 Or nSecurityLevel < 1 Then
                 AdjustSecurityLevel = False
-                __Result = -9
+                __Result = _ReturnCode._ERR_INPUT_ERROR
                 Exit Function
             End If
 
@@ -206,7 +206,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     AdjustSecurityLevel = False
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 Else
                     ReDim bCommandAuthtication(16)
@@ -284,7 +284,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     DuplicateFPEnrolled = False
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 Else
                     ReDim bCommandAuthtication(16)
@@ -356,7 +356,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     GetTerminalPassword = "-1"
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 Else
                     ReDim bCommandAuthtication(15)
@@ -441,7 +441,7 @@ Partial Public Class oTerminal
             ' connection is made.
             Case Else
                 SetSystemParameter = False
-                __Result = -9
+                __Result = _ReturnCode._ERR_INPUT_ERROR
                 Exit Function
         End Select
         Try
@@ -471,7 +471,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     SetSystemParameter = False
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 Else
                     ' The six key bytes push the ID to index 14 and the value to index 15. For ID

@@ -21,12 +21,12 @@ Dim RTN_Data(512) As Byte
 ' 10.
 If CardID.Trim.Length > 10 Or FirstName.Trim.Length > 30 Or LastName.Trim.Length > 30 Or EmployeeID.Trim.Length > 15 Or idxGroup > 255 Or WorkMode > 7 Or RegisterMode > 4 Then
 RegUserData_RU = False
-__Result = -9
+__Result = _ReturnCode._ERR_INPUT_ERROR
 Exit Function
 End If
 If InStr(WorkTimeStart, ":") = 0 Or InStr(WorkTimeEnd, ":") = 0 Then
 RegUserData_RU = False
-__Result = -9
+__Result = _ReturnCode._ERR_INPUT_ERROR
 Exit Function
 End If
 
@@ -41,7 +41,7 @@ Exit Function
 End If
 Catch ex As Exception
 RegUserData_RU = False
-__Result = -9
+__Result = _ReturnCode._ERR_INPUT_ERROR
 Exit Function
 End Try
 
@@ -148,7 +148,7 @@ Else
 ' than in the keyless frame.
 If __AccessKey.Trim.Length <> 17 Then
 RegUserData_RU = False
-__Result = -9
+__Result = _ReturnCode._ERR_INPUT_ERROR
 Exit Function
 End If
 Dim InputData1() As Byte

@@ -52,7 +52,7 @@ Partial Public Class oTerminal
                 ' Cheack that the length of the access key is valid
                 If __AccessKey.Trim.Length <> 17 Then
                     GetOneTimeZone = bTZ
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
 
@@ -146,7 +146,7 @@ Partial Public Class oTerminal
                 ' Cheack that the length of the access key is valid
                 If __AccessKey.Trim.Length <> 17 Then
                     GetOneTimeZone_16 = bTZ
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
 
@@ -234,7 +234,7 @@ Partial Public Class oTerminal
                 ' Cheack that the length of the access key is valid
                 If __AccessKey.Trim.Length <> 17 Then
                     GetOneTimeSet = bSet
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
 
@@ -296,7 +296,7 @@ Partial Public Class oTerminal
 
         If nCount < 1 Then
             AddTimeSet = False
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Exit Function
         End If
 
@@ -304,7 +304,7 @@ Partial Public Class oTerminal
         ' 27 bytes with one.
         If TimeSet.Length <> (nCount * 5) Then
             AddTimeSet = False
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Exit Function
         End If
 
@@ -341,7 +341,7 @@ Partial Public Class oTerminal
                 ' Cheack that the length of the access key is valid
                 If __AccessKey.Trim.Length <> 17 Then
                     AddTimeSet = False
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
 
@@ -426,7 +426,7 @@ Partial Public Class oTerminal
                 ' Cheack that the length of the access key is valid
                 If __AccessKey.Trim.Length <> 17 Then
                     DeleteOneTimeSet = False
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
 
@@ -505,7 +505,7 @@ Partial Public Class oTerminal
                 ' Cheack that the length of the access key is valid
                 If __AccessKey.Trim.Length <> 17 Then
                     DeleteAllTimeSet = False
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
 

@@ -29,7 +29,7 @@ Partial Public Class oTerminal
         ' four bytes.
         If CardID.Trim.Length > 10 Then
             GetUserData = RetData
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Exit Function
         Else
             Try
@@ -38,14 +38,14 @@ Partial Public Class oTerminal
                 tmpValue = CLng(CardID)
                 If (tmpValue > 4294967295) Then
                     GetUserData = RetData
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
             Catch ex As Exception
                 ' Any parse failure, such as non-digits or an empty string, is rejected the same
                 ' way as an over-long value.
                 GetUserData = RetData
-                __Result = -9
+                __Result = _ReturnCode._ERR_INPUT_ERROR
                 Exit Function
             End Try
         End If
@@ -95,7 +95,7 @@ Partial Public Class oTerminal
                 ' every keyed command with -9.
                 If __AccessKey.Trim.Length <> 17 Then
                     GetUserData = RetData
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
 
@@ -146,7 +146,7 @@ Partial Public Class oTerminal
                     ' 87+40+2 = 129 bytes copied from offset 9, which needs 138 of the 1025
                     ' receive bytes.
                     If (87 + CLng(ResponseDataLen) * recvData(95) + 2 + 9 > recvData.Length) Then
-                        __Result = -9
+                        __Result = _ReturnCode._ERR_INPUT_ERROR
                         Return RetData
                     End If
                     ReDim RetData(87 + ResponseDataLen * recvData(95) + 1)
@@ -188,7 +188,7 @@ Partial Public Class oTerminal
 
         If CardID.Trim.Length > 10 Then
             GetUserData_RU = RetData
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Exit Function
         Else
             Try
@@ -197,12 +197,12 @@ Partial Public Class oTerminal
                 tmpValue = CLng(CardID)
                 If (tmpValue > 4294967295) Then
                     GetUserData_RU = RetData
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
             Catch ex As Exception
                 GetUserData_RU = RetData
-                __Result = -9
+                __Result = _ReturnCode._ERR_INPUT_ERROR
                 Exit Function
             End Try
         End If
@@ -244,7 +244,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     GetUserData_RU = RetData
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
 
@@ -285,7 +285,7 @@ Partial Public Class oTerminal
                     ReDim RetData(115)
                 Else
                     If (117 + CLng(ResponseDataLen) * recvData(125) + 2 + 9 > recvData.Length) Then
-                        __Result = -9
+                        __Result = _ReturnCode._ERR_INPUT_ERROR
                         Return RetData
                     End If
                     ReDim RetData(117 + ResponseDataLen * recvData(125) + 1)
@@ -327,7 +327,7 @@ Partial Public Class oTerminal
 
         If CardID.Trim.Length > 10 Then
             GetUserData_RU = RetData
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Exit Function
         Else
             Try
@@ -336,12 +336,12 @@ Partial Public Class oTerminal
                 tmpValue = CLng(CardID)
                 If (tmpValue > 4294967295) Then
                     GetUserData_RU = RetData
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
             Catch ex As Exception
                 GetUserData_RU = RetData
-                __Result = -9
+                __Result = _ReturnCode._ERR_INPUT_ERROR
                 Exit Function
             End Try
         End If
@@ -368,7 +368,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     GetUserData_RU = RetData
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
 
@@ -406,7 +406,7 @@ Partial Public Class oTerminal
                     ReDim RetData(115)
                 Else
                     If (117 + CLng(ResponseDataLen) * recvData(125) + 2 + 9 > recvData.Length) Then
-                        __Result = -9
+                        __Result = _ReturnCode._ERR_INPUT_ERROR
                         Return RetData
                     End If
                     ReDim RetData(117 + ResponseDataLen * recvData(125) + 1)
@@ -445,7 +445,7 @@ Partial Public Class oTerminal
         ' characters. The index must fit its one-byte field.
         If (idxDepartment < 0) Or (idxDepartment > 255) Or (Department.Trim.Length > 15) Then
             AddDepartment = False
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Exit Function
         End If
 
@@ -490,7 +490,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     AddDepartment = False
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
 
@@ -546,7 +546,7 @@ Partial Public Class oTerminal
 
         If (idxDepartment < 0) Or (idxDepartment > 255) Then
             DeleteOneDepartment = False
-            __Result = -9
+            __Result = _ReturnCode._ERR_INPUT_ERROR
             Exit Function
         End If
 
@@ -571,7 +571,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     DeleteOneDepartment = False
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
 

@@ -25,7 +25,7 @@ Partial Public Class oTerminal
         Dim mySocket As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
         Try
             If CLng(UserID) < 0 Or CLng(UserID) > UInteger.MaxValue Then
-                __Result = -9
+                __Result = _ReturnCode._ERR_INPUT_ERROR
                 Return False
             End If
             '-- Set Receive Timeout and buffer size
@@ -83,7 +83,7 @@ Partial Public Class oTerminal
                 '-- Security Stuff happens here
                 If __AccessKey.Trim.Length <> 17 Then
                     '-- Wrong Access Key
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     ' The key is checked only after the connection is opened, and nothing is sent
                     ' in this case. The False return alone looks like a terminal refusal; __Result
                     ' = -9 is what tells them apart.
@@ -209,7 +209,7 @@ Partial Public Class oTerminal
                 '-- Security Stuff happens here
                 If __AccessKey.Trim.Length <> 17 Then
                     '-- Wrong Access Key
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Return False
                 End If
 
@@ -283,7 +283,7 @@ Partial Public Class oTerminal
 
         Try
             If CLng(UserID) < 0 Or CLng(UserID) > UInteger.MaxValue Then
-                __Result = -9
+                __Result = _ReturnCode._ERR_INPUT_ERROR
                 Return False
             End If
             '-- Set Receive Timeout and buffer size
@@ -329,7 +329,7 @@ Partial Public Class oTerminal
                 '-- Security Stuff happens here
                 If __AccessKey.Trim.Length <> 17 Then
                     '-- Wrong Access Key
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Return False
                 End If
 
@@ -440,10 +440,10 @@ Partial Public Class oTerminal
                 '-- Security Stuff happens here
                 If __AccessKey.Trim.Length <> 17 Then
                     '-- Wrong Access Key
-                    QueryCurrentRegUsers = -9
+                    QueryCurrentRegUsers = _ReturnCode._ERR_INPUT_ERROR
                     ' In this Long function the -9 is also returned directly, so callers can
                     ' detect a bad key length without reading __Result.
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
 
@@ -553,8 +553,8 @@ Partial Public Class oTerminal
                 '-- Security Stuff happens here
                 If __AccessKey.Trim.Length <> 17 Then
                     '-- Wrong Access Key
-                    QueryMaxAllowRegUsers = -9
-                    __Result = -9
+                    QueryMaxAllowRegUsers = _ReturnCode._ERR_INPUT_ERROR
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
 
@@ -665,7 +665,7 @@ Partial Public Class oTerminal
                 If __AccessKey.Trim.Length <> 17 Then
                     '-- Wrong Access Key
                     QueryDateOfTheTerminal = "-9"
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
 

@@ -491,7 +491,7 @@ Exit_Function:
                 If __AccessKey.Trim.Length <> 17 Then
                     ReDim RetParam(0)
                     RetParam(0) = -9
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Return False
                 End If
                 ReDim SendByte(15)
@@ -599,7 +599,7 @@ Exit_Function:
                 If __AccessKey.Trim.Length <> 17 Then
                     ReDim RetParam(0)
                     RetParam(0) = -9
-                    __Result = -9
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Return False
                 End If
                 ' With an access key, its six bytes come first at 8 to 13, which moves the key
@@ -717,8 +717,8 @@ Exit_Function:
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     ReDim RetParam(0)
-                    RetParam(0) = -9
-                    __Result = -9
+                    RetParam(0) = _ReturnCode._ERR_INPUT_ERROR
+                    __Result = _ReturnCode._ERR_INPUT_ERROR
                     Return RetParam
                 End If
                 ReDim SendByte(15)
