@@ -648,7 +648,6 @@ Partial Public Class oTerminal
     ''' </summary>
     Public Function GetDualDoorInterlocking() As Integer
         Dim byteData(512) As Byte
-        Dim result As Integer
         Dim oSocket As New Socket(AddressFamily.InterNetwork, SocketType.Stream, _
              ProtocolType.Tcp)
 
@@ -703,8 +702,7 @@ Partial Public Class oTerminal
             __Result = byteData(7)
             If byteData(7) = 0 Then
 
-                result = byteData(9)
-                GetDualDoorInterlocking = result
+                GetDualDoorInterlocking = byteData(9)
                 Exit Function
             Else
                 GetDualDoorInterlocking = -1

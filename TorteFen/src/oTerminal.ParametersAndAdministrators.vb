@@ -232,7 +232,6 @@ Partial Public Class oTerminal
 
         Dim bTemp() As Byte = New Byte(512) {}       ' - 수신 버퍼 설정
         Dim bTemp_Send() As Byte = New Byte(5) {}   '획득 파라메타 값 저장
-        Dim Dim_You_Want_Data() As Integer
 
         Dim socket As New Socket(AddressFamily.InterNetwork, _
                        SocketType.Stream, _
@@ -240,10 +239,9 @@ Partial Public Class oTerminal
 
         Dim nParamLen As Integer
         Dim nCount As Integer
-        Dim IntArray(0) As Integer
+        Dim Dim_You_Want_Data(0) As Integer
         ' &HFFFFFFFF is an Integer literal here, so the stored value is -1.
-        IntArray(0) = &HFFFFFFFF
-        Dim_You_Want_Data = IntArray
+        Dim_You_Want_Data(0) = &HFFFFFFFF
         ' The parameter widths must match the table in SetSystemParameter, since they decide how
         ' many reply bytes are copied.
         Select Case getParameter
