@@ -145,7 +145,7 @@ Partial Public Class oTerminal
             Else
                 If __AccessKey.Trim.Length <> 17 Then
                     __Result = _ReturnCode._ERR_INPUT_ERROR
-                    Return DirectCast(Nothing, Array)
+                    Return Nothing
                 End If
                 Dim rGetUserIDList(15) As Byte
                 rGetUserIDList(0) = 6
@@ -182,7 +182,7 @@ Partial Public Class oTerminal
             ' Fewer than 8 bytes in the polling window fails like a socket error.
             If t1 < 8 Then
                 __Result = -5
-                Return DirectCast(Nothing, Array)
+                Return Nothing
             End If
             __Result = aRPacket(7)
 
@@ -218,10 +218,10 @@ Partial Public Class oTerminal
                     Return __GroupList
 
                 Else
-                    Return DirectCast(Nothing, Array)
+                    Return Nothing
                 End If
             Else
-                Return DirectCast(Nothing, Array)
+                Return Nothing
             End If
 
         Catch ex As SocketException
@@ -230,7 +230,7 @@ Partial Public Class oTerminal
             ' Only this method shows a message box on a socket error. The box blocks the calling
             ' thread until it is dismissed, and then Nothing is returned.
             MsgBox(ex.Message)
-            Return DirectCast(Nothing, Array)
+            Return Nothing
         Finally
             sock.Close()
         End Try

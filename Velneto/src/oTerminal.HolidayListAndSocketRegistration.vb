@@ -197,11 +197,11 @@ Partial Public Class oTerminal
                 ' Shorter fields are padded with zero bytes to their fixed width.
                 If ed.Length < 15 Then ReDim Preserve ed(14)
                 For i = 23 To 37
-                    bv(i) = CByte(ed(i - 23))
+                    bv(i) = ed(i - 23)
                 Next
                 If pc.Length < 15 Then ReDim Preserve pc(14)
                 For i = 38 To 52
-                    bv(i) = CByte(pc(i - 38))
+                    bv(i) = pc(i - 38)
                 Next
                 bv(53) = idxGroup
                 If Status = True Then bv(54) = 1 Else bv(54) = 0
@@ -212,7 +212,7 @@ Partial Public Class oTerminal
                 bv(59) = CInt(Right(WorkTimeEnd, WorkTimeEnd.Trim.Length - InStr(WorkTimeEnd, ":")))
                 If pn.Length < 15 Then ReDim Preserve pn(14)
                 For i = 60 To 74
-                    bv(i) = CByte(pn(i - 60))
+                    bv(i) = pn(i - 60)
                 Next
                 bv(75) = 0  'reserved byte
                 bv(76) = 0  'reserved byte
@@ -248,7 +248,7 @@ Partial Public Class oTerminal
                 End If
                 If bt.Length < 10 Then ReDim Preserve bt(9)
                 For i = 85 To 94
-                    bv(i) = CByte(bt(i - 85))
+                    bv(i) = bt(i - 85)
                 Next
 
                 bv(95) = NF
@@ -311,11 +311,11 @@ Partial Public Class oTerminal
                 Next
                 If ed.Length < 15 Then ReDim Preserve ed(14)
                 For i = 29 To 43
-                    outBuffer(i) = CByte(ed(i - 29))
+                    outBuffer(i) = ed(i - 29)
                 Next
                 If pc.Length < 15 Then ReDim Preserve pc(14)
                 For i = 44 To 58
-                    outBuffer(i) = CByte(pc(i - 44))
+                    outBuffer(i) = pc(i - 44)
                 Next
                 outBuffer(59) = idxGroup
                 If Status = True Then outBuffer(60) = 1 Else outBuffer(60) = 0
@@ -326,7 +326,7 @@ Partial Public Class oTerminal
                 outBuffer(65) = CInt(Right(WorkTimeEnd, WorkTimeEnd.Trim.Length - InStr(WorkTimeEnd, ":")))
                 If pn.Length < 15 Then ReDim Preserve pn(14)
                 For i = 66 To 80
-                    outBuffer(i) = CByte(pn(i - 66))
+                    outBuffer(i) = pn(i - 66)
                 Next
                 outBuffer(81) = 0  'reserved byte
                 outBuffer(82) = 0  'reserved byte
@@ -358,7 +358,7 @@ Partial Public Class oTerminal
                 End If
                 If bt.Length < 10 Then ReDim Preserve bt(9)
                 For i = 91 To 100
-                    outBuffer(i) = CByte(bt(i - 91))
+                    outBuffer(i) = bt(i - 91)
                 Next
 
                 outBuffer(101) = NF

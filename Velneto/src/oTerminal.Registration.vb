@@ -184,7 +184,7 @@ Partial Public Class oTerminal
                 ' size.
                 SendData(95) = NF
                 CalcIntToNByte(CUInt(TemplateSize), SendData, 96, 97)
-                Select Case CInt(NF)
+                Select Case NF
                     Case 0
                         ' The checksum goes in the second-to-last byte and the end byte 3 in the
                         ' last. With no templates, those are bytes 98 and 99.
@@ -321,7 +321,7 @@ Partial Public Class oTerminal
                 Next
                 SendData(101) = NF
                 CalcIntToNByte(CUInt(TemplateSize), SendData, 102, 103)
-                Select Case CInt(NF)
+                Select Case NF
                     Case 0
                         SendData(104) = CByte(CheckSum(SendData, UBound(SendData)))
                         SendData(105) = CByte(3)
