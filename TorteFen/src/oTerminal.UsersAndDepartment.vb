@@ -638,7 +638,7 @@ Partial Public Class oTerminal
                     Dim FingerLength As Integer
                     ' The template length is big-endian in reply bytes 96 and 97. Each byte
                     ' becomes two hex digits, e.g. 01 and 60 form "0160".
-                    FingerLength = CType(HexToDec(CType(Hex(STR_ARRAY(96)).Trim.PadLeft(2, CType("0", Char)), String) + CType(Hex(STR_ARRAY(97)).Trim.PadLeft(2, CType("0", Char)), String)), Integer)
+                    FingerLength = CType(HexToDec(Hex(STR_ARRAY(96)).Trim.PadLeft(2, CType("0", Char)) + Hex(STR_ARRAY(97)).Trim.PadLeft(2, CType("0", Char))), Integer)
                     Dim ReceiveLength As Integer
                     ' NF is reply byte 95. With no templates the record is 86 bytes, otherwise 89
                     ' + length * NF, e.g. 89 + 352 * 2 = 793.

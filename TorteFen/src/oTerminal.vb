@@ -236,7 +236,7 @@ Partial Public Class oTerminal
 
             ' The reply is checked once after a fixed 300 ms pause. A datagram arriving later
             ' counts as no answer, and INT_ReceiveTimeOut plays no part here.
-            System.Threading.Thread.Sleep(CInt(300))
+            System.Threading.Thread.Sleep(300)
             If Client.Available > 0 Then
                 ReceiveData = Client.Receive(myRemoteEndPoint)
 
@@ -311,7 +311,7 @@ Partial Public Class oTerminal
             Dim myRemoteEndPoint As New IPEndPoint(System.Net.IPAddress.Parse(__IPAddress), 5050)
             Client.Connect(myRemoteEndPoint)
             Client.Send(SendByte, 20)
-            System.Threading.Thread.Sleep(CInt(nReceTimeOut))
+            System.Threading.Thread.Sleep(nReceTimeOut)
             '// ¶ÁÈ¡·µ»ØÊý¾Ý
             If Client.Available > 0 Then
                 ReceiveData = Client.Receive(myRemoteEndPoint)

@@ -76,7 +76,7 @@ Partial Public Class oTerminal
                 Dim strTemp As String = ""
                 ' Bytes 2 to 5 of the reply hold its total length, most significant byte first.
                 For i = 2 To 5
-                    strTemp &= Hex(aRData(i)).ToString.PadLeft(2, "0")
+                    strTemp &= Hex(aRData(i)).PadLeft(2, "0")
                 Next
 
                 ' Subtracts the 8 header bytes plus the checksum and end bytes. A reported length
@@ -94,8 +94,8 @@ Partial Public Class oTerminal
                     For i = 8 To 8 + UBound(arrUID) * 4 Step 4
                         ' Each ID is four bytes, joined in received order into an eight-digit hex
                         ' string.
-                        arrUID(n) = HexToDec(Hex(aRData(i)).ToString.PadLeft(2, "0") & Hex(aRData(i + 1)).ToString.PadLeft(2, "0") & _
-                                             Hex(aRData(i + 2)).ToString.PadLeft(2, "0") & Hex(aRData(i + 3)).ToString.PadLeft(2, "0")).ToString.PadLeft(10, "0")
+                        arrUID(n) = HexToDec(Hex(aRData(i)).PadLeft(2, "0") & Hex(aRData(i + 1)).PadLeft(2, "0") & _
+                                             Hex(aRData(i + 2)).PadLeft(2, "0") & Hex(aRData(i + 3)).PadLeft(2, "0")).ToString.PadLeft(10, "0")
                         n += 1
                     Next
                     GetUserIDList = arrUID
@@ -177,9 +177,9 @@ Partial Public Class oTerminal
 
             If aRData(7) = 0 Then
                 ' PadLeft keeps single-digit values two characters wide, since Hex(&HA) gives "A".
-                GetSerialNumber = Hex(aRData(8)).ToString.PadLeft(2, "0") & " " & Hex(aRData(9)).ToString.PadLeft(2, "0") & " " & _
-                    Hex(aRData(10)).ToString.PadLeft(2, "0") & " " & Hex(aRData(11)).ToString.PadLeft(2, "0") & " " & Hex(aRData(12)).ToString.PadLeft(2, "0") & " " & _
-                    Hex(aRData(13)).ToString.PadLeft(2, "0")
+                GetSerialNumber = Hex(aRData(8)).PadLeft(2, "0") & " " & Hex(aRData(9)).PadLeft(2, "0") & " " & _
+                    Hex(aRData(10)).PadLeft(2, "0") & " " & Hex(aRData(11)).PadLeft(2, "0") & " " & Hex(aRData(12)).PadLeft(2, "0") & " " & _
+                    Hex(aRData(13)).PadLeft(2, "0")
                 Exit Function
             Else '실패
                 GetSerialNumber = "-1"
