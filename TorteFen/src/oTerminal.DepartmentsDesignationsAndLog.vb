@@ -5,10 +5,6 @@ Imports System.Net.Sockets
 
 Partial Public Class oTerminal
 
-#Region "Properties"
-
-#End Region
-
     Public Function DeleteOneDepartment(ByVal idxDepartment As Integer) As Boolean
         Dim rep(512) As Byte
         Dim s As New System.Net.Sockets.Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)

@@ -3,16 +3,6 @@ Imports System.Text
 
 Partial Public Class oTerminal
 
-#Region "  Member Variables  "
-
-    '---> Access Key
-
-    '---> Return 값 저장
-
-    '---> Socket Receive Time Out
-
-#End Region
-
 #Region "  Public Methods  "
 
 

@@ -6,10 +6,6 @@ Imports System.Net.Sockets
 Imports System.Globalization.CultureInfo
 
 Partial Public Class oTerminal
-#Region "Fields"
-
-
-#End Region
 #Region "New Method on following YY-MM-DD Version 16.10.06"
 
     ''' <summary>

@@ -6,11 +6,6 @@ Imports System.Runtime.Serialization.Formatters.Binary
 
 Partial Public Class oTerminal
 
-#Region "Public Variable Members"
-
-
-#End Region
-
     'Register User Data
     '    Input: UserData (String), FingerData (Integer Array)
     'Return Value(Success): True  (Boolean)
