@@ -104,10 +104,6 @@ Partial Public Class oTerminal
         Dim nLenForProtocol As Integer
         Dim tt As Integer
 
-        Dim arGroupList(0) As Long
-        arGroupList(0) = -1
-
-        Dim rTC(0) As Byte
         Dim sock As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
         Try
             sock.ReceiveTimeout = __INT_ReceiveTimeOut
@@ -247,7 +243,6 @@ Partial Public Class oTerminal
     Public Function GetSerialNumber() As String
 
         Dim aConfigTemplate(512) As Byte
-        Dim rDummy(0) As Byte
         Dim sock As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
         Try
             sock.ReceiveTimeout = __INT_ReceiveTimeOut
@@ -324,7 +319,6 @@ Partial Public Class oTerminal
     ''' </returns>
     Public Function AddGroup(ByVal nCount As Integer, ByVal aGroup() As Byte) As Boolean
         Dim aConfigTemplate(512) As Byte
-        Dim rDummy(0) As Byte
         Dim sock As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
 
         If nCount < 1 Or nCount > 255 Then

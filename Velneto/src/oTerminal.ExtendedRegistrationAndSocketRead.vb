@@ -33,7 +33,7 @@ Partial Public Class oTerminal
         Dim reData(512) As Byte, sendData() As Byte
         Dim mySocket As Socket = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
         Dim arPassword(9) As Byte : Dim Counter As Integer
-        Dim arFirstName(14) As Byte, arLastName(14) As Byte, arEmployeeID(14) As Byte, arCardID(14) As Byte
+        Dim arFirstName(14) As Byte, arLastName(14) As Byte, arEmployeeID(14) As Byte
         Dim encUnicode As Encoding = Encoding.Default
         Dim ExDateStart As Date, ExDateEnd As Date
 

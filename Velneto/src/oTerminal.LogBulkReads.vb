@@ -196,8 +196,7 @@ Partial Public Class oTerminal
         Dim ReceDataCounter As Integer
         Dim ReturnBuffer(0) As Byte
         Dim ReturnArray As New Collections.ArrayList
-        Dim i As Long
-        i = QueryNumberOfLog()
+        QueryNumberOfLog()
         Try
             my_Socket.ReceiveTimeout = __INT_ReceiveTimeOut
             my_Socket.ReceiveBufferSize = 16384
@@ -290,9 +289,7 @@ Partial Public Class oTerminal
         Dim recLen As Long
         Dim ReceDataCounter As Integer
         Dim ReturnBuffer(0) As Byte
-        Dim ReturnArray As New Collections.ArrayList
-        Dim i As Long
-        i = QueryNumberOfLog()
+        QueryNumberOfLog()
         Try
             my_Socket.ReceiveTimeout = __INT_ReceiveTimeOut
             my_Socket.ReceiveBufferSize = 16384
@@ -309,7 +306,6 @@ Partial Public Class oTerminal
                 my_Socket.Send(BufferSend)
             Else
                 If __AccessKey.Trim.Length <> 17 Then
-                    ReturnArray.Add("False")
                     __Result = _ReturnCode._ERR_INPUT_ERROR
                     RetAllLog_B = ReturnBuffer
                     Exit Function
@@ -372,9 +368,7 @@ Partial Public Class oTerminal
         Dim recLen As Long
         Dim ReceDataCounter As Integer
         Dim ReturnBuffer(0) As Byte
-        Dim ReturnArray As New Collections.ArrayList
-        Dim i As Long
-        i = QueryNumberOfLog()
+        QueryNumberOfLog()
         Try
             my_Socket.ReceiveTimeout = __INT_ReceiveTimeOut
             my_Socket.ReceiveBufferSize = 16384
@@ -391,7 +385,6 @@ Partial Public Class oTerminal
                 my_Socket.Send(BufferSend)
             Else
                 If __AccessKey.Trim.Length <> 17 Then
-                    ReturnArray.Add("False")
                     __Result = _ReturnCode._ERR_INPUT_ERROR
                     RetAllNoACKLogB = ReturnBuffer
                     Exit Function

@@ -252,9 +252,7 @@ Partial Public Class oTerminal
 #Region "Exposed Method: GetWEBLogOnPassword"
     Public Function GetWEBLogOnPassword(ByVal nLevel As Integer) As String
         Dim RecBuffer(512) As Byte
-        Dim PasswordBuffer(34) As Byte
         Dim objSocket As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
-        Dim byID(46) As Byte
         If nLevel < 0 Or nLevel > 1 Then
             GetWEBLogOnPassword = "-1"
             __Result = _ReturnCode._ERR_INPUT_ERROR

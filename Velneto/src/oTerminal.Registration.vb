@@ -68,7 +68,6 @@ Partial Public Class oTerminal
         Dim Sk As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
         Dim passb(9) As Byte
         Dim bFirstName(14) As Byte, bLastName(14) As Byte, st As Encoding, bEmployeeID(14) As Byte
-        Dim ccid(14) As Byte
         Dim i As Integer
         st = Encoding.Default
 

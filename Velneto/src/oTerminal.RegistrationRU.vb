@@ -47,7 +47,6 @@ Partial Public Class oTerminal
         Dim FirstNameByte(29) As Byte
         Dim LastNameByte(29) As Byte
         Dim EmployeeIDByte(14) As Byte
-        Dim RegisterModeByte(14) As Byte
         Dim MyEncode As Encoding = Encoding.Default
 
         FirstNameByte = MyEncode.GetEncoding(MyEncode.HeaderName).GetBytes(Left(FirstName, 30).ToCharArray)

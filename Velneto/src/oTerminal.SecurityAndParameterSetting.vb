@@ -108,7 +108,6 @@ Partial Public Class oTerminal
     Public Function CheckSecurityLevel() As Integer
         Dim SocketClient As New Net.Sockets.Socket(Net.Sockets.AddressFamily.InterNetwork, Net.Sockets.SocketType.Stream, Net.Sockets.ProtocolType.Tcp)
         Dim bBuffer(512) As Byte
-        Dim bTerminalPassword(5) As Byte
         Dim bCommand() As Byte
         Dim bCommandAuthtication() As Byte
         Try
@@ -253,7 +252,6 @@ Partial Public Class oTerminal
         Dim bBuffer(512) As Byte
         Dim bCommand() As Byte
         Dim bCommandAuthtication() As Byte
-        Dim bTerminalPassword(5) As Byte
         Dim SocketClient As New Net.Sockets.Socket(Net.Sockets.AddressFamily.InterNetwork, Net.Sockets.SocketType.Stream, Net.Sockets.ProtocolType.Tcp)
         Try
 
@@ -332,7 +330,6 @@ Partial Public Class oTerminal
     Public Function GetTerminalPassword() As String
         Dim SocketClient As New Net.Sockets.Socket(Net.Sockets.AddressFamily.InterNetwork, Net.Sockets.SocketType.Stream, Net.Sockets.ProtocolType.Tcp)
         Dim bBuffer(512) As Byte
-        Dim bTerminalPassword(5) As Byte
         Dim bCommand() As Byte
         Dim bCommandAuthtication() As Byte
         Try

@@ -45,7 +45,7 @@ __Result = _ReturnCode._ERR_INPUT_ERROR
 Exit Function
 End Try
 
-Dim Temp_Data(9) As Byte, FirstName_Data(29) As Byte, LastName_Data(29) As Byte, EmployeeID_Data(14) As Byte, EMP_ID_Temp(14) As Byte, idx As Integer
+Dim Temp_Data(9) As Byte, FirstName_Data(29) As Byte, LastName_Data(29) As Byte, EmployeeID_Data(14) As Byte, idx As Integer
 Dim [Default] As Encoding = Encoding.Default
 ' Names use the system default code page, and employee ID and password use ASCII. Shorter results
 ' are later zero-padded to their field width.

@@ -193,12 +193,11 @@ Partial Public Class oTerminal
         Try
 
             Dim ipepServer As System.Net.IPEndPoint
-            Dim intRecv As Integer
             ' The UDP port is fixed at 5050; the Port property is used only by the TCP methods.
             ipepServer = New System.Net.IPEndPoint(System.Net.IPAddress.Parse(__IPAddress), 5050)
             udpSocket.Connect(ipepServer)
 
-            intRecv = udpSocket.Send(xCommand, 20)
+            udpSocket.Send(xCommand, 20)
 
             '-------------------------------------------------------------------------------------------------------
             '2. xReceiveBuf() 읽어 들이기
@@ -247,36 +246,18 @@ Exit_Function:
         Dim xCommand(19) As Byte
         Dim xReceiveBuf(8192) As Byte
         Dim UDPServer As New UdpClient
-        Dim xSendByte As Integer
         Dim RetByteIndex As Integer
         Dim nDateTime As Integer
         Dim MsgFromServer As String
-        Dim Delim1 As Integer
         Dim xlblVersion As String
         Dim xlblModifiedDate As String
         Dim xlblRegisterDate As String
-        Dim Delim2 As Integer
         Dim xlblIPAddress As String
         Dim xlblMACAddress As String
-        Dim Delim3 As Integer
-        Dim xlblTypeName As String
-        Dim Delim4 As Integer
-        Dim xlblManDate As String
-        Dim Delim5 As Integer
-        Dim xlblState As String
-        Dim Delim6 As Integer
-        Dim xlblFirmVersion As String
         Dim SendArray(9) As String
         Dim xName, xRegChar As String
-        Dim UniCodeNum As Integer
         Dim chColor As String
         Dim chNumber As String
-        Dim chType As String
-        Dim xlblMemory As String
-        Dim xlblAllocationTime As String
-        Dim xlblTerminalP As String
-        Dim Index As Integer
-        Dim i As Integer
 
         'Command List
         xCommand(0) = Asc("C") 'CHIYU
@@ -311,7 +292,7 @@ Exit_Function:
 
             '----------------------------------------------------------------------
 
-            xSendByte = UDPServer.Send(xCommand, 20)
+            UDPServer.Send(xCommand, 20)
 
             '----------------------------------------------------------------------
             Do While UDPServer.Available = 0
@@ -329,7 +310,6 @@ Exit_Function:
                 ' rather than treated as terminators, so text after a zero is still appended.
                 For RetByteIndex = 20 To 35
                     If xReceiveBuf(RetByteIndex) > 127 Then
-                        UniCodeNum = UniCodeNum + 1
                         chNumber = chNumber & Hex(xReceiveBuf(RetByteIndex))
                         chNumber = chNumber & Hex(xReceiveBuf(RetByteIndex + 1))
                         MsgFromServer = MsgFromServer & Chr(Convert.ToInt32(chNumber, 16))
@@ -349,7 +329,6 @@ Exit_Function:
                 ' Bytes 36 to 51 become slot 1 with the same double-byte handling.
                 For RetByteIndex = 36 To 51
                     If xReceiveBuf(RetByteIndex) > 127 Then
-                        UniCodeNum = UniCodeNum + 1
                         chColor = chColor & Hex(xReceiveBuf(RetByteIndex))
                         chColor = chColor & Hex(xReceiveBuf(RetByteIndex + 1))
                         xRegChar = xRegChar & Chr(Convert.ToInt32(chColor, 16))
@@ -450,12 +429,10 @@ Exit_Function:
     ''' timeout. A non-hex access key or a TerminalID outside 0 to 255 throws to the caller.
     ''' </summary>
     Public Function __isAlive() As Boolean
-        Dim RetParam() As Integer
         Dim xSocket As New System.Net.Sockets.Socket(Net.Sockets.AddressFamily.InterNetwork, _
                                                      Net.Sockets.SocketType.Stream, _
                                                      Net.Sockets.ProtocolType.Tcp)
         Dim SendByte() As Byte
-        Dim mCmd(11) As String
         Dim xReceiveBuf(512) As Byte   'Receive buffer
 
         Try
@@ -489,8 +466,6 @@ Exit_Function:
                 ' in "01-23-45-67-89-AB". The characters between the pairs are never read. Any
                 ' other trimmed length sets Result to -9 and returns without sending.
                 If __AccessKey.Trim.Length <> 17 Then
-                    ReDim RetParam(0)
-                    RetParam(0) = -9
                     __Result = _ReturnCode._ERR_INPUT_ERROR
                     Return False
                 End If
@@ -550,8 +525,6 @@ Exit_Function:
                                                      Net.Sockets.SocketType.Stream, _
                                                      Net.Sockets.ProtocolType.Tcp)
         Dim SendByte() As Byte
-        Dim RetParam() As Integer
-        Dim mCmd(11) As String
 
 
         If InspectionCode <> "ZenmeDex" Then
@@ -597,8 +570,6 @@ Exit_Function:
                 xSocket.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
-                    ReDim RetParam(0)
-                    RetParam(0) = -9
                     __Result = _ReturnCode._ERR_INPUT_ERROR
                     Return False
                 End If
@@ -666,16 +637,8 @@ Exit_Function:
         Dim xReceiveBuf(512) As Byte   'Receive buffer
         Dim SendByte() As Byte
         Dim RetParam() As Integer
-        Dim mCmd(11) As String
-        Dim i As Integer
         Dim RetByteIndex As Integer
-        Dim xName, xRegChar As String
-        Dim UniCodeNum As Integer
-        Dim chColor As String
         Dim chNumber As String
-        Dim chType As String
-        Dim nIndex As Integer
-        Dim nCount As Integer
         Dim xlblVersion As String
         Dim xlblModifiedDate As String
         Dim xlblRegisterDate As String
@@ -683,14 +646,7 @@ Exit_Function:
         Dim xlblMACAddress As String
         Dim xlblTypeName As String
         Dim xlblManDate As String
-        Dim xlblState As String
-        Dim xlblClock As String
         Dim xlblFirmVersion As String
-        Dim xlblKeyVersion As String
-        Dim xlblFirmVersion2 As String
-        Dim xlblMemory As String
-        Dim xlblAllocationTime As String
-        Dim xlblTerminalP As String
         Dim SendArray(11) As String
 
         Try
@@ -750,7 +706,6 @@ Exit_Function:
                 ' zero.
                 For RetByteIndex = 9 To 24
                     If xReceiveBuf(RetByteIndex) > 127 Then
-                        UniCodeNum = UniCodeNum + 1
                         chNumber = chNumber & Hex(xReceiveBuf(RetByteIndex))
                         chNumber = chNumber & Hex(xReceiveBuf(RetByteIndex + 1))
                         xlblTypeName = xlblTypeName & Chr(Convert.ToInt32(chNumber, 16))
@@ -766,7 +721,6 @@ Exit_Function:
 
                 For RetByteIndex = 25 To 40
                     If xReceiveBuf(RetByteIndex) > 127 Then
-                        UniCodeNum = UniCodeNum + 1
                         chNumber = chNumber & Hex(xReceiveBuf(RetByteIndex))
                         chNumber = chNumber & Hex(xReceiveBuf(RetByteIndex + 1))
                         xlblModifiedDate = xlblModifiedDate & Chr(Convert.ToInt32(chNumber, 16))

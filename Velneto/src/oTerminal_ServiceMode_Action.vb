@@ -69,7 +69,7 @@ Partial Public Class oTerminal
         Dim conn As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
         Dim i As Integer
         Dim tmpPELPsw(9) As Byte
-        Dim tmpPELPFirstName(14), tmpPELPLastName(14), tmpPELPEmpID(14), tmpPELPDesig(14) As Byte
+        Dim tmpPELPFirstName(14), tmpPELPLastName(14), tmpPELPEmpID(14) As Byte
         Dim _Encoding As System.Text.Encoding = System.Text.Encoding.Default
         ' Lang 0 or any other unlisted value uses the system default code page. 1 selects Big5 and
         ' 2 selects GB2312.
