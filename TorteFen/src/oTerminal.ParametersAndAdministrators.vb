@@ -229,9 +229,9 @@ Partial Public Class oTerminal
 
         Dim nParamLen As Integer
         Dim nCount As Integer
-        Dim Dim_You_Want_Data(0) As Integer
+        Dim nErrResult(0) As Integer
         ' &HFFFFFFFF is an Integer literal here, so the stored value is -1.
-        Dim_You_Want_Data(0) = &HFFFFFFFF
+        nErrResult(0) = &HFFFFFFFF
         ' The parameter widths must match the table in SetSystemParameter, since they decide how
         ' many reply bytes are copied.
         Select Case getParameter
@@ -257,7 +257,7 @@ Partial Public Class oTerminal
 
             Case Else
 
-                GetSystemParameter = Dim_You_Want_Data
+                GetSystemParameter = nErrResult
                 __Result = -9
                 socket.Close()
                 Exit Function
@@ -291,7 +291,7 @@ Partial Public Class oTerminal
 
                 If __AccessKey.Trim.Length <> 17 Then
                     __Result = -9
-                    Return Dim_You_Want_Data
+                    Return nErrResult
                 End If
 
                 '#. AccessKey가 있는 경우
@@ -339,14 +339,14 @@ Partial Public Class oTerminal
 
             Else
 
-                Return Dim_You_Want_Data
+                Return nErrResult
 
             End If
 
         Catch ex As SocketException
             __Result = -5
 
-            Return Dim_You_Want_Data
+            Return nErrResult
 
         Finally
             socket.Close()
