@@ -221,7 +221,7 @@ Partial Public Class oTerminal
         '        4) Response 파라메타이므로 각각 길이만큼 값을 Loop로 조합해야 한다.
 
         Dim bTemp() As Byte = New Byte(512) {}       ' - 수신 버퍼 설정
-        Dim bTemp_Send() As Byte = New Byte(5) {}   '획득 파라메타 값 저장
+        Dim bParamValue() As Byte = New Byte(5) {}   '획득 파라메타 값 저장
 
         Dim socket As New Socket(AddressFamily.InterNetwork, _
                        SocketType.Stream, _
@@ -238,22 +238,22 @@ Partial Public Class oTerminal
 
             Case 0, 1  '---> 15Byte
                 nParamLen = 15
-                ReDim bTemp_Send(14)
+                ReDim bParamValue(14)
 
             Case 2, 3, 4, 6, 7, 8, 9, 10, 12, 13, 15, 16, 17, 18, 19, 24  '---> 1Byte
 
                 nParamLen = 1
-                ReDim bTemp_Send(0)
+                ReDim bParamValue(0)
 
             Case 5, 14, 20, 21, 22, 23  '---> 4Byte
 
                 nParamLen = 4
-                ReDim bTemp_Send(3)
+                ReDim bParamValue(3)
 
             Case 11, 25  '---> 2Byte
 
                 nParamLen = 2
-                ReDim bTemp_Send(1)
+                ReDim bParamValue(1)
 
             Case Else
 
@@ -332,10 +332,10 @@ Partial Public Class oTerminal
 
                 For nCount = 0 To nParamLen - 1
                     '--->len만큼 loop.
-                    bTemp_Send(nCount) = bTemp(nCount + 9).ToString
+                    bParamValue(nCount) = bTemp(nCount + 9).ToString
                 Next
 
-                Return bTemp_Send
+                Return bParamValue
 
             Else
 
@@ -761,11 +761,11 @@ Partial Public Class oTerminal
     Public Function GetAdministratorID() As Object '▣ Xml_Start
 
         Dim bTemp() As Byte = New Byte(512) {}      ' 전송받은 패킷을 담을 버퍼
-        Dim bTemp_Send() As Byte
+        Dim bAdminIDs() As Byte
         Dim socket As New Socket(AddressFamily.InterNetwork, _
     SocketType.Stream, _
     ProtocolType.Tcp)
-        ReDim bTemp_Send(0)
+        ReDim bAdminIDs(0)
         Dim nCount As Integer
 
         Try
@@ -797,7 +797,7 @@ Partial Public Class oTerminal
 
                 If __AccessKey.Trim.Length <> 17 Then
                     __Result = -9
-                    Return bTemp_Send
+                    Return bAdminIDs
                 End If
 
                 '----> 패킷 전송
@@ -828,31 +828,31 @@ Partial Public Class oTerminal
 
                 If bTemp(8) < 1 Then
 
-                    ReDim bTemp_Send(0)
+                    ReDim bAdminIDs(0)
 
                 Else
 
                     ' With count c the array holds c * 4 bytes, e.g. 2 IDs give 8 bytes taken from
                     ' reply offsets 9-16.
-                    ReDim bTemp_Send((bTemp(8) * 4) - 1)
+                    ReDim bAdminIDs((bTemp(8) * 4) - 1)
                     For nCount = 0 To (bTemp(8) * 4) - 1
                         'len만큼 loop
-                        bTemp_Send(nCount) = bTemp(nCount + 9)
+                        bAdminIDs(nCount) = bTemp(nCount + 9)
                     Next
 
                 End If
 
-                Return bTemp_Send
+                Return bAdminIDs
 
             Else
 
-                Return bTemp_Send
+                Return bAdminIDs
 
             End If
 
         Catch ex As SocketException
             __Result = -5
-            Return bTemp_Send
+            Return bAdminIDs
         Finally
             socket.Close()
         End Try
