@@ -297,13 +297,11 @@ Partial Public Class oTerminal
             'Success message : Data retrieval 
             'fail message
             If reData(7) = 0 Then
-                Dim TmpsData As String, TmpTempSize As Integer
+                Dim TmpTempSize As Integer
 
                 ' Bytes 96-97 hold the template size with the high byte first: 01 and 60 give
                 ' "0160", which is 352.
-                TmpsData = Hex(reData(96)).Trim.PadLeft(2, "0") & Hex(reData(97)).Trim.PadLeft(2, "0")
-
-                TmpTempSize = HexToDec(TmpsData)
+                TmpTempSize = HexToDec(Hex(reData(96)).Trim.PadLeft(2, "0") & Hex(reData(97)).Trim.PadLeft(2, "0"))
 
                 ' Rejects a reply whose templates would run past the 1025-byte receive buffer; two
                 ' 352-byte templates need 88 + 704 + 9 = 801.

@@ -47,12 +47,10 @@ Partial Public Class oTerminal
             __Result = _ReturnCode._ERR_INPUT_ERROR
             Exit Function
         End If
-        Dim templng As Long
         Try
-            templng = CLng(CardID)
             ' 4294967295 is the largest unsigned 32-bit value, the most the four card bytes can
             ' hold. Larger numbers return -8.
-            If templng > 4294967295 Then
+            If CLng(CardID) > 4294967295 Then
                 RegUserData = False
                 __Result = -8
                 Exit Function

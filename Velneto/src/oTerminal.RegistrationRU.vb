@@ -24,11 +24,9 @@ Partial Public Class oTerminal
             Return False
         End If
         Try
-            Dim CardIDNum As Long
-            CardIDNum = CLng(CardID)
             ' The card number goes into a 4-byte field, so 4294967295 is the largest value it can
             ' hold.
-            If CardIDNum > 4294967295 Then
+            If CLng(CardID) > 4294967295 Then
                 __Result = -8
                 Return False
             End If

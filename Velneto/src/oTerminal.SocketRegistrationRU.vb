@@ -30,11 +30,9 @@ __Result = _ReturnCode._ERR_INPUT_ERROR
 Exit Function
 End If
 
-Dim L As Long
 Try
 ' The card number is sent as 4 bytes, so it must parse as a number no larger than 4294967295.
-L = CLng(CardID)
-If L > 4294967295 Then
+If CLng(CardID) > 4294967295 Then
 RegUserData_RU = False
 __Result = -8
 Exit Function

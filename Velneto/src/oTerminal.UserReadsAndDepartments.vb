@@ -33,10 +33,7 @@ Partial Public Class oTerminal
             Exit Function
         Else
             Try
-                Dim tmpValue As Long
-
-                tmpValue = CLng(CardID)
-                If (tmpValue > 4294967295) Then
+                If (CLng(CardID) > 4294967295) Then
                     GetUserData = RetData
                     __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
@@ -192,10 +189,7 @@ Partial Public Class oTerminal
             Exit Function
         Else
             Try
-                Dim tmpValue As Long
-
-                tmpValue = CLng(CardID)
-                If (tmpValue > 4294967295) Then
+                If (CLng(CardID) > 4294967295) Then
                     GetUserData_RU = RetData
                     __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
@@ -331,10 +325,7 @@ Partial Public Class oTerminal
             Exit Function
         Else
             Try
-                Dim tmpValue As Long
-
-                tmpValue = CLng(CardID)
-                If (tmpValue > 4294967295) Then
+                If (CLng(CardID) > 4294967295) Then
                     GetUserData_RU = RetData
                     __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function

@@ -50,11 +50,10 @@ Partial Public Class oTerminal
         End If
 
         Try
-            ' Assigning the string to a Long throws on non-numeric text, which becomes the input
+            ' Converting the string to a Long throws on non-numeric text, which becomes the input
             ' error. The 4294967295 limit is the largest value the four card bytes (8 to 11) can
             ' carry.
-            Dim CardNo As Long = CardID
-            If CardNo > 4294967295 Then
+            If CLng(CardID) > 4294967295 Then
                 __Result = -8
                 Return False
             End If
