@@ -309,9 +309,9 @@ Partial Public Class oTerminal
         Dim sock As New System.Net.Sockets.Socket(System.Net.Sockets.AddressFamily.InterNetwork, System.Net.Sockets.SocketType.Stream, System.Net.Sockets.ProtocolType.Tcp)
         ' Starts as a one-byte array holding 0xFF, which is what every failure path returns.
         ' Callers tell failure from success by length, 1 versus 16.
-        Dim ByErr1() As Byte
-        ReDim ByErr1(0)
-        ByErr1(0) = &HFF
+        Dim byLog() As Byte
+        ReDim byLog(0)
+        byLog(0) = &HFF
         Try
             sock.ReceiveTimeout = __INT_ReceiveTimeOut
             sock.ReceiveBufferSize = 512 ' Set the buffer size
@@ -332,7 +332,7 @@ Partial Public Class oTerminal
                 sock.Close()
             Else
                 If Me.__AccessKey.Trim.Length <> 17 Then
-                    RetOldestNoACKLog = ByErr1
+                    RetOldestNoACKLog = byLog
                     __Result = -9
                     Exit Function
                 End If
@@ -359,20 +359,20 @@ Partial Public Class oTerminal
             If ReceiveBuffer(7) = 0 Then
                 ' The ReDim widens the marker to 16 bytes and clears the 0xFF, so a successful
                 ' result never carries it.
-                If ByErr1.Length < 16 Then ReDim ByErr1(15)
+                If byLog.Length < 16 Then ReDim byLog(15)
                 Dim i As Integer
                 For i = 0 To 15
                     ' Log bytes are reply offsets 8 to 23, right after the status byte.
-                    ByErr1(i) = ReceiveBuffer(i + 8)
+                    byLog(i) = ReceiveBuffer(i + 8)
                 Next
-                RetOldestNoACKLog = ByErr1
+                RetOldestNoACKLog = byLog
             Else
-                RetOldestNoACKLog = ByErr1
+                RetOldestNoACKLog = byLog
             End If
 
         Catch e As System.Net.Sockets.SocketException
             __Result = -5
-            RetOldestNoACKLog = ByErr1
+            RetOldestNoACKLog = byLog
         Finally
             sock.Close()
         End Try
@@ -439,9 +439,9 @@ Partial Public Class oTerminal
     Public Function RetOldestNoACKLogB()
         Dim ReceiveBuffer(512) As Byte
         Dim sock As New System.Net.Sockets.Socket(System.Net.Sockets.AddressFamily.InterNetwork, System.Net.Sockets.SocketType.Stream, System.Net.Sockets.ProtocolType.Tcp)
-        Dim ByErr1() As Byte
-        ReDim ByErr1(0)
-        ByErr1(0) = &HFF
+        Dim byLog() As Byte
+        ReDim byLog(0)
+        byLog(0) = &HFF
         Try
             sock.ReceiveTimeout = __INT_ReceiveTimeOut
             sock.ReceiveBufferSize = 512 ' Set the buffer size
@@ -462,7 +462,7 @@ Partial Public Class oTerminal
 
             Else
                 If Me.__AccessKey.Trim.Length <> 17 Then
-                    RetOldestNoACKLogB = ByErr1
+                    RetOldestNoACKLogB = byLog
                     __Result = -9
                     Exit Function
                 End If
@@ -527,23 +527,23 @@ Partial Public Class oTerminal
                         sock.Close()
                     End If
                 End If
-                If ByErr1.Length < 16 Then ReDim ByErr1(15)
+                If byLog.Length < 16 Then ReDim byLog(15)
                 Dim i As Integer
                 For i = 0 To 15
                     ' Log bytes start at reply offset 9 here, one later than in RetOldestNoACKLog,
                     ' because byte 8 carries the sub-status checked above. The copy covers offsets
                     ' 9 to 24.
-                    ByErr1(i) = ReceiveBuffer(i + 9)
+                    byLog(i) = ReceiveBuffer(i + 9)
                 Next
-                RetOldestNoACKLogB = ByErr1
+                RetOldestNoACKLogB = byLog
             Else
                 sock.Close()
-                RetOldestNoACKLogB = ByErr1
+                RetOldestNoACKLogB = byLog
             End If
 
         Catch e As System.Net.Sockets.SocketException
             __Result = -5
-            RetOldestNoACKLogB = ByErr1
+            RetOldestNoACKLogB = byLog
         Finally
             sock.Close()
         End Try
