@@ -3,10 +3,6 @@ Imports System.Net.Sockets
 
 Partial Public Class oTerminal
 
-#Region " Property "
-
-#End Region
-
 #Region " Function "
 
 

@@ -1,7 +1,5 @@
 Partial Public Class oTerminal
 
-#Region "Property"
-#End Region
 #Region "Function"
 
     ''' <summary>

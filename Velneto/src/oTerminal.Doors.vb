@@ -8,16 +8,6 @@ Imports System.IO
 
 Partial Public Class oTerminal
 
-    'Fields
-
-#Region "Properties"
-
-#Region "Exposes Fields"
-
-#End Region
-
-#End Region
-
 #Region "DOOR SETTINGS"
 
     'SET SINGLE DOOR SETTINGS

@@ -2,11 +2,6 @@ Imports System.Net.Sockets
 
 Partial Public Class oTerminal
 
-#Region " private variables "
-
-#End Region
-
-
 #Region " public methods "
 
     ''' <summary>

@@ -3,13 +3,6 @@ Imports System.Text
 
 Partial Public Class oTerminal
 
-#Region "A variable to hold the value of the exposed property AccessKey."
-#End Region
-
-#Region "Exposed Property: ReceiveTimeOut"
-
-#End Region
-
 #Region "Exposed Method: GetSystemParameter"
     Public Function GetSystemParameter(ByVal getParameter As Integer) As Array
         Dim RecBuffer(512) As Byte

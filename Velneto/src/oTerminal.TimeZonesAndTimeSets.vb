@@ -7,9 +7,6 @@ Imports System.Net.Sockets
 
 Partial Public Class oTerminal
 
-    ' Variables used by class
-
-
     'Time zone manipulation
 
     Public Function GetOneTimeZone(ByVal nIndex As Integer) As Array

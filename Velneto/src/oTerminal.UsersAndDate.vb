@@ -2,15 +2,6 @@ Imports System.Net.Sockets
 
 Partial Public Class oTerminal
 
-
-#Region "Private Variables"
-
-#End Region
-
-#Region "Public Properties"
-
-#End Region
-
 #Region "Public Methods"
 
     ''' <summary>
