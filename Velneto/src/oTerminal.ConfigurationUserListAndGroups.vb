@@ -100,9 +100,9 @@ Partial Public Class oTerminal
         ' fails.
         Dim aRPacket(0) As Byte
         Dim aPacket(20480) As Byte
-        Dim t1 As Integer
+        Dim nTotalLen As Integer
         Dim nLenForProtocol As Integer
-        Dim tt As Integer
+        Dim nIdlePolls As Integer
 
         Dim sock As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
         Try
@@ -120,20 +120,20 @@ Partial Public Class oTerminal
                 rGetUserIDList(9) = 3
                 sock.Send(rGetUserIDList)
                 ' The loop reads until 200 polls in a row find nothing, which is about two seconds
-                ' of silence. Any data resets the count. Each chunk is appended at offset t1, so
-                ' t1 ends as the total number of bytes received.
-                Do Until tt >= 200
+                ' of silence. Any data resets the count. Each chunk is appended at offset nTotalLen,
+                ' so nTotalLen ends as the total number of bytes received.
+                Do Until nIdlePolls >= 200
                     If sock.Available > 0 Then
-                        tt = 0
+                        nIdlePolls = 0
                         nLenForProtocol = sock.Receive(aPacket)
                         ' aRPacket starts with one element, so after growing it always stays one
                         ' byte longer than the data copied into it.
                         ReDim Preserve aRPacket(aRPacket.Length + nLenForProtocol - 1)
-                        System.Array.Copy(aPacket, 0, aRPacket, t1, nLenForProtocol)
-                        t1 += nLenForProtocol
+                        System.Array.Copy(aPacket, 0, aRPacket, nTotalLen, nLenForProtocol)
+                        nTotalLen += nLenForProtocol
                         Threading.Thread.Sleep(10)
                     Else
-                        tt += 1
+                        nIdlePolls += 1
                         Threading.Thread.Sleep(10)
                     End If
                 Loop
@@ -160,23 +160,23 @@ Partial Public Class oTerminal
                 rGetUserIDList(14) = CheckSum(rGetUserIDList, UBound(rGetUserIDList))
                 rGetUserIDList(15) = 3
                 sock.Send(rGetUserIDList)
-                Do Until tt >= 200
+                Do Until nIdlePolls >= 200
                     If sock.Available > 0 Then
-                        tt = 0
+                        nIdlePolls = 0
                         nLenForProtocol = sock.Receive(aPacket)
                         ReDim Preserve aRPacket(aRPacket.Length + nLenForProtocol - 1)
-                        System.Array.Copy(aPacket, 0, aRPacket, t1, nLenForProtocol)
-                        t1 += nLenForProtocol
+                        System.Array.Copy(aPacket, 0, aRPacket, nTotalLen, nLenForProtocol)
+                        nTotalLen += nLenForProtocol
                         Threading.Thread.Sleep(10)
                     Else
-                        tt += 1
+                        nIdlePolls += 1
                         Threading.Thread.Sleep(10)
                     End If
                 Loop
                 sock.Close()
             End If
             ' Fewer than 8 bytes in the polling window fails like a socket error.
-            If t1 < 8 Then
+            If nTotalLen < 8 Then
                 __Result = -5
                 Return Nothing
             End If
@@ -196,22 +196,22 @@ Partial Public Class oTerminal
 
                 ' If the list is empty or the declared length is longer than what was received,
                 ' Nothing is returned rather than reading past the data.
-                If nCount > 0 AndAlso nCount <= t1 - 8 Then
+                If nCount > 0 AndAlso nCount <= nTotalLen - 8 Then
                     Dim nIdx As Integer = 0
                     ' The array is sized by whole 4-byte IDs. With 6 payload bytes one ID is read
                     ' and the last 2 bytes are ignored; with fewer than 4 the array is empty.
-                    Dim __GroupList(CType((Int(nCount / 4) - 1), Integer)) As Long
+                    Dim arUserID(CType((Int(nCount / 4) - 1), Integer)) As Long
 
                     For idx As Integer = 8 To (7 + nCount - 3) Step 4
                         ' The four bytes starting at idx are joined as big-endian hex, so 00 00 01
                         ' 02 becomes 258.
-                        __GroupList(nIdx) = CType(HexToDec(Hex(aRPacket(idx)).ToString().PadLeft(2, "0") + Hex(aRPacket(idx + 1)).ToString().PadLeft(2, "0") + Hex(aRPacket(idx + 2)).ToString().PadLeft(2, "0") + Hex(aRPacket(idx + 3)).ToString().PadLeft(2, "0")).ToString().PadLeft(10, "0"), Long)
+                        arUserID(nIdx) = CType(HexToDec(Hex(aRPacket(idx)).ToString().PadLeft(2, "0") + Hex(aRPacket(idx + 1)).ToString().PadLeft(2, "0") + Hex(aRPacket(idx + 2)).ToString().PadLeft(2, "0") + Hex(aRPacket(idx + 3)).ToString().PadLeft(2, "0")).ToString().PadLeft(10, "0"), Long)
 
                         nIdx += 1
 
                     Next
 
-                    Return __GroupList
+                    Return arUserID
 
                 Else
                     Return Nothing
@@ -249,15 +249,15 @@ Partial Public Class oTerminal
             sock.ReceiveBufferSize = 512
             sock.Connect(IPAddress, Port)
             If __AccessKey = "" Then
-                Dim rGetUserIDList(9) As Byte
-                rGetUserIDList(0) = 6
-                rGetUserIDList(1) = 2
-                CalcIntToNByte(10, rGetUserIDList, 2, 5)
-                rGetUserIDList(6) = TerminalID
-                rGetUserIDList(7) = &H61
-                rGetUserIDList(8) = CheckSum(rGetUserIDList, UBound(rGetUserIDList))
-                rGetUserIDList(9) = 3
-                sock.Send(rGetUserIDList)
+                Dim rGetSerialNumber(9) As Byte
+                rGetSerialNumber(0) = 6
+                rGetSerialNumber(1) = 2
+                CalcIntToNByte(10, rGetSerialNumber, 2, 5)
+                rGetSerialNumber(6) = TerminalID
+                rGetSerialNumber(7) = &H61
+                rGetSerialNumber(8) = CheckSum(rGetSerialNumber, UBound(rGetSerialNumber))
+                rGetSerialNumber(9) = 3
+                sock.Send(rGetSerialNumber)
                 ReceiveReply(sock, aConfigTemplate)
                 sock.Close()
             Else
@@ -265,21 +265,21 @@ Partial Public Class oTerminal
                     __Result = _ReturnCode._ERR_INPUT_ERROR
                     Return "-1"
                 End If
-                Dim rGetUserIDList(15) As Byte
-                rGetUserIDList(0) = 6
-                rGetUserIDList(1) = 2
-                CalcIntToNByte(16, rGetUserIDList, 2, 5)
-                rGetUserIDList(6) = TerminalID
-                rGetUserIDList(7) = &H61
-                rGetUserIDList(8) = System.Convert.ToInt32(Left(AccessKey, 2), 16)
-                rGetUserIDList(9) = System.Convert.ToInt32(Mid(AccessKey, 4, 2), 16)
-                rGetUserIDList(10) = System.Convert.ToInt32(Mid(AccessKey, 7, 2), 16)
-                rGetUserIDList(11) = System.Convert.ToInt32(Mid(AccessKey, 10, 2), 16)
-                rGetUserIDList(12) = System.Convert.ToInt32(Mid(AccessKey, 13, 2), 16)
-                rGetUserIDList(13) = System.Convert.ToInt32(Right(AccessKey, 2), 16)
-                rGetUserIDList(14) = CheckSum(rGetUserIDList, UBound(rGetUserIDList))
-                rGetUserIDList(15) = 3
-                sock.Send(rGetUserIDList)
+                Dim rGetSerialNumber(15) As Byte
+                rGetSerialNumber(0) = 6
+                rGetSerialNumber(1) = 2
+                CalcIntToNByte(16, rGetSerialNumber, 2, 5)
+                rGetSerialNumber(6) = TerminalID
+                rGetSerialNumber(7) = &H61
+                rGetSerialNumber(8) = System.Convert.ToInt32(Left(AccessKey, 2), 16)
+                rGetSerialNumber(9) = System.Convert.ToInt32(Mid(AccessKey, 4, 2), 16)
+                rGetSerialNumber(10) = System.Convert.ToInt32(Mid(AccessKey, 7, 2), 16)
+                rGetSerialNumber(11) = System.Convert.ToInt32(Mid(AccessKey, 10, 2), 16)
+                rGetSerialNumber(12) = System.Convert.ToInt32(Mid(AccessKey, 13, 2), 16)
+                rGetSerialNumber(13) = System.Convert.ToInt32(Right(AccessKey, 2), 16)
+                rGetSerialNumber(14) = CheckSum(rGetSerialNumber, UBound(rGetSerialNumber))
+                rGetSerialNumber(15) = 3
+                sock.Send(rGetSerialNumber)
                 ReceiveReply(sock, aConfigTemplate)
                 sock.Close()
             End If
