@@ -34,15 +34,15 @@ Partial Public Class oTerminal
         Dim mySocket As Socket = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
         Dim arPassword(9) As Byte : Dim Counter As Integer
         Dim arFirstName(14) As Byte, arLastName(14) As Byte, arEmployeeID(14) As Byte
-        Dim encUnicode As Encoding = Encoding.Default
+        Dim encDefault As Encoding = Encoding.Default
         Dim ExDateStart As Date, ExDateEnd As Date
 
         ' Names use the system default code page, so one character can take more than one byte;
         ' EmployeeID and Password are ASCII.
-        arFirstName = encUnicode.GetEncoding(encUnicode.HeaderName).GetBytes(Left(FirstName, 15).ToCharArray)
-        arLastName = encUnicode.GetEncoding(encUnicode.HeaderName).GetBytes(Left(LastName, 15).ToCharArray)
-        arEmployeeID = encUnicode.ASCII.GetBytes(Left(EmployeeID, 15).ToCharArray)
-        arPassword = encUnicode.ASCII.GetBytes(Left(Password, 10).ToCharArray)
+        arFirstName = encDefault.GetEncoding(encDefault.HeaderName).GetBytes(Left(FirstName, 15).ToCharArray)
+        arLastName = encDefault.GetEncoding(encDefault.HeaderName).GetBytes(Left(LastName, 15).ToCharArray)
+        arEmployeeID = encDefault.ASCII.GetBytes(Left(EmployeeID, 15).ToCharArray)
+        arPassword = encDefault.ASCII.GetBytes(Left(Password, 10).ToCharArray)
 
         Try
             'Connect By Socket

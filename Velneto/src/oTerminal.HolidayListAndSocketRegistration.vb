@@ -13,7 +13,7 @@ Partial Public Class oTerminal
 	''' </summary>
 	Public Function GetAllHoliday() As Array
         Dim i As Integer
-        Dim outBuffer(6144) As Byte
+        Dim inBuffer(6144) As Byte
         Dim tempData() As Byte
         Dim bv() As Byte
         Dim newSocket As New Socket(System.Net.Sockets.AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
@@ -37,7 +37,7 @@ Partial Public Class oTerminal
                 bv(8) = CheckSum(bv, UBound(bv))
                 bv(9) = 3
                 newSocket.Send(bv)
-                ReceiveReply(newSocket, outBuffer)
+                ReceiveReply(newSocket, inBuffer)
                 newSocket.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
@@ -65,19 +65,19 @@ Partial Public Class oTerminal
                 bv(14) = CheckSum(bv, UBound(bv))
                 bv(15) = 3
                 newSocket.Send(bv)
-                ReceiveReply(newSocket, outBuffer)
+                ReceiveReply(newSocket, inBuffer)
                 newSocket.Close()
             End If
             ' Byte 7 of the reply is the terminal result code, and 0 means success.
-            __Result = outBuffer(7)
-            If outBuffer(7) = 0 Then
-                If outBuffer(9) > 0 Then
+            __Result = inBuffer(7)
+            If inBuffer(7) = 0 Then
+                If inBuffer(9) > 0 Then
                     ' Byte 9 holds the holiday count and each record is 23 bytes from byte 10 on,
                     ' so 3 holidays give 69 bytes taken from bytes 10 to 78. The 6145-byte buffer
                     ' fits the largest count, 255 records ending at byte 5874.
-                    ReDim tempData(outBuffer(9) * 23 - 1)
-                    For i = 0 To outBuffer(9) * 23 - 1
-                        tempData(i) = outBuffer(i + 10)
+                    ReDim tempData(inBuffer(9) * 23 - 1)
+                    For i = 0 To inBuffer(9) * 23 - 1
+                        tempData(i) = inBuffer(i + 10)
                     Next i
                 End If
                 ' Nothing is returned when the count is zero, when the terminal reports an error,
@@ -123,12 +123,12 @@ Partial Public Class oTerminal
 		Dim outBuffer() As Byte
         Dim inBuffer() As Byte
         Dim bv() As Byte
-        Dim pc() As Byte
-        Dim pn() As Byte
-        Dim ed() As Byte
+        Dim arLastName() As Byte
+        Dim arEmployeeID() As Byte
+        Dim arFirstName() As Byte
 		Dim i As Integer
-		Dim dc As Long
-        Dim bt() As Byte
+		Dim nCardID As Long
+        Dim arPassword() As Byte
 		Dim encode As System.Text.Encoding
 		
         ' These limits follow the fixed field widths below: card 10 characters, names and employee
@@ -148,10 +148,10 @@ Partial Public Class oTerminal
         End If
 		
 		Try 
-			dc = CLng(CardID)
+			nCardID = CLng(CardID)
 			' The card number is packed into four bytes, so it must fit an unsigned 32-bit value;
 			' a larger number gives -8 and a non-numeric one gives -9.
-			If dc > 4294967295 Then
+			If nCardID > 4294967295 Then
                 RegUserData = False
                 __Result = -8
                 Exit Function
@@ -163,18 +163,18 @@ Partial Public Class oTerminal
 		End Try
 		
         ReDim inBuffer(512)
-        ReDim bt(9)
-        ReDim ed(14)
-        ReDim pc(14)
-        ReDim pn(14)
+        ReDim arPassword(9)
+        ReDim arFirstName(14)
+        ReDim arLastName(14)
+        ReDim arEmployeeID(14)
         ' Names use the system's default ANSI code page, while employee ID and password use plain
         ' ASCII. Only the first 15 bytes of each field, or 10 for the password, are copied into
         ' the frame.
         encode = System.Text.Encoding.Default
-        ed = System.Text.Encoding.GetEncoding(encode.HeaderName).GetBytes((Left((FirstName), 15)).ToCharArray)
-        pc = System.Text.Encoding.GetEncoding(encode.HeaderName).GetBytes((Left((LastName), 15)).ToCharArray)
-        pn = System.Text.Encoding.ASCII.GetBytes((Left((EmployeeID), 15)).ToCharArray)
-        bt = System.Text.Encoding.ASCII.GetBytes((Left((Password), 10)).ToCharArray)
+        arFirstName = System.Text.Encoding.GetEncoding(encode.HeaderName).GetBytes((Left((FirstName), 15)).ToCharArray)
+        arLastName = System.Text.Encoding.GetEncoding(encode.HeaderName).GetBytes((Left((LastName), 15)).ToCharArray)
+        arEmployeeID = System.Text.Encoding.ASCII.GetBytes((Left((EmployeeID), 15)).ToCharArray)
+        arPassword = System.Text.Encoding.ASCII.GetBytes((Left((Password), 10)).ToCharArray)
 
         Try
             If __AccessKey = "" Then
@@ -186,7 +186,7 @@ Partial Public Class oTerminal
                 CalcIntToNByte((100 + NF * TemplateSize), bv, 2, 5)
                 bv(6) = TerminalID
                 bv(7) = 171
-                CalcIntToNByte(dc, bv, 8, 11)
+                CalcIntToNByte(nCardID, bv, 8, 11)
                 If OverWrite = True Then bv(12) = 1 Else bv(12) = 0
                 bv(13) = idxDesignation
                 bv(14) = idxDepartment
@@ -195,13 +195,13 @@ Partial Public Class oTerminal
                     bv(i) = 0   'reserved byte
                 Next
                 ' Shorter fields are padded with zero bytes to their fixed width.
-                If ed.Length < 15 Then ReDim Preserve ed(14)
+                If arFirstName.Length < 15 Then ReDim Preserve arFirstName(14)
                 For i = 23 To 37
-                    bv(i) = ed(i - 23)
+                    bv(i) = arFirstName(i - 23)
                 Next
-                If pc.Length < 15 Then ReDim Preserve pc(14)
+                If arLastName.Length < 15 Then ReDim Preserve arLastName(14)
                 For i = 38 To 52
-                    bv(i) = pc(i - 38)
+                    bv(i) = arLastName(i - 38)
                 Next
                 bv(53) = idxGroup
                 If Status = True Then bv(54) = 1 Else bv(54) = 0
@@ -210,9 +210,9 @@ Partial Public Class oTerminal
                 bv(57) = CInt(Right(WorkTimeStart, WorkTimeStart.Trim.Length - InStr(WorkTimeStart, ":")))
                 bv(58) = CInt(Left(WorkTimeEnd, InStr(WorkTimeEnd, ":") - 1))
                 bv(59) = CInt(Right(WorkTimeEnd, WorkTimeEnd.Trim.Length - InStr(WorkTimeEnd, ":")))
-                If pn.Length < 15 Then ReDim Preserve pn(14)
+                If arEmployeeID.Length < 15 Then ReDim Preserve arEmployeeID(14)
                 For i = 60 To 74
-                    bv(i) = pn(i - 60)
+                    bv(i) = arEmployeeID(i - 60)
                 Next
                 bv(75) = 0  'reserved byte
                 bv(76) = 0  'reserved byte
@@ -246,9 +246,9 @@ Partial Public Class oTerminal
                     bv(83) = ExpireDateEnd.Month
                     bv(84) = ExpireDateEnd.Day
                 End If
-                If bt.Length < 10 Then ReDim Preserve bt(9)
+                If arPassword.Length < 10 Then ReDim Preserve arPassword(9)
                 For i = 85 To 94
-                    bv(i) = bt(i - 85)
+                    bv(i) = arPassword(i - 85)
                 Next
 
                 bv(95) = NF
@@ -302,20 +302,20 @@ Partial Public Class oTerminal
                 outBuffer(12) = Convert.ToInt32(Mid(AccessKey, 13, 2), 16)
                 outBuffer(13) = Convert.ToInt32(Right(AccessKey, 2), 16)
 
-                CalcIntToNByte(dc, outBuffer, 14, 17)
+                CalcIntToNByte(nCardID, outBuffer, 14, 17)
                 If OverWrite = True Then outBuffer(18) = 1 Else outBuffer(18) = 0
                 outBuffer(19) = idxDesignation
                 outBuffer(20) = idxDepartment
                 For i = 21 To 28
                     outBuffer(i) = 0   'reserved byte
                 Next
-                If ed.Length < 15 Then ReDim Preserve ed(14)
+                If arFirstName.Length < 15 Then ReDim Preserve arFirstName(14)
                 For i = 29 To 43
-                    outBuffer(i) = ed(i - 29)
+                    outBuffer(i) = arFirstName(i - 29)
                 Next
-                If pc.Length < 15 Then ReDim Preserve pc(14)
+                If arLastName.Length < 15 Then ReDim Preserve arLastName(14)
                 For i = 44 To 58
-                    outBuffer(i) = pc(i - 44)
+                    outBuffer(i) = arLastName(i - 44)
                 Next
                 outBuffer(59) = idxGroup
                 If Status = True Then outBuffer(60) = 1 Else outBuffer(60) = 0
@@ -324,9 +324,9 @@ Partial Public Class oTerminal
                 outBuffer(63) = CInt(Right(WorkTimeStart, WorkTimeStart.Trim.Length - InStr(WorkTimeStart, ":")))
                 outBuffer(64) = CInt(Left(WorkTimeEnd, InStr(WorkTimeEnd, ":") - 1))
                 outBuffer(65) = CInt(Right(WorkTimeEnd, WorkTimeEnd.Trim.Length - InStr(WorkTimeEnd, ":")))
-                If pn.Length < 15 Then ReDim Preserve pn(14)
+                If arEmployeeID.Length < 15 Then ReDim Preserve arEmployeeID(14)
                 For i = 66 To 80
-                    outBuffer(i) = pn(i - 66)
+                    outBuffer(i) = arEmployeeID(i - 66)
                 Next
                 outBuffer(81) = 0  'reserved byte
                 outBuffer(82) = 0  'reserved byte
@@ -356,9 +356,9 @@ Partial Public Class oTerminal
                     outBuffer(89) = ExpireDateEnd.Month
                     outBuffer(90) = ExpireDateEnd.Day
                 End If
-                If bt.Length < 10 Then ReDim Preserve bt(9)
+                If arPassword.Length < 10 Then ReDim Preserve arPassword(9)
                 For i = 91 To 100
-                    outBuffer(i) = bt(i - 91)
+                    outBuffer(i) = arPassword(i - 91)
                 Next
 
                 outBuffer(101) = NF

@@ -43,14 +43,14 @@ __Result = _ReturnCode._ERR_INPUT_ERROR
 Exit Function
 End Try
 
-Dim Temp_Data(9) As Byte, FirstName_Data(29) As Byte, LastName_Data(29) As Byte, EmployeeID_Data(14) As Byte, idx As Integer
+Dim Password_Data(9) As Byte, FirstName_Data(29) As Byte, LastName_Data(29) As Byte, EmployeeID_Data(14) As Byte, idx As Integer
 Dim [Default] As Encoding = Encoding.Default
 ' Names use the system default code page, and employee ID and password use ASCII. Shorter results
 ' are later zero-padded to their field width.
 FirstName_Data = Encoding.GetEncoding([Default].HeaderName).GetBytes(Left$(FirstName, 30).ToCharArray())
 LastName_Data = Encoding.GetEncoding([Default].HeaderName).GetBytes(Left$(LastName, 30).ToCharArray())
 EmployeeID_Data = Encoding.ASCII.GetBytes(Left$(EmployeeID, 15).ToCharArray())
-Temp_Data = Encoding.ASCII.GetBytes(Left$(Password, 10).ToCharArray())
+Password_Data = Encoding.ASCII.GetBytes(Left$(Password, 10).ToCharArray())
 
 Try
 Dim InputData() As Byte
@@ -108,9 +108,9 @@ InputData(110) = ExpireDateStart.Month : InputData(111) = ExpireDateStart.Day
 If ExpireDateEnd.Year >= 2000 Then InputData(112) = ExpireDateEnd.Year - 2000 Else InputData(112) = ExpireDateEnd.Year
 InputData(113) = ExpireDateEnd.Month : InputData(114) = ExpireDateEnd.Day
 End If
-If Temp_Data.Length < 10 Then ReDim Preserve Temp_Data(9)
+If Password_Data.Length < 10 Then ReDim Preserve Password_Data(9)
 For idx = 115 To 124
-InputData(idx) = Temp_Data(idx - 115)
+InputData(idx) = Password_Data(idx - 115)
 Next idx
 InputData(125) = NF
 CalcIntToNByte(TemplateSize, InputData, 126, 127)
@@ -204,9 +204,9 @@ InputData1(116) = ExpireDateStart.Month : InputData1(117) = ExpireDateStart.Day
 If ExpireDateEnd.Year >= 2000 Then InputData1(118) = ExpireDateEnd.Year - 2000 Else InputData1(118) = ExpireDateEnd.Year
 InputData1(119) = ExpireDateEnd.Month : InputData1(120) = ExpireDateEnd.Day
 End If
-If Temp_Data.Length < 10 Then ReDim Preserve Temp_Data(9)
+If Password_Data.Length < 10 Then ReDim Preserve Password_Data(9)
 For idx = 121 To 130
-InputData1(idx) = Temp_Data(idx - 121)
+InputData1(idx) = Password_Data(idx - 121)
 Next idx
 InputData1(131) = NF
 CalcIntToNByte(TemplateSize, InputData1, 132, 133)
