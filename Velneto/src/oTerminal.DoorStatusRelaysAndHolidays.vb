@@ -4,14 +4,14 @@ Partial Public Class oTerminal
     Public Function GetAntiDuress() As Array
 
         Dim readBuf(512) As Byte
-        Dim ID(0 To 3) As Byte
+        Dim arrResult(0 To 3) As Byte
         Dim byPacketBuff() As Byte
 
         Dim s As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
 
         ' The array is prefilled with &H9 in byte 0. Every failure path returns it that way, with
         ' the other bytes zero. Only a zero result code overwrites it.
-        ID(0) = &H9
+        arrResult(0) = &H9
         Try
             s.ReceiveTimeout = __INT_ReceiveTimeOut
             s.ReceiveBufferSize = 512
@@ -41,7 +41,7 @@ Partial Public Class oTerminal
                 ' that is not hex makes Convert.ToInt32 throw FormatException, which the
                 ' SocketException handler does not catch.
                 If __AccessKey.Trim.Length <> 17 Then
-                    GetAntiDuress = ID
+                    GetAntiDuress = arrResult
                     __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
@@ -75,17 +75,17 @@ Partial Public Class oTerminal
             If readBuf(7) = 0 Then
                 ' The anti-duress data is 4 bytes, at reply offsets 9 to 12.
                 For i As Integer = 0 To 3
-                    ID(i) = readBuf(9 + i)
+                    arrResult(i) = readBuf(9 + i)
                 Next
-                GetAntiDuress = ID
+                GetAntiDuress = arrResult
                 Return GetAntiDuress
             End If
-            GetAntiDuress = ID
+            GetAntiDuress = arrResult
 
         Catch ex As SocketException
             __Result = -5
 
-            GetAntiDuress = ID
+            GetAntiDuress = arrResult
         Finally
             s.Close()
         End Try
@@ -94,12 +94,12 @@ Partial Public Class oTerminal
     Public Function GetDoorStatus() As Array
 
         Dim readBuf(512) As Byte
-        Dim ID(0 To 8) As Byte
+        Dim arrResult(0 To 8) As Byte
         Dim byPacketBuff() As Byte
 
         Dim s As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
 
-        ID(0) = &H9
+        arrResult(0) = &H9
         Try
             s.ReceiveTimeout = __INT_ReceiveTimeOut
             s.ReceiveBufferSize = 512
@@ -120,7 +120,7 @@ Partial Public Class oTerminal
                 s.Close()
             Else
                 If __AccessKey.Trim.Length <> 17 Then
-                    GetDoorStatus = ID
+                    GetDoorStatus = arrResult
                     __Result = _ReturnCode._ERR_INPUT_ERROR
                     Exit Function
                 End If
@@ -150,17 +150,17 @@ Partial Public Class oTerminal
             If readBuf(7) = 0 Then
                 ' Door status is 9 bytes, at reply offsets 9 to 17.
                 For i As Integer = 0 To 8
-                    ID(i) = readBuf(9 + i)
+                    arrResult(i) = readBuf(9 + i)
                 Next
-                GetDoorStatus = ID
+                GetDoorStatus = arrResult
                 Return GetDoorStatus
             End If
-            GetDoorStatus = ID
+            GetDoorStatus = arrResult
 
         Catch ex As SocketException
             __Result = -5
 
-            GetDoorStatus = ID
+            GetDoorStatus = arrResult
         Finally
             s.Close()
         End Try

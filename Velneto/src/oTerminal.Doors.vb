@@ -233,7 +233,7 @@ Partial Public Class oTerminal
     Public Function SetSecurityByPass(ByVal nDoor As Integer, ByVal isON As Boolean) As Boolean
         Dim Buffer(512) As Byte
         Dim TCPClient As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
-        Dim nnDoor As Integer
+        Dim nState As Integer
 
         If nDoor < 1 Or nDoor > 9 Then
             __Result = _ReturnCode._ERR_INPUT_ERROR
@@ -241,9 +241,9 @@ Partial Public Class oTerminal
         End If
 
         If isON = True Then
-            nnDoor = 1
+            nState = 1
         Else
-            nnDoor = 0
+            nState = 0
         End If
 
         Try
@@ -259,7 +259,7 @@ Partial Public Class oTerminal
                 SendData(7) = &HB9 'function code
                 SendData(8) = 0 'locale sector
                 SendData(9) = nDoor
-                SendData(10) = nnDoor
+                SendData(10) = nState
                 SendData(11) = CheckSum(SendData, UBound(SendData))
                 SendData(12) = 3
                 TCPClient.Send(SendData)
@@ -284,7 +284,7 @@ Partial Public Class oTerminal
                 SendData(13) = Convert.ToInt32((Right(AccessKey, 2)), 16) 'Hex to int
                 SendData(14) = 0 'locale sector
                 SendData(15) = nDoor
-                SendData(16) = nnDoor
+                SendData(16) = nState
                 SendData(17) = CheckSum(SendData, UBound(SendData))
                 SendData(18) = 3
                 TCPClient.Send(SendData)

@@ -247,7 +247,7 @@ Exit_Function:
         Dim xReceiveBuf(8192) As Byte
         Dim UDPServer As New UdpClient
         Dim RetByteIndex As Integer
-        Dim nDateTime As Integer
+        Dim nPollCount As Integer
         Dim MsgFromServer As String
         Dim xlblVersion As String
         Dim xlblModifiedDate As String
@@ -256,7 +256,7 @@ Exit_Function:
         Dim xlblMACAddress As String
         Dim SendArray(9) As String
         Dim xName, xRegChar As String
-        Dim chColor As String
+        Dim chCode As String
         Dim chNumber As String
 
         'Command List
@@ -297,8 +297,8 @@ Exit_Function:
             '----------------------------------------------------------------------
             Do While UDPServer.Available = 0
                 System.Threading.Thread.Sleep(1) ' 0.001 delay
-                nDateTime = nDateTime + 1
-                If nDateTime > nReceTimeOut Then Exit Do
+                nPollCount = nPollCount + 1
+                If nPollCount > nReceTimeOut Then Exit Do
             Loop
 
             If UDPServer.Available > 0 Then
@@ -329,10 +329,10 @@ Exit_Function:
                 ' Bytes 36 to 51 become slot 1 with the same double-byte handling.
                 For RetByteIndex = 36 To 51
                     If xReceiveBuf(RetByteIndex) > 127 Then
-                        chColor = chColor & Hex(xReceiveBuf(RetByteIndex))
-                        chColor = chColor & Hex(xReceiveBuf(RetByteIndex + 1))
-                        xRegChar = xRegChar & Chr(Convert.ToInt32(chColor, 16))
-                        chColor = ""
+                        chCode = chCode & Hex(xReceiveBuf(RetByteIndex))
+                        chCode = chCode & Hex(xReceiveBuf(RetByteIndex + 1))
+                        xRegChar = xRegChar & Chr(Convert.ToInt32(chCode, 16))
+                        chCode = ""
                         RetByteIndex = RetByteIndex + 1
                     Else
                         xRegChar = xRegChar & IIf(xReceiveBuf(RetByteIndex) = 0, "", Chr(xReceiveBuf(RetByteIndex)))
