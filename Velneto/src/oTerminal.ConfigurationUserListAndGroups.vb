@@ -186,7 +186,7 @@ Partial Public Class oTerminal
                 Dim strID As String = ""
 
                 For idx As Integer = 2 To 5
-                    strID &= Hex(aRPacket(idx)).ToString().PadLeft(2, "0")
+                    strID &= Hex(aRPacket(idx)).PadLeft(2, "0")
                 Next
 
                 ' Bytes 2 to 5 hold the frame length, big-endian. Subtracting the 8 header bytes,
@@ -205,7 +205,7 @@ Partial Public Class oTerminal
                     For idx As Integer = 8 To (7 + nCount - 3) Step 4
                         ' The four bytes starting at idx are joined as big-endian hex, so 00 00 01
                         ' 02 becomes 258.
-                        arUserID(nIdx) = CType(HexToDec(Hex(aRPacket(idx)).ToString().PadLeft(2, "0") + Hex(aRPacket(idx + 1)).ToString().PadLeft(2, "0") + Hex(aRPacket(idx + 2)).ToString().PadLeft(2, "0") + Hex(aRPacket(idx + 3)).ToString().PadLeft(2, "0")).ToString().PadLeft(10, "0"), Long)
+                        arUserID(nIdx) = CType(HexToDec(Hex(aRPacket(idx)).PadLeft(2, "0") + Hex(aRPacket(idx + 1)).PadLeft(2, "0") + Hex(aRPacket(idx + 2)).PadLeft(2, "0") + Hex(aRPacket(idx + 3)).PadLeft(2, "0")).ToString().PadLeft(10, "0"), Long)
 
                         nIdx += 1
 
@@ -288,12 +288,12 @@ Partial Public Class oTerminal
             If aConfigTemplate(7) = 0 Then
                 ' Bytes 8 to 13 become six two-digit hex pairs separated by spaces, for example
                 ' "00 1A 2B 3C 4D 5E".
-                Return Hex(aConfigTemplate(8)).ToString().PadLeft(2, "0") & " " _
-                               & Hex(aConfigTemplate(9)).ToString().PadLeft(2, "0") & " " _
-                                 & Hex(aConfigTemplate(10)).ToString().PadLeft(2, "0") & " " _
-                                  & Hex(aConfigTemplate(11)).ToString().PadLeft(2, "0") & " " _
-                                   & Hex(aConfigTemplate(12)).ToString().PadLeft(2, "0") & " " _
-                                    & Hex(aConfigTemplate(13)).ToString().PadLeft(2, "0")
+                Return Hex(aConfigTemplate(8)).PadLeft(2, "0") & " " _
+                               & Hex(aConfigTemplate(9)).PadLeft(2, "0") & " " _
+                                 & Hex(aConfigTemplate(10)).PadLeft(2, "0") & " " _
+                                  & Hex(aConfigTemplate(11)).PadLeft(2, "0") & " " _
+                                   & Hex(aConfigTemplate(12)).PadLeft(2, "0") & " " _
+                                    & Hex(aConfigTemplate(13)).PadLeft(2, "0")
             Else
                 ' Every failure returns the string "-1" rather than a number, so callers must
                 ' compare text.

@@ -104,7 +104,7 @@ Partial Public Class oTerminal
                 ' For parameter 5 the data length comes from the reply itself. Bytes 2 to 5 are
                 ' joined as an eight-digit hex string, and 11 bytes are subtracted for the header,
                 ' checksum and end byte, so a stated length of 0000004B (75) gives 64 data bytes.
-                If getParameter = 5 Then i = HexToDec(Hex(RecBuffer(2)).ToString.PadLeft(2, "0") & Hex(RecBuffer(3)).ToString.PadLeft(2, "0") & Hex(RecBuffer(4)).ToString.PadLeft(2, "0") & Hex(RecBuffer(5)).ToString.PadLeft(2, "0")) - 11
+                If getParameter = 5 Then i = HexToDec(Hex(RecBuffer(2)).PadLeft(2, "0") & Hex(RecBuffer(3)).PadLeft(2, "0") & Hex(RecBuffer(4)).PadLeft(2, "0") & Hex(RecBuffer(5)).PadLeft(2, "0")) - 11
                 ' Clamping keeps the copy inside ReturnBuffer when the device states more data
                 ' than this parameter's fixed size.
                 If i > ReturnBuffer.Length Then i = ReturnBuffer.Length
@@ -497,7 +497,7 @@ Partial Public Class oTerminal
                     For i = 0 To nAdmin * 4 - 1 Step 4
                         ' Each ID is four bytes from offset 9, joined as an eight-digit hex string
                         ' in the same way as the parameter 5 length.
-                        byID(i \ 4) = HexToDec(Hex(RecBuffer(i + 9)).ToString.PadLeft(2, "0") & Hex(RecBuffer(i + 10)).ToString.PadLeft(2, "0") & Hex(RecBuffer(i + 11)).ToString.PadLeft(2, "0") & Hex(RecBuffer(i + 12)).ToString.PadLeft(2, "0")).ToString.PadLeft(10, "0")
+                        byID(i \ 4) = HexToDec(Hex(RecBuffer(i + 9)).PadLeft(2, "0") & Hex(RecBuffer(i + 10)).PadLeft(2, "0") & Hex(RecBuffer(i + 11)).PadLeft(2, "0") & Hex(RecBuffer(i + 12)).PadLeft(2, "0")).ToString.PadLeft(10, "0")
                     Next
                 End If
                 GetAdministratorID = byID
