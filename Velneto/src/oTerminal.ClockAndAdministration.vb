@@ -197,30 +197,30 @@ Partial Public Class oTerminal
 
                 ' This query carries no data: 10 bytes, or 16 with the key. CByte("18") parses
                 ' decimal text, so the command code is 18, not hex 18.
-                Dim SetTimeCommands(9) As Byte '連線指令-不含密碼.
+                Dim QueryTimeCommands(9) As Byte '連線指令-不含密碼.
                 'O6=Start Byte(06)
-                SetTimeCommands(0) = CByte("06")
+                QueryTimeCommands(0) = CByte("06")
 
                 'O2=Start Byte(02)
-                SetTimeCommands(1) = CByte("02")
+                QueryTimeCommands(1) = CByte("02")
 
                 'O3 + O4=Data Length(Integer型態)
-                CalcIntToNByte(10, SetTimeCommands, 2, 5)
+                CalcIntToNByte(10, QueryTimeCommands, 2, 5)
 
                 'O5=Terminal 機號
-                SetTimeCommands(6) = TerminalID
+                QueryTimeCommands(6) = TerminalID
 
                 'O6=命令列(O8)
-                SetTimeCommands(7) = CByte("18")
+                QueryTimeCommands(7) = CByte("18")
 
                 'O7=CheckSum Byte
-                SetTimeCommands(8) = CheckSum(SetTimeCommands, UBound(SetTimeCommands))
+                QueryTimeCommands(8) = CheckSum(QueryTimeCommands, UBound(QueryTimeCommands))
 
                 'O8=結尾Byte(03)
-                SetTimeCommands(9) = CByte("03")
+                QueryTimeCommands(9) = CByte("03")
 
                 '傳送資料.
-                socketClient.Send(SetTimeCommands)
+                socketClient.Send(QueryTimeCommands)
 
                 '取得回傳資料.
                 ReceiveReply(socketClient, readBuffer)
@@ -230,7 +230,7 @@ Partial Public Class oTerminal
 
             Else
 
-                Dim SetTimeCommandsPW(15) As Byte '連線指令-含密碼.
+                Dim QueryTimeCommandsPW(15) As Byte '連線指令-含密碼.
 
                 '判斷密碼Key是否正確.
                 If __AccessKey.Trim.Length <> 17 Then
@@ -243,36 +243,36 @@ Partial Public Class oTerminal
                 End If
 
                 'O6=Start Byte(06)
-                SetTimeCommandsPW(0) = CByte("06")
+                QueryTimeCommandsPW(0) = CByte("06")
 
                 'O2=Start Byte(02)
-                SetTimeCommandsPW(1) = CByte("02")
+                QueryTimeCommandsPW(1) = CByte("02")
 
                 'O3 + O4=Data Length(Integer型態)
-                CalcIntToNByte(16, SetTimeCommandsPW, 2, 5)
+                CalcIntToNByte(16, QueryTimeCommandsPW, 2, 5)
 
                 'O5=Terminal 機號
-                SetTimeCommandsPW(6) = TerminalID
+                QueryTimeCommandsPW(6) = TerminalID
 
                 'O6=命令列(O8)
-                SetTimeCommandsPW(7) = CByte("18")
+                QueryTimeCommandsPW(7) = CByte("18")
 
                 'O7 + O8 + O9 + O10 + O11 + O12=存取密碼(Byte)
-                SetTimeCommandsPW(8) = Convert.ToInt32(Microsoft.VisualBasic.Left(AccessKey, 2), 16)
-                SetTimeCommandsPW(9) = Convert.ToInt32(Microsoft.VisualBasic.Mid(AccessKey, 4, 2), 16)
-                SetTimeCommandsPW(10) = Convert.ToInt32(Microsoft.VisualBasic.Mid(AccessKey, 7, 2), 16)
-                SetTimeCommandsPW(11) = Convert.ToInt32(Microsoft.VisualBasic.Mid(AccessKey, 10, 2), 16)
-                SetTimeCommandsPW(12) = Convert.ToInt32(Microsoft.VisualBasic.Mid(AccessKey, 13, 2), 16)
-                SetTimeCommandsPW(13) = Convert.ToInt32(Microsoft.VisualBasic.Right(AccessKey, 2), 16)
+                QueryTimeCommandsPW(8) = Convert.ToInt32(Microsoft.VisualBasic.Left(AccessKey, 2), 16)
+                QueryTimeCommandsPW(9) = Convert.ToInt32(Microsoft.VisualBasic.Mid(AccessKey, 4, 2), 16)
+                QueryTimeCommandsPW(10) = Convert.ToInt32(Microsoft.VisualBasic.Mid(AccessKey, 7, 2), 16)
+                QueryTimeCommandsPW(11) = Convert.ToInt32(Microsoft.VisualBasic.Mid(AccessKey, 10, 2), 16)
+                QueryTimeCommandsPW(12) = Convert.ToInt32(Microsoft.VisualBasic.Mid(AccessKey, 13, 2), 16)
+                QueryTimeCommandsPW(13) = Convert.ToInt32(Microsoft.VisualBasic.Right(AccessKey, 2), 16)
 
                 'O13=CheckSum Byte
-                SetTimeCommandsPW(14) = CheckSum(SetTimeCommandsPW, UBound(SetTimeCommandsPW))
+                QueryTimeCommandsPW(14) = CheckSum(QueryTimeCommandsPW, UBound(QueryTimeCommandsPW))
 
                 'O14=結尾Byte(03)
-                SetTimeCommandsPW(15) = CByte("03")
+                QueryTimeCommandsPW(15) = CByte("03")
 
                 '傳送資料.
-                socketClient.Send(SetTimeCommandsPW)
+                socketClient.Send(QueryTimeCommandsPW)
 
                 '取得回傳資料.
                 ReceiveReply(socketClient, readBuffer)
@@ -345,35 +345,35 @@ Partial Public Class oTerminal
                 ' characters 3 and 6 are ignored. For example "08:30:15" gives 8, 30, 15. Text
                 ' that is not numeric raises InvalidCastException, which is not caught here. The
                 ' frame is 13 bytes with command 19.
-                Dim SetDateCommands(12) As Byte '連線指令-不含密碼.
+                Dim SetTimeCommands(12) As Byte '連線指令-不含密碼.
                 'O6=Start Byte(06)
-                SetDateCommands(0) = CByte("06")
+                SetTimeCommands(0) = CByte("06")
 
                 'O2=Start Byte(02)
-                SetDateCommands(1) = CByte("02")
+                SetTimeCommands(1) = CByte("02")
 
                 'O3 + O4=Data Length(Integer型態)
-                CalcIntToNByte(13, SetDateCommands, 2, 5)
+                CalcIntToNByte(13, SetTimeCommands, 2, 5)
 
                 'O5=Terminal 機號
-                SetDateCommands(6) = TerminalID
+                SetTimeCommands(6) = TerminalID
 
                 'O6=命令列(O8)
-                SetDateCommands(7) = CByte("19")
+                SetTimeCommands(7) = CByte("19")
 
                 '設定時分秒.
-                SetDateCommands(8) = CByte(Microsoft.VisualBasic.Left(setTime, 2))     '時
-                SetDateCommands(9) = CByte(Microsoft.VisualBasic.Mid(setTime, 4, 2))   '分
-                SetDateCommands(10) = CByte(Microsoft.VisualBasic.Right(setTime, 2))   '秒
+                SetTimeCommands(8) = CByte(Microsoft.VisualBasic.Left(setTime, 2))     '時
+                SetTimeCommands(9) = CByte(Microsoft.VisualBasic.Mid(setTime, 4, 2))   '分
+                SetTimeCommands(10) = CByte(Microsoft.VisualBasic.Right(setTime, 2))   '秒
 
                 'O11=CheckSum Byte
-                SetDateCommands(11) = CheckSum(SetDateCommands, UBound(SetDateCommands))
+                SetTimeCommands(11) = CheckSum(SetTimeCommands, UBound(SetTimeCommands))
 
                 'O12=結尾Byte(03)
-                SetDateCommands(12) = CByte("03")
+                SetTimeCommands(12) = CByte("03")
 
                 '傳送資料.
-                socketClient.Send(SetDateCommands)
+                socketClient.Send(SetTimeCommands)
 
                 '取得回傳資料.
                 ReceiveReply(socketClient, readBuffer)
@@ -385,7 +385,7 @@ Partial Public Class oTerminal
 
                 ' With the key the frame is 19 bytes: the key goes in bytes 8 to 13 and the time
                 ' in bytes 14 to 16.
-                Dim SetDateCommandsPW(18) As Byte '連包含密碼.
+                Dim SetTimeCommandsPW(18) As Byte '連包含密碼.
 
                 '判斷密碼Key是否正確.
                 If __AccessKey.Trim.Length <> 17 Then
@@ -395,41 +395,41 @@ Partial Public Class oTerminal
                     Return False
                 End If
                 'O6=Start Byte(06)
-                SetDateCommandsPW(0) = CByte("06")
+                SetTimeCommandsPW(0) = CByte("06")
 
                 'O2=Start Byte(02)
-                SetDateCommandsPW(1) = CByte("02")
+                SetTimeCommandsPW(1) = CByte("02")
 
                 'O3 + O4=Data Length(Integer型態)
-                CalcIntToNByte(19, SetDateCommandsPW, 2, 5)
+                CalcIntToNByte(19, SetTimeCommandsPW, 2, 5)
 
                 'O5=Terminal 機號
-                SetDateCommandsPW(6) = TerminalID
+                SetTimeCommandsPW(6) = TerminalID
 
                 'O6=命令列(O8)
-                SetDateCommandsPW(7) = CByte("19")
+                SetTimeCommandsPW(7) = CByte("19")
 
                 'O7 + O8 + O9 + O10 + O11 + O12=存取密碼(Byte)
-                SetDateCommandsPW(8) = Convert.ToInt32(Microsoft.VisualBasic.Left(AccessKey, 2), 16)
-                SetDateCommandsPW(9) = Convert.ToInt32(Microsoft.VisualBasic.Mid(AccessKey, 4, 2), 16)
-                SetDateCommandsPW(10) = Convert.ToInt32(Microsoft.VisualBasic.Mid(AccessKey, 7, 2), 16)
-                SetDateCommandsPW(11) = Convert.ToInt32(Microsoft.VisualBasic.Mid(AccessKey, 10, 2), 16)
-                SetDateCommandsPW(12) = Convert.ToInt32(Microsoft.VisualBasic.Mid(AccessKey, 13, 2), 16)
-                SetDateCommandsPW(13) = Convert.ToInt32(Microsoft.VisualBasic.Right(AccessKey, 2), 16)
+                SetTimeCommandsPW(8) = Convert.ToInt32(Microsoft.VisualBasic.Left(AccessKey, 2), 16)
+                SetTimeCommandsPW(9) = Convert.ToInt32(Microsoft.VisualBasic.Mid(AccessKey, 4, 2), 16)
+                SetTimeCommandsPW(10) = Convert.ToInt32(Microsoft.VisualBasic.Mid(AccessKey, 7, 2), 16)
+                SetTimeCommandsPW(11) = Convert.ToInt32(Microsoft.VisualBasic.Mid(AccessKey, 10, 2), 16)
+                SetTimeCommandsPW(12) = Convert.ToInt32(Microsoft.VisualBasic.Mid(AccessKey, 13, 2), 16)
+                SetTimeCommandsPW(13) = Convert.ToInt32(Microsoft.VisualBasic.Right(AccessKey, 2), 16)
 
                 '設定時分秒.
-                SetDateCommandsPW(14) = CByte(Microsoft.VisualBasic.Left(setTime, 2))     '時
-                SetDateCommandsPW(15) = CByte(Microsoft.VisualBasic.Mid(setTime, 4, 2))   '分
-                SetDateCommandsPW(16) = CByte(Microsoft.VisualBasic.Right(setTime, 2))   '秒
+                SetTimeCommandsPW(14) = CByte(Microsoft.VisualBasic.Left(setTime, 2))     '時
+                SetTimeCommandsPW(15) = CByte(Microsoft.VisualBasic.Mid(setTime, 4, 2))   '分
+                SetTimeCommandsPW(16) = CByte(Microsoft.VisualBasic.Right(setTime, 2))   '秒
 
                 'O11=CheckSum Byte
-                SetDateCommandsPW(17) = CheckSum(SetDateCommandsPW, UBound(SetDateCommandsPW))
+                SetTimeCommandsPW(17) = CheckSum(SetTimeCommandsPW, UBound(SetTimeCommandsPW))
 
                 'O12=結尾Byte(03)
-                SetDateCommandsPW(18) = CByte("03")
+                SetTimeCommandsPW(18) = CByte("03")
 
                 '傳送資料.
-                socketClient.Send(SetDateCommandsPW)
+                socketClient.Send(SetTimeCommandsPW)
 
                 '取得回傳資料.
                 ReceiveReply(socketClient, readBuffer)

@@ -306,7 +306,7 @@ Partial Public Class oTerminal
                 ' Rejects a reply whose templates would run past the 1025-byte receive buffer; two
                 ' 352-byte templates need 88 + 704 + 9 = 801.
                 If reData(95) <> 0 AndAlso (TmpTempSize < 0 OrElse 88 + (CLng(TmpTempSize) * reData(95)) + 9 > UBound(reData)) Then
-                    __Result = _ReturnCode._ERR_INPUT_ERROR : Return rcUserData
+                    __Result = -9 : Return rcUserData
                 End If
 
                 If reData(95) = 0 Then

@@ -143,7 +143,7 @@ Partial Public Class oTerminal
                     ' 87+40+2 = 129 bytes copied from offset 9, which needs 138 of the 1025
                     ' receive bytes.
                     If (87 + CLng(ResponseDataLen) * recvData(95) + 2 + 9 > recvData.Length) Then
-                        __Result = _ReturnCode._ERR_INPUT_ERROR
+                        __Result = -9
                         Return RetData
                     End If
                     ReDim RetData(87 + ResponseDataLen * recvData(95) + 1)
@@ -279,7 +279,7 @@ Partial Public Class oTerminal
                     ReDim RetData(115)
                 Else
                     If (117 + CLng(ResponseDataLen) * recvData(125) + 2 + 9 > recvData.Length) Then
-                        __Result = _ReturnCode._ERR_INPUT_ERROR
+                        __Result = -9
                         Return RetData
                     End If
                     ReDim RetData(117 + ResponseDataLen * recvData(125) + 1)
@@ -397,7 +397,7 @@ Partial Public Class oTerminal
                     ReDim RetData(115)
                 Else
                     If (117 + CLng(ResponseDataLen) * recvData(125) + 2 + 9 > recvData.Length) Then
-                        __Result = _ReturnCode._ERR_INPUT_ERROR
+                        __Result = -9
                         Return RetData
                     End If
                     ReDim RetData(117 + ResponseDataLen * recvData(125) + 1)
