@@ -14,7 +14,7 @@ Partial Public Class oTerminal
         Dim i As Integer
         Dim j As Integer
         ' i is the number of data bytes this parameter returns, and ReturnBuffer is sized to
-        ' match. Any other parameter number is rejected with __Result = _ReturnCode._ERR_INPUT_ERROR before a socket is
+        ' match. Any other parameter number is rejected with __Result = -9 before a socket is
         ' connected.
         Select Case getParameter
             Case 0, 1
